@@ -301,6 +301,10 @@ Partial Public Class WovenService
         Return dsXML
     End Function
 
+    Public Function CheckData(ByVal Ds As DataSet) As Boolean
+        Return Ds.Tables.Count > 0 AndAlso Ds.Tables(0).Rows.Count > 0
+    End Function
+
     <WebMethod()> _
     Public Function ChkRecords(ByVal StrQry As String) As Boolean
         DS = New DataSet

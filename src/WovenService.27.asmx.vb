@@ -5,7 +5,6 @@ Imports System.ComponentModel
 Imports System
 Imports System.Data
 Imports System.Data.SqlClient.SqlConnection
-Imports System.Data.SqlClient.SqlCommand
 Imports System.Data.SqlClient
 Imports System.Xml
 Imports System.Web.UI

@@ -4,7 +4,6 @@ Imports System.ComponentModel
 Imports System.Xml
 Imports System.Data.SqlClient
 Imports System.Math
-Imports System.String
 Imports System.Web.HttpContext
 Imports System.Web.HttpApplication
 Imports System.Web.Security

@@ -5,7 +5,6 @@ Imports System.Data
 Imports System.Math
 Imports System.Data.SqlClient 
 Imports System.Environment
-Imports System.String
 
 
 Partial    Public Class WovenService

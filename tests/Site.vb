@@ -1,0 +1,81 @@
+Imports System.IO
+Imports System.Net
+Imports System.Text
+
+''' <summary>Starts the site once through the repository's start script, as users do, and stops it after.</summary>
+Public Class Site
+    Implements IDisposable
+
+    Public Shared ReadOnly Root As String = FindRoot()
+    Public Shared ReadOnly Url As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("SITE_PORT"), "8091") & "/"
+
+    Public Sub New()
+        Dim output = RunStart("")
+        If Not output.Contains(Url) Then Throw New InvalidOperationException("start failed: " & output)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RunStart("stop")
+    End Sub
+
+    Private Shared Function FindRoot() As String
+        Dim dir = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(dir, "start"))
+            dir = Path.GetDirectoryName(dir.TrimEnd("/"c))
+        Loop
+        Return dir
+    End Function
+
+    Private Shared Function RunStart(args As String) As String
+        Dim info As New ProcessStartInfo("bash", "start " & args) With {
+            .WorkingDirectory = Root, .UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p = Process.Start(info)
+            Dim text = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return text
+        End Using
+    End Function
+
+    ''' <summary>Calls a web method with SOAP 1.1; each argument is (name, inner XML) and the result element comes back.</summary>
+    Public Shared Function [Call](service As String, method As String, ParamArray args As (Name As String, Xml As String)()) As XElement
+        Dim ns = "http://tempuri.org/" & If(service = "Service1", "", "Callavel.Quasanix.Dotnet.WebService/" & service)
+        Dim body As New StringBuilder()
+        body.Append("<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>")
+        body.AppendFormat("<{0} xmlns=""{1}"">", method, ns)
+        For Each a In args
+            body.AppendFormat("<{0}>{1}</{0}>", a.Name, a.Xml)
+        Next
+        body.AppendFormat("</{0}></soap:Body></soap:Envelope>", method)
+        Dim request = CType(WebRequest.Create(Url & service & ".asmx"), HttpWebRequest)
+        request.Method = "POST"
+        request.Timeout = 300000
+        request.ContentType = "text/xml; charset=utf-8"
+        request.Headers.Add("SOAPAction", """" & ns.TrimEnd("/"c) & "/" & method & """")
+        Dim bytes = Encoding.UTF8.GetBytes(body.ToString())
+        Using s = request.GetRequestStream()
+            s.Write(bytes, 0, bytes.Length)
+        End Using
+        Dim reply As String
+        Try
+            Using response = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                reply = reader.ReadToEnd()
+            End Using
+        Catch ex As WebException When ex.Response IsNot Nothing
+            Using reader As New StreamReader(ex.Response.GetResponseStream())
+                Throw New InvalidOperationException(method & " faulted: " & reader.ReadToEnd())
+            End Using
+        End Try
+        Dim result = XDocument.Parse(reply).Descendants(XName.Get(method & "Result", ns)).FirstOrDefault()
+        Return If(result, New XElement(XName.Get(method & "Result", ns)))
+    End Function
+
+    ''' <summary>A plain string argument, escaped.</summary>
+    Public Shared Function Arg(name As String, value As Object) As (String, String)
+        Return (name, System.Security.SecurityElement.Escape(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)))
+    End Function
+End Class
+
+<CollectionDefinition("site")>
+Public Class SiteCollection
+    Implements ICollectionFixture(Of Site)
+End Class
