@@ -1,3 +1,5 @@
+Imports System.Data
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -67,6 +69,43 @@ Public Class Site
         End Try
         Dim result = XDocument.Parse(reply).Descendants(XName.Get(method & "Result", ns)).FirstOrDefault()
         Return If(result, New XElement(XName.Get(method & "Result", ns)))
+    End Function
+
+    ''' <summary>Runs SQL on the SQL Server stand-in, as the site's ConnectionString names it; the first result set comes back.</summary>
+    Public Shared Function Query(sql As String, ParamArray values As Object()) As DataTable
+        Dim config = XDocument.Load(Path.Combine(Root, "src", "Web.config"))
+        Dim connectionString = config.Descendants("add").First(Function(e) e.@key = "ConnectionString").@value
+        Using connection As New SqlConnection(connectionString), command As New SqlCommand(sql, connection)
+            For i = 0 To values.Length - 1
+                command.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Dim table As New DataTable()
+            connection.Open()
+            Using reader = command.ExecuteReader()
+                table.Load(reader)
+            End Using
+            Return table
+        End Using
+    End Function
+
+    ''' <summary>The parameters of the last call of a procedure that the stand-in journalled, by name.</summary>
+    Public Shared Function LastCall(procName As String) As Dictionary(Of String, String)
+        Dim rows = Query("SELECT ParamName, ParamValue FROM ProcCall WHERE CallNo = (SELECT MAX(CallNo) FROM ProcCall WHERE ProcName = @p0) ORDER BY Ordinal", procName)
+        Return rows.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(0))).ToDictionary(Function(r) CStr(r(0)), Function(r) If(IsDBNull(r(1)), Nothing, CStr(r(1))))
+    End Function
+
+    ''' <summary>A posted XML document argument: its root element and one element per table row.</summary>
+    Public Shared Function Doc(name As String, ParamArray rows As XElement()) As (String, String)
+        Return (name, New XElement("Root", rows).ToString(SaveOptions.DisableFormatting))
+    End Function
+
+    ''' <summary>One table row of a posted document: Row("tblX", "Col", value, "Col2", value2 ...).</summary>
+    Public Shared Function Row(table As String, ParamArray pairs As Object()) As XElement
+        Dim e As New XElement(table)
+        For i = 0 To pairs.Length - 2 Step 2
+            e.Add(New XElement(CStr(pairs(i)), Convert.ToString(pairs(i + 1), Globalization.CultureInfo.InvariantCulture)))
+        Next
+        Return e
     End Function
 
     ''' <summary>A plain string argument, escaped.</summary>

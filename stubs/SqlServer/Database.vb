@@ -1,0 +1,157 @@
+' Part of the SQL Server stand-in: the data, in an SQLite database made fresh from Schema.sql at each start.
+' SQL text runs in SQLite after the rewrites below; a procedure that Schema.sql defines runs its body;
+' any other procedure call is recorded in the table ProcCall and answered with its own input.
+Imports System.Text.RegularExpressions
+Imports Mono.Data.Sqlite
+
+Public Class Database
+    Private ReadOnly connection As SqliteConnection
+    Private ReadOnly gate As New Object()
+    Private ReadOnly procedures As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly numbers As New Dictionary(Of String, Long)(StringComparer.OrdinalIgnoreCase)
+    Private callNo As Integer
+
+    ''' <summary>Schema.sql: batches separated by GO lines; a batch CREATE PROCEDURE name @p ... AS body defines a procedure.</summary>
+    Public Sub New(schema As String)
+        connection = New SqliteConnection("Data Source=:memory:")
+        connection.Open()
+        For Each batch In Regex.Split(schema, "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+            Dim code = Regex.Replace(batch, "^\s*--.*$", "", RegexOptions.Multiline).Trim()
+            Dim proc = Regex.Match(code, "^CREATE\s+PROC(?:EDURE)?\s+([\w.\[\]]+)(.*?)\bAS\b(.*)$", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
+            If proc.Success Then
+                procedures(Bare(proc.Groups(1).Value)) = proc.Groups(3).Value
+            ElseIf code <> "" Then
+                Run(code, New List(Of RpcParam))
+            End If
+        Next
+    End Sub
+
+    Private Shared Function Bare(name As String) As String
+        Return name.Split("."c).Last().Trim("["c, "]"c)
+    End Function
+
+    Public Function ExecuteSql(sql As String, params As List(Of RpcParam)) As Outcome
+        SyncLock gate
+            Return Run(Rewrite(sql), params)
+        End SyncLock
+    End Function
+
+    Public Function ExecuteProcedure(name As String, params As List(Of RpcParam)) As Outcome
+        SyncLock gate
+            Dim outcome As Outcome
+            Dim body As String = Nothing
+            If procedures.TryGetValue(Bare(name), body) Then
+                outcome = Run(Rewrite(body), params)
+            Else
+                outcome = Record(Bare(name), params)
+            End If
+            For i = 0 To params.Count - 1
+                If params(i).IsOutput Then outcome.Outputs.Add(New KeyValuePair(Of Integer, RpcParam)(i, params(i)))
+            Next
+            Return outcome
+        End SyncLock
+    End Function
+
+    ''' <summary>A procedure that the stand-in doesn't hold: journal it, answer its input as one row, number new documents.</summary>
+    Private Function Record(name As String, params As List(Of RpcParam)) As Outcome
+        callNo += 1
+        Dim journal = params.Select(Function(p, i) New RpcParam With {.Name = p.Name, .Value = p.Value}).ToList()
+        If journal.Count = 0 Then journal.Add(New RpcParam With {.Value = DBNull.Value})
+        For i = 0 To journal.Count - 1
+            Run("INSERT INTO ProcCall (CallNo, ProcName, Ordinal, ParamName, ParamValue) VALUES (@c, @n, @o, @p, @v)", New List(Of RpcParam) From {
+                New RpcParam With {.Name = "@c", .Value = CLng(callNo)}, New RpcParam With {.Name = "@n", .Value = name},
+                New RpcParam With {.Name = "@o", .Value = CLng(If(params.Count = 0, 0, i + 1))},
+                New RpcParam With {.Name = "@p", .Value = If(journal(i).Name, CObj(DBNull.Value))},
+                New RpcParam With {.Name = "@v", .Value = If(IsNull(journal(i).Value), DBNull.Value, TokenWriter.AsText(journal(i).Value))}})
+        Next
+        Dim rs As New ResultSet()
+        For Each p In params
+            rs.Columns.Add(p.Name.TrimStart("@"c))
+        Next
+        rs.Rows.Add(params.Select(Function(p) p.Value).ToArray())
+        Dim outcome As New Outcome With {.RowsAffected = 1}
+        outcome.ResultSets.Add(rs)
+        For Each p In params
+            If p.IsOutput AndAlso p.IsNumeric AndAlso (IsNull(p.Value) OrElse CDbl(p.Value) = 0) Then
+                Dim key = name & "|" & p.Name
+                numbers(key) = If(numbers.ContainsKey(key), numbers(key), 0) + 1
+                p.Value = numbers(key)
+            End If
+        Next
+        Return outcome
+    End Function
+
+    Private Shared Function IsNull(value As Object) As Boolean
+        Return value Is Nothing OrElse TypeOf value Is DBNull
+    End Function
+
+    Public Sub BeginTransaction(session As Integer, depth As Integer)
+        SyncLock gate
+            Run("SAVEPOINT s" & session & "_" & depth, New List(Of RpcParam))
+        End SyncLock
+    End Sub
+
+    Public Sub EndTransaction(session As Integer, depth As Integer, commit As Boolean)
+        Dim name = "s" & session & "_" & depth
+        SyncLock gate
+            Try
+                If Not commit Then Run("ROLLBACK TO " & name, New List(Of RpcParam))
+                Run("RELEASE " & name, New List(Of RpcParam))
+            Catch ex As SqliteException
+                ' Already released with an outer savepoint of another session.
+            End Try
+        End SyncLock
+    End Sub
+
+    Private Function Run(sql As String, params As List(Of RpcParam)) As Outcome
+        Dim outcome As New Outcome()
+        Using cmd As New SqliteCommand(sql, connection)
+            For Each name In Regex.Matches(sql, "(?<![@\w])@\w+").Cast(Of Match)().Select(Function(m) m.Value).Distinct(StringComparer.OrdinalIgnoreCase)
+                Dim p = params.FirstOrDefault(Function(x) String.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase))
+                cmd.Parameters.AddWithValue(name, ToSqlite(If(p Is Nothing, DBNull.Value, p.Value)))
+            Next
+            Using reader = cmd.ExecuteReader()
+                Do
+                    If reader.FieldCount > 0 Then outcome.ResultSets.Add(ReadSet(reader))
+                Loop While reader.NextResult()
+                outcome.RowsAffected = reader.RecordsAffected
+            End Using
+        End Using
+        Return outcome
+    End Function
+
+    Private Shared Function ReadSet(reader As SqliteDataReader) As ResultSet
+        Dim rs As New ResultSet()
+        For i = 0 To reader.FieldCount - 1
+            rs.Columns.Add(reader.GetName(i))
+            Try
+                rs.ColumnTypes.Add(reader.GetFieldType(i))
+            Catch ex As Exception
+                rs.ColumnTypes.Add(GetType(String))
+            End Try
+        Next
+        Do While reader.Read()
+            Dim row(reader.FieldCount - 1) As Object
+            For i = 0 To reader.FieldCount - 1
+                Try
+                    row(i) = reader.GetValue(i)
+                Catch ex As Exception ' a declared type that the stored text doesn't fit: hand the text on
+                    row(i) = reader.GetString(i)
+                End Try
+            Next
+            rs.Rows.Add(row)
+        Loop
+        Return rs
+    End Function
+
+    Private Shared Function ToSqlite(value As Object) As Object
+        If TypeOf value Is Boolean Then Return If(CBool(value), 1L, 0L)
+        If TypeOf value Is DateTime Then Return TokenWriter.AsText(value)
+        Return value
+    End Function
+
+    ''' <summary>Turns the T-SQL forms that the code's given SQL uses into SQLite's.</summary>
+    Public Shared Function Rewrite(sql As String) As String
+        Return sql
+    End Function
+End Class
