@@ -88,10 +88,17 @@ Public Class Site
         End Using
     End Function
 
+    ''' <summary>Every call of a procedure that the stand-in journalled, oldest first: each its parameters by name.</summary>
+    Public Shared Function CallsOf(procName As String) As List(Of Dictionary(Of String, String))
+        Dim rows = Query("SELECT CallNo, ParamName, ParamValue FROM ProcCall WHERE ProcName = @p0 ORDER BY CallNo, Ordinal", procName)
+        Return rows.Rows.Cast(Of DataRow)().GroupBy(Function(r) CLng(r(0))).Select(
+            Function(g) g.Where(Function(r) Not IsDBNull(r(1))).ToDictionary(Function(r) CStr(r(1)), Function(r) If(IsDBNull(r(2)), Nothing, CStr(r(2))))).ToList()
+    End Function
+
     ''' <summary>The parameters of the last call of a procedure that the stand-in journalled, by name.</summary>
     Public Shared Function LastCall(procName As String) As Dictionary(Of String, String)
-        Dim rows = Query("SELECT ParamName, ParamValue FROM ProcCall WHERE CallNo = (SELECT MAX(CallNo) FROM ProcCall WHERE ProcName = @p0) ORDER BY Ordinal", procName)
-        Return rows.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(0))).ToDictionary(Function(r) CStr(r(0)), Function(r) If(IsDBNull(r(1)), Nothing, CStr(r(1))))
+        Dim calls = CallsOf(procName)
+        Return If(calls.Count = 0, New Dictionary(Of String, String), calls.Last())
     End Function
 
     ''' <summary>A posted XML document argument: its root element and one element per table row.</summary>

@@ -150,8 +150,22 @@ Public Class Database
         Return value
     End Function
 
+    Private Shared Function R(pattern As String, replacement As String) As KeyValuePair(Of Regex, String)
+        Return New KeyValuePair(Of Regex, String)(New Regex(pattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline), replacement)
+    End Function
+
+    ''' <summary>The T-SQL forms that the code's given SQL uses, each with the SQLite form it becomes; applied in order.</summary>
+    Private Shared ReadOnly Rewrites As KeyValuePair(Of Regex, String)() = {
+        R("\bisnull\s*\(", "ifnull("), ' isnull(a, b)
+        R("\bgetdate\s*\(\s*\)", "datetime('now', 'localtime')"), ' getdate()
+        R("\bdbo\.", "") ' the owner prefix dbo.
+    }
+
     ''' <summary>Turns the T-SQL forms that the code's given SQL uses into SQLite's.</summary>
     Public Shared Function Rewrite(sql As String) As String
+        For Each rewriteRule In Rewrites
+            sql = rewriteRule.Key.Replace(sql, rewriteRule.Value)
+        Next
         Return sql
     End Function
 End Class
