@@ -135,6 +135,7 @@ Public Class Database
             For i = 0 To reader.FieldCount - 1
                 Try
                     row(i) = reader.GetValue(i)
+                    If TypeOf row(i) Is Single Then row(i) = reader.GetDouble(i) ' REAL columns come as Single: keep the double
                 Catch ex As Exception ' a declared type that the stored text doesn't fit: hand the text on
                     row(i) = reader.GetString(i)
                 End Try
@@ -166,6 +167,54 @@ Public Class Database
         For Each rewriteRule In Rewrites
             sql = rewriteRule.Key.Replace(sql, rewriteRule.Value)
         Next
-        Return sql
+        Return UpdateFrom(sql)
+    End Function
+
+    ''' <summary>Where a keyword stands outside brackets and quotes, from a position on; -1 if nowhere.</summary>
+    Private Shared Function TopLevel(sql As String, keyword As String, start As Integer) As Integer
+        Dim depth = 0
+        Dim quoted = False
+        For i = start To sql.Length - 1
+            Dim c = sql(i)
+            If c = "'"c Then quoted = Not quoted
+            If quoted Then Continue For
+            If c = "("c Then depth += 1
+            If c = ")"c Then depth -= 1
+            If depth = 0 AndAlso String.Compare(sql, i, keyword, 0, keyword.Length, True) = 0 AndAlso
+               (Not Char.IsLetter(keyword(0)) OrElse ((i = 0 OrElse Not Char.IsLetterOrDigit(sql(i - 1))) AndAlso
+                (i + keyword.Length = sql.Length OrElse Not Char.IsLetterOrDigit(sql(i + keyword.Length))))) Then Return i
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>
+    ''' update T set c = e [, ...] from T as A join ... where w: SQL Server updates the rows of T that A stands for.
+    ''' SQLite gets: update T set c = (select e from ... where (w) and A.rowid = T.rowid) where rowid in (select A.rowid from ... where w).
+    ''' </summary>
+    Private Shared Function UpdateFrom(sql As String) As String
+        Dim head = Regex.Match(sql, "^\s*update\s+(\w+)\s+set\s+", RegexOptions.IgnoreCase)
+        If Not head.Success Then Return sql
+        Dim target = head.Groups(1).Value
+        Dim fromAt = TopLevel(sql, "from", head.Length)
+        If fromAt < 0 Then Return sql
+        Dim whereAt = TopLevel(sql, "where", fromAt)
+        Dim source = If(whereAt < 0, sql.Substring(fromAt + 4), sql.Substring(fromAt + 4, whereAt - fromAt - 4))
+        Dim condition = If(whereAt < 0, "1", sql.Substring(whereAt + 5))
+        Dim aliasMatch = Regex.Match(source, "(?<![\w.])" & target & "\s+(?:as\s+)?(?!left\b|inner\b|join\b|on\b|where\b)(\w+)", RegexOptions.IgnoreCase)
+        If Not aliasMatch.Success Then Return sql
+        Dim a = aliasMatch.Groups(1).Value
+        Dim assignments As New List(Of String)
+        Dim setClause = sql.Substring(head.Length, fromAt - head.Length)
+        Dim comma = TopLevel(setClause, ",", 0)
+        Do
+            Dim part = If(comma < 0, setClause, setClause.Substring(0, comma))
+            Dim eq = part.IndexOf("="c)
+            assignments.Add(part.Substring(0, eq).Trim() & " = (SELECT " & part.Substring(eq + 1).Trim() & " FROM " & source &
+                            " WHERE (" & condition & ") AND " & a & ".rowid = " & target & ".rowid)")
+            If comma < 0 Then Exit Do
+            setClause = setClause.Substring(comma + 1)
+            comma = TopLevel(setClause, ",", 0)
+        Loop
+        Return "UPDATE " & target & " SET " & String.Join(", ", assignments) & " WHERE rowid IN (SELECT " & a & ".rowid FROM " & source & " WHERE " & condition & ")"
     End Function
 End Class
