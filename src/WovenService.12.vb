@@ -159,7 +159,7 @@ Partial Public Class WovenService
         Dim FullFileName As String = Foldername & "\" & FileName
         Dim fileRecord As String
         Dim count As Integer
-        Dim SR As StringReader = New StringReader(FullFileName)
+        Dim SR As StreamReader = New StreamReader(FullFileName)
         Dim FileContents(0) As String
         count = 0
 
@@ -171,6 +171,7 @@ Partial Public Class WovenService
                 count += 1
             Loop Until fileRecord Is Nothing
             SR.Close()
+            Return FileContents
         Catch ex As Exception
             FileContents(0) = ex.Message
             Return FileContents

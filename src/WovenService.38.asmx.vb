@@ -372,14 +372,13 @@ Partial Public Class WovenService
     Public Function SetConfiguration(ByVal ConnectionString As String) As String
 
         Try
-            System.Configuration.ConfigurationSettings.AppSettings("ConnectionString") = ConnectionString
 
             Dim intFlag As Integer
             Dim assem As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
             Dim webservicename As String = assem.Location()
             Dim tmp As String = webservicename
             tmp = Path.GetDirectoryName(webservicename)
-            Dim file As New FileInfo("C:\Inetpub\wwwroot\WovenService\Web.config")
+            Dim file As New FileInfo(Server.MapPath("~/Web.config"))
 
             Dim doc As New XmlDocument()
             doc.Load(file.FullName)

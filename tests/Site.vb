@@ -103,7 +103,7 @@ Public Class Site
 
     ''' <summary>A posted XML document argument: its root element and one element per table row.</summary>
     Public Shared Function Doc(name As String, ParamArray rows As XElement()) As (String, String)
-        Return (name, New XElement("Root", rows).ToString(SaveOptions.DisableFormatting))
+        Return (name, "<Root xmlns="""">" & String.Concat(rows.Select(Function(r) r.ToString(SaveOptions.DisableFormatting))) & "</Root>")
     End Function
 
     ''' <summary>One table row of a posted document: Row("tblX", "Col", value, "Col2", value2 ...).</summary>

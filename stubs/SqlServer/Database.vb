@@ -70,7 +70,7 @@ Public Class Database
         Next
         rs.Rows.Add(params.Select(Function(p) p.Value).ToArray())
         Dim outcome As New Outcome With {.RowsAffected = 1}
-        outcome.ResultSets.Add(rs)
+        If params.Count > 0 Then outcome.ResultSets.Add(rs)
         For Each p In params
             If p.IsOutput AndAlso p.IsNumeric AndAlso (IsNull(p.Value) OrElse CDbl(p.Value) = 0) Then
                 Dim key = name & "|" & p.Name
