@@ -114,6 +114,7 @@ Public Class ExportServ
     <WebMethod(Description:="STOCK CHECK")> _
     Public Function StockCheck(ByVal lngIssNo As Long, ByVal lngWONo As Long, ByVal OpType As String) As XmlDocument
         Try
+            Return New WovenService().StockCheck(lngIssNo, lngWONo, OpType)
 
         Catch ex As Exception
 
