@@ -294,7 +294,7 @@ Partial Public Class WovenService
         Dim StrSqlCommand As SqlClient.SqlCommand
         Dim lngIssueNo As Long
         Dim ds As New DataSet("tblTrimIssue")
-        ds.ReadXml("C:\TrimGreyIssue.XML")
+        ds = RetDataSet(XmlDoc)
         MakeConnect()
         sqlTran = SqlCon.BeginTransaction()
         Try
