@@ -209,6 +209,7 @@ Partial Public Class WovenService
                         ' the whole input DataSet as XML rather than the current row.
                         sqlParam = sqlCmd.Parameters.Add("@Optype", Trim(DSTemp.Tables(0).Rows(0).Item("Optype")))
                         sqlParam = sqlCmd.Parameters.Add("@DetailDoc", DSTemp.GetXml)
+                        sqlCmd.ExecuteNonQuery()
                     Next
                 End With
             End If
