@@ -19,6 +19,12 @@ Public Class OtherStoresTests
         Return Site.Call("WovenService", method, Site.Doc(docName, rows)).Value
     End Function
 
+    ''' <summary>The last n journalled calls of a procedure, oldest first.</summary>
+    Private Shared Function LastCalls(proc As String, n As Integer) As List(Of Dictionary(Of String, String))
+        Dim calls = Site.CallsOf(proc)
+        Return calls.Skip(Math.Max(0, calls.Count - n)).ToList()
+    End Function
+
     Private Shared Function Args(spec As String) As (String, String)()
         Return spec.Split(";"c).Where(Function(s) s <> "").Select(Function(s) Site.Arg(s.Split("="c)(0).TrimStart("~"c), s.Split("="c)(1))).ToArray()
     End Function
@@ -106,6 +112,219 @@ Public Class OtherStoresTests
         Next
         If updateProc <> "" Then Assert.Equal("0", Site.LastCall(updateProc)("@IntType"))
         If type <> "" Then Assert.Equal(type, Site.LastCall(proc)("@Type")) ' a char goes over SOAP as its code: 78 is "N"
+    End Sub
+
+    ' ---- Save jobs: a new document is numbered by its header procedure and its detail rows are saved under that number.
+    <Fact>
+    Public Sub KBudgetSave_saves_a_new_budget_with_its_fabric_trim_and_process_rows()
+        Dim no = Save("KBudgetSave", "xmlDoc",
+            R("tblBudgetHdr", "OrderId Cur ExRate ArrivedPrice BudgetDt FabricCost TrimCost ProcessCost OverHeadPer OverHead RejectionPer Rejection InterestPer Interest Freight OthExp ProfitPer Profit AgentComPer AgentCom AdjOper AdjValue Remarks IPONO Style Type",
+              "Optype", "New", "BudgetNo", 0, "OrderId", 501, "Style", "ST-501", "FabricCost", 12.5),
+            R("tblBFabricDtl", "ItemID Estqty Rate Amount SPNO SLNO OpType", "ItemID", 502),
+            R("tblBTrimDtl", "ItemID Estqty Rate Amount SPNO SLNO OpType", "ItemID", 503),
+            R("tblBProcDtl", "Process ProcessID Amount SLNO OpType", "Process", "Wash 504"))
+        Dim hdr = Site.LastCall("KBudgetSave")
+        Assert.Equal("501", hdr("@OrderID"))
+        Assert.Equal("ST-501", hdr("@Style"))
+        Assert.Equal("12.5", hdr("@FabricCost"))
+        Assert.True(CLng(no) > 0)
+        Assert.Equal({no, "502"}, {Site.LastCall("kBudgetFabricDtl")("@BudgetNo"), Site.LastCall("kBudgetFabricDtl")("@ItemID")})
+        Assert.Equal({no, "503"}, {Site.LastCall("kBudgetTrimDtl")("@BudgetNo"), Site.LastCall("kBudgetTrimDtl")("@ItemID")})
+        Assert.Equal({no, "Wash 504"}, {Site.LastCall("kBudgetProcessDtl")("@BudgetNo"), Site.LastCall("kBudgetProcessDtl")("@Process")})
+    End Sub
+
+    <Fact>
+    Public Sub VGarmentBILLSave_returns_the_bill_and_serial_numbers_and_saves_the_rows_under_the_bill()
+        Dim result = Save("VGarmentBILLSave", "xmlDoc",
+            R("tblBillHdr", "billDt PINO PIDt PIAmt PaymentTerms BillAmt AmtDiff EnteredBy PassedBy CheckedBY VendorID CompanyID Type ProcessID Finyear",
+              "BillNo", 0, "SBillNo", 0, "OpType", "New", "Remarks", "garment bill 511", "PINO", "PI-511"),
+            R("tblBillDtl", "SLNO DcInNo DcinSlNo PoNo PoSlNo Rate Amount BillQty Remarks OpType", "DcInNo", 512, "BillQty", 513))
+        Dim hdr = Site.LastCall("VGarmentBillPassHdrSave")
+        Assert.Equal({"garment bill 511", "PI-511"}, {hdr("@Remarks"), hdr("@PINO")})
+        Dim nos = result.Split("~"c)
+        Assert.Equal(2, nos.Length)
+        Dim dtl = Site.LastCall("VGarmentBillPassDtlSave")
+        Assert.Equal({nos(0), "512", "513"}, {dtl("@BillNo"), dtl("@DcInNo"), dtl("@BillQty")})
+    End Sub
+
+    <Fact>
+    Public Sub kProcBILLSave_numbers_a_new_process_bill_and_saves_its_rows()
+        Dim no = Save("kProcBILLSave", "xmlDoc",
+            R("tblBillHdr", "SBillNo Finyear billDt PINO PIDt PIAmt PaymentTerms BillAmt AmtDiff EnteredBy PassedBy CheckedBY VendorID CompanyID Type ProcessID",
+              "BillNo", 0, "OpType", "New", "Remarks", "process bill 521"),
+            R("tblBillDtl", "SLNO DcinNO DcinSLNO ItemID Billqty Rate Amount SpNo Remarks OpType", "ItemID", 522))
+        Assert.Equal("process bill 521", Site.LastCall("kProcBillHdrSave")("@Remarks"))
+        Assert.Equal({no, "522"}, {Site.LastCall("kProcBillDtlsave")("@BillNo"), Site.LastCall("kProcBillDtlsave")("@ItemID")})
+    End Sub
+
+    <Fact>
+    Public Sub GarProcessPOSave_saves_the_order_its_rows_and_updates_the_purchase_process()
+        Dim no = Save("GarProcessPOSave", "xmlDoc",
+            R("tblPoHdr", "PurNo Finyear PoDt DelDt ProcessID RefNo DeliverTo Remarks VendorID CompanyID Amount Type AppUserID Approved AppDt",
+              "PoNo", 0, "OpType", "New", "ProcessDesc", "Garment wash 531"),
+            R("tblPoDtl", "SLNO WONO ItemDesc Qty Rate Amount Unit OpType DcOutQty DcInQty RetQty", "color", "Navy 532"))
+        Assert.Equal("Garment wash 531", Site.LastCall("kGProcPohdrSave")("@ProcessDesc"))
+        Assert.Equal({no, "Navy 532"}, {Site.LastCall("kGProcPurDtlSave")("@PoNo"), Site.LastCall("kGProcPurDtlSave")("@Color")})
+        Assert.Equal(no, Site.LastCall("UpdateTblPurProc")("@PoNo"))
+    End Sub
+
+    <Fact>
+    Public Sub ProcessPOSave_numbers_a_new_process_order_and_saves_its_rows()
+        Dim no = Save("ProcessPOSave", "xmlDoc",
+            R("tblPoHdr", "PurNo Finyear PoDt DelDt ProcessID RefNo DeliverTo Remarks VendorID CompanyID Amount Type AppUserID Approved AppDt",
+              "PoNo", 0, "OpType", "New", "ProcessDesc", "Dyeing 541"),
+            R("tblPoDtl", "SLNO OrderId SPNO fabID ItemDesc Qty Rate Amount DcOutQty DcInQty ShrinkQty Unit OpType", "color", "Red 542"))
+        Assert.Equal("Dyeing 541", Site.LastCall("kProcPohdrSave")("@ProcessDesc"))
+        Assert.Equal({no, "Red 542"}, {Site.LastCall("kProcPurDtlSave")("@PoNo"), Site.LastCall("kProcPurDtlSave")("@Color")})
+    End Sub
+
+    <Fact>
+    Public Sub LOTSave_closes_the_lot_of_a_work_order()
+        Dim result = Save("LOTSave", "xmlDoc",
+            R("tblLOT", "GarCons BOMREC BOMISS BOMBAL ISSCUT ISSQTY ISSBAL SEWQTY SEWBAL CHECKQTY CHECKBAL FINQTY FINBAL SHIPQTY SHIPBAL SampQty LineReject TotShipQty BalQty Fresh Defect WashReject FinReject Incomplete QSampPcs FinGoodPcs OTotQty",
+              "WONO", 551, "SHIPQTY", 552, "OpType", "Close"))
+        Assert.Equal("", result)
+        Dim lot = Site.LastCall("kLOTSAVE")
+        Assert.Equal({"551", "552", "Close"}, {lot("@WONO"), lot("@SHIPQTY"), lot("@OpType")})
+    End Sub
+
+    <Fact>
+    Public Sub MachDCINSave_numbers_a_machine_dc_in_and_saves_its_machines()
+        Dim no = Save("MachDCINSave", "xmldoc",
+            R("tblDcHdr", "DcOutNo DcInDt UserID", "DcInNo", 0, "OpType", "New", "Remarks", "machines back 561"),
+            R("tblDcDtl", "SLNO SrNo Remarks OpType", "MachineID", 562))
+        Assert.Equal("machines back 561", Site.LastCall("kMDCInhdrsave")("@Remarks"))
+        Assert.Equal({no, "562"}, {Site.LastCall("kMDCInDtlSave")("@DcInNo"), Site.LastCall("kMDCInDtlSave")("@MachineID")})
+    End Sub
+
+    <Fact>
+    Public Sub MachDCOutSave_numbers_a_machine_dc_out_and_saves_its_machines()
+        Dim no = Site.Call("WovenService", "MachDCOutSave", Site.Doc("xmldoc",
+            R("tblDcHdr", "DcOutDt FromUnit Remarks UserID CarriedBy", "DcOutNo", 0, "OpType", "New", "ToUnit", 571, "Transport", "Van 571"),
+            R("tblDcDtl", "FromUnit toUnit SLNO SrNo Remarks OpType RowType", "MachineID", 572)), Site.Arg("strType", "M")).Value
+        Dim hdr = Site.LastCall("kMDCOuthdrsave")
+        Assert.Equal({"571", "Van 571"}, {hdr("@ToUnit"), hdr("@Transport")})
+        Assert.Equal({no, "572"}, {Site.LastCall("kMDCOutDtlSave")("@DcOutNo"), Site.LastCall("kMDCOutDtlSave")("@MachineID")})
+    End Sub
+
+    <Fact>
+    Public Sub MachineMasterSave_saves_a_machine()
+        Dim result = Save("MachineMasterSave", "XmlDoc",
+            R("tblMachineMst", "MachTypeId MachineId Way PurchaseDt ExpDt Store", "OpType", "New", "MachineName", "Overlock 581", "Brand", "Juki", "Model", "MO-581"))
+        Assert.Equal("", result)
+        Dim m = Site.LastCall("HMachineMaster")
+        Assert.Equal({"Overlock 581", "Juki", "MO-581", "New"}, {m("@MachineName"), m("@Brand"), m("@Model"), m("@OpType")})
+    End Sub
+
+    <Fact>
+    Public Sub MachineServiceSave_saves_the_service_and_its_parts_under_the_service_number()
+        Dim result = Save("MachineServiceSave", "xmlDoc",
+            R("tblServiceHdr", "ServiceDate RequestId RespPerId ServPerId", "ServiceId", 0, "OpType", "New", "TotalCost", 591),
+            R("tblServiceDtl", "UnitId LineId MachineId PartId DescId Nos Cost ServiceType Remarks", "RefNo", "REF-592"),
+            R("tblServiceDtl", "UnitId LineId MachineId PartId DescId Nos Cost ServiceType Remarks", "RefNo", "REF-593"))
+        Assert.Equal("", result)
+        Assert.Equal("591", Site.LastCall("HMachServiceHdrSave")("@TotalCost"))
+        Dim parts = LastCalls("HMachServiceDtlSave", 2)
+        Assert.Equal({"REF-592", "REF-593"}, parts.Select(Function(p) p("@RefNo")))
+        Assert.Single(parts.Select(Function(p) p("@ServiceId")).Distinct())
+        Assert.NotEqual("0", parts(0)("@ServiceId"))
+    End Sub
+
+    <Fact>
+    Public Sub MachineTypeSave_saves_a_machine_type()
+        Dim result = Save("MachineTypeSave", "XmlDoc", R("tblMachineType", "MachineId", "Machine", "Flatlock 601", "OpType", "New", "Table", "T"))
+        Assert.Equal("", result)
+        Dim m = Site.LastCall("HMachineType")
+        Assert.Equal({"Flatlock 601", "New", "T"}, {m("@Machine"), m("@OpType"), m("@Table")})
+    End Sub
+
+    <Fact>
+    Public Sub JobCompSave_saves_the_completion_of_a_sample_job()
+        Dim result = Site.Call("WovenService", "JobCompSave", Site.Doc("xmlDoc",
+            R("tblJobCompMst", "JobStartDate JCompDate JStorage OpType", "SampNo", 611, "Status", "Done", "JRemarks", "packed 611")), Site.Arg("StrFilePathName", "")).Value
+        Assert.Equal("", result)
+        Dim j = Site.LastCall("kJobCompSave")
+        Assert.Equal({"611", "Done", "packed 611"}, {j("@SampNo"), j("@Status"), j("@JRemarks")})
+    End Sub
+
+    <Fact>
+    Public Sub JobSave_and_kJobSave_save_a_sample_job_and_its_process_rows()
+        Dim result = Site.Call("WovenService", "JobSave", Site.Doc("xmlDoc",
+            R("tblJobMst", "JobDate AcceptedOn OpType", "SampNo", 621, "RevivedBy", "Anna")), Site.Arg("StrFilePathName", "")).Value
+        Assert.Equal("", result)
+        Assert.Equal({"621", "Anna"}, {Site.LastCall("kJobSampSave")("@SampNo"), Site.LastCall("kJobSampSave")("@RevivedBy")})
+        Assert.Equal("", Save("kJobSave", "xmlDoc",
+            R("tblJobDtl", "jobNo UserID StartFlag StartDate StartTime EndFlag EndDate EndTime Remarks OpType", "SampNo", 621, "SLNo", 1, "ProcDetails", "Cutting"),
+            R("tblJobDtl", "jobNo UserID StartFlag StartDate StartTime EndFlag EndDate EndTime Remarks OpType", "SampNo", 621, "SLNo", 2, "ProcDetails", "Stitching")))
+        Dim rows = LastCalls("kJobDtlSave", 2)
+        Assert.Equal({"Cutting", "Stitching"}, rows.Select(Function(r) r("@ProcDetails")))
+        Assert.Equal({"621", "621"}, rows.Select(Function(r) r("@SampNo")))
+    End Sub
+
+    <Fact>
+    Public Sub ProcDCInSave_numbers_a_process_dc_in_and_updates_the_order_balance()
+        Dim no = Save("ProcDCInSave", "xmldoc",
+            R("tblDcHdr", "Finyear sDcInNo VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit CType", "DcInNo", 0, "OpType", "New", "Remarks", "proc in 631"),
+            R("tblDcDtl", "DcInSLNO SDcOutNo PoNo POSlNo SpNo ITemID ExcessQty ShrinkQty RetQty Unit OpType", "DcQty", 632),
+            R("tblProcInTakkaDtl", "DcInSlNo TotalTakka TotalQty TakkaSno OpType", "Shade", "B633"))
+        Assert.Equal("proc in 631", Site.LastCall("kPDCInhdrsave")("@Remarks"))
+        Assert.Equal({no, "632"}, {Site.LastCall("kPDCInDtlSave")("@DcInNo"), Site.LastCall("kPDCInDtlSave")("@DcQty")})
+        Assert.Equal({no, "B633"}, {Site.LastCall("kFabDCINTakaSave")("@DcInNo"), Site.LastCall("kFabDCINTakaSave")("@Shade")})
+        Assert.Equal({no, "1"}, {Site.LastCall("kPDCInUpdate")("@DcInNO"), Site.LastCall("kPDCInUpdate")("@IntType")})
+    End Sub
+
+    <Fact>
+    Public Sub ProcDCOutSave_numbers_a_process_dc_out_and_updates_the_order_balance()
+        Dim no = Site.Call("WovenService", "ProcDCOutSave", Site.Doc("xmldoc",
+            R("tblDcHdr", "sDcOutNo Finyear VendorID DcOutDt CompanyId UserID ProcessID type CurrUnit CType", "DcOutNo", 0, "OpType", "New", "Remarks", "proc out 641"),
+            R("tblDcDtl", "DcSLNO PoNo POSlNo SpNo ITemID Unit OpType", "DcQty", 642),
+            R("tblProcOutTakkaDtl", "DcSlNo TotalTakka TotalQty TakkaSno OpType", "Shade", "B643")), Site.Arg("strType", "P")).Value
+        Assert.Equal("proc out 641", Site.LastCall("kPDCOuthdrsave")("@Remarks"))
+        Assert.Equal({no, "642"}, {Site.LastCall("kPDCOutDtlSave")("@DcOutNo"), Site.LastCall("kPDCOutDtlSave")("@DcQty")})
+        Assert.Equal({no, "B643"}, {Site.LastCall("kFabDCOUTTakaSave")("@DcOutNo"), Site.LastCall("kFabDCOUTTakaSave")("@Shade")})
+        Assert.Equal({no, "1"}, {Site.LastCall("kPDCOUTUpdate")("@DcOutNO"), Site.LastCall("kPDCOUTUpdate")("@IntType")})
+    End Sub
+
+    <Fact>
+    Public Sub ProdDCInSave_numbers_a_garment_process_dc_in_and_updates_the_balance()
+        Dim no = Save("ProdDCInSave", "xmldoc",
+            R("tblDcHdr", "sDcInNo Finyear VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit cType", "DcInNo", 0, "OpType", "New", "Remarks", "garment in 651"),
+            R("tblDcDtl", "DcInSLNO SDcOutNo PoNo SlNo RetQty Unit OpType", "DcQty", 652))
+        Assert.Equal("garment in 651", Site.LastCall("kGPDCInhdrsave")("@Remarks"))
+        Assert.Equal({no, "652"}, {Site.LastCall("kGPDCInDtlSave")("@DcInNo"), Site.LastCall("kGPDCInDtlSave")("@DcQty")})
+        Assert.Equal({no, "1"}, {Site.LastCall("kGPDCInUpdate")("@DcInNO"), Site.LastCall("kGPDCInUpdate")("@IntType")})
+    End Sub
+
+    <Fact>
+    Public Sub ProdDCOutSave_numbers_a_garment_process_dc_out_and_updates_the_balance()
+        Dim no = Save("ProdDCOutSave", "xmldoc",
+            R("tblDcHdr", "Finyear sDcOutNo VendorID DcOutDt CompanyId UserID ProcessID type CurrUnit Ctype", "DcOutNo", 0, "OpType", "New", "Remarks", "garment out 661"),
+            R("tblDcDtl", "DcSLNO PoNo SlNo Unit OpType", "DcQty", 662))
+        Assert.Equal("garment out 661", Site.LastCall("kGPDCOuthdrsave")("@Remarks"))
+        Assert.Equal({no, "662"}, {Site.LastCall("kGPDCOutDtlSave")("@DcOutNo"), Site.LastCall("kGPDCOutDtlSave")("@DcQty")})
+        Assert.Equal({no, "1"}, {Site.LastCall("kGPDCOUTUpdate")("@DcOutNO"), Site.LastCall("kGPDCOUTUpdate")("@IntType")})
+    End Sub
+
+    <Fact>
+    Public Sub PurTC_replaces_the_terms_and_conditions_of_a_company()
+        Dim result = Save("PurTC", "xmlDoc",
+            R("tblTermsAndCond", "SLNO", "IndType", "PO", "CompanyID", 671, "Description", "Pay in 30 days", "IND", "1"),
+            R("tblTermsAndCond", "SLNO", "IndType", "PO", "CompanyID", 671, "Description", "Deliver by sea", "IND", "2"))
+        Assert.Equal("", result)
+        Dim calls = LastCalls("kTermsAndCond", 3)
+        Assert.Equal({"Delete", "Save", "Save"}, calls.Select(Function(c) c("@OpType")))
+        Assert.Equal({"671", "PO"}, {calls(0)("@CompanyID"), calls(0)("@IndType")})
+        Assert.Equal({"Pay in 30 days", "Deliver by sea"}, calls.Skip(1).Select(Function(c) c("@Description")))
+    End Sub
+
+    <Fact>
+    Public Sub VehMOvSave_saves_each_vehicle_movement()
+        Dim cols = "VehTranId VOT VIT DriverID Prog Traveller TravellerID TranType Type TotHrs SecId VehMDt VEHINDT StartKM EndKM FuelRefil Mode"
+        Dim result = Save("VehMOvSave", "XmlDoc", R("tblVehMov", cols, "VehNo", "TN-681", "Driver", "Ravi"), R("tblVehMov", cols, "VehNo", "TN-682", "Driver", "Mani"))
+        Assert.Equal("", result)
+        Dim calls = LastCalls("MsaveVehmov", 2)
+        Assert.Equal({"TN-681", "TN-682"}, calls.Select(Function(c) c("@VehNo")))
+        Assert.Equal({"Ravi", "Mani"}, calls.Select(Function(c) c("@Driver")))
     End Sub
 
     <Fact>
