@@ -8,7 +8,7 @@ Public Class OtherStoresTests
     ''' <summary>A posted row: each column named in cols (space-separated) holds "1" unless pairs give it a value.</summary>
     Private Shared Function R(table As String, cols As String, ParamArray pairs As Object()) As XElement
         Dim e = Site.Row(table, pairs)
-        For Each c In cols.Split(" "c)
+        For Each c In cols.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
             If e.Elements().All(Function(x) Not String.Equals(x.Name.LocalName, c, StringComparison.OrdinalIgnoreCase)) Then e.Add(New XElement(c, "1"))
         Next
         Return e
@@ -325,6 +325,177 @@ Public Class OtherStoresTests
         Dim calls = LastCalls("MsaveVehmov", 2)
         Assert.Equal({"TN-681", "TN-682"}, calls.Select(Function(c) c("@VehNo")))
         Assert.Equal({"Ravi", "Mani"}, calls.Select(Function(c) c("@Driver")))
+    End Sub
+
+    ' ---- Jobs of several methods, run as their users do: save, then retrieve, then delete.
+    Private Const DcInHdr = "DcOutNo Finyear VehicleNo DcInDt WoNo WoDt VendorId CompanyId UserId Cancelled SupDcNo SupDcDt Closed Type Currunit CType Secid SecApp SecComents VehPer Person Department Ret Procdesc"
+    Private Const DcOutHdr = "Finyear VehicleNo DcOutDt WoNo WoDt VendorId CompanyId Ret UserId Cancelled IsProcess ProcDesc Closed Type Secid SecApp SecComents VehPer Person Department Dcinno CurrUnit CType"
+
+    <Fact>
+    Public Sub Dc_in_is_saved_retrieved_and_cancelled()
+        Dim no = Save("SaveDcIn", "XmlDoc",
+            R("tblDcInHdr", DcInHdr, "DcInNo", 0, "SDcInNo", 0, "OpType", "New", "Remarks", "dc in 701", "DcOutNo", 700),
+            R("tblDcInDtl", "OutSno InSno ItemType nQty Unit Rate", "ItemDesc", "Cones 702"))
+        Assert.Equal({"dc in 701", "700"}, {Site.LastCall("SSaveDcInhdr")("@Remarks"), Site.LastCall("SSaveDcInhdr")("@DcOutNo")})
+        Dim dtl = Site.LastCall("SSaveDcindtl")
+        Assert.Equal({"700", "Cones 702", "New"}, {dtl("@DcOutNo"), dtl("@ItemDesc"), dtl("@OpType")})
+        Assert.Equal({dtl("@DcInNo"), "2"}, {Site.LastCall("SUpdateDcIndtl")("@DcInNo"), Site.LastCall("SUpdateDcIndtl")("@Type")})
+        Assert.True(CLng(no) > 0)
+        Assert.Equal(no, Site.Call("WovenService", "RetDcIn", Site.Arg("DcInNo", no)).Descendants("DcInNo").Single().Value)
+        Assert.Equal(no, Site.LastCall("SDcInRet")("@DcInNo"))
+        Assert.Equal("", Site.Call("WovenService", "DeleteDcIN", Site.Arg("DcInNo", no), Site.Arg("Remarks", "returned twice")).Value)
+        Assert.Equal({no, "1"}, {Site.LastCall("SUpdateDcIndtl")("@DcInNo"), Site.LastCall("SUpdateDcIndtl")("@Type")})
+        Assert.Equal({no, "returned twice"}, {Site.LastCall("SDcInDel")("@DcInNo"), Site.LastCall("SDcInDel")("@Remarks")})
+    End Sub
+
+    <Fact>
+    Public Sub Dc_out_is_saved_retrieved_and_cancelled()
+        Dim no = Save("SaveDcOut", "XmlDoc",
+            R("tblDcOutHdr", DcOutHdr, "DcOutNo", 0, "SDcoutNo", 0, "OpType", "New", "Remarks", "dc out 711"),
+            R("tblDcOutDtl", "OutSno ItemType nQty Unit RetQty Rate insno", "ItemDesc", "Needles 712"))
+        Assert.Equal("dc out 711", Site.LastCall("rDcOutHdrSave")("@Remarks"))
+        Assert.Equal("Needles 712", Site.LastCall("rDcOutDtlSave")("@ItemDesc"))
+        Assert.True(CLng(no) > 0)
+        Dim found = Site.Call("WovenService", "RetDcOut", Site.Arg("DcOutNo", no), Site.Arg("cond", "Open"))
+        Assert.Equal({no, "Open"}, {found.Descendants("DcOutNo").Single().Value, found.Descendants("Cond").Single().Value})
+        Assert.Equal("", Site.Call("WovenService", "DeleteDcOut", Site.Arg("DcOutNo", no), Site.Arg("Remarks", "not sent"), Site.Arg("insno", 3)).Value)
+        Dim del = Site.LastCall("rDcOutDel")
+        Assert.Equal({no, "not sent", "3"}, {del("@DcoutNo"), del("@Remarks"), del("@insno")})
+    End Sub
+
+    <Fact>
+    Public Sub General_master_is_saved_with_its_banks_and_categories_then_listed()
+        Dim result = Save("rGenMstSave", "xmlDoc",
+            R("tblGenMst", "ShCode Addr1 Addr2 Addr3 Area City State Country Pincode Tel Cell Fax Person MailId WebSite STaxNo CTaxNo AreaCode IACNo SBINo RegNo UnitPerProd STINNo Type SwiftCode EUROIBANCode GBPIBANCode USDIBANCode AccNo VATNo CompanyId",
+              "AccId", 0, "OpType", "New", "AccName", "Loom House 721", "AccType", "S"),
+            R("tblBankAssignDtl", "CompanyId BuyerId Slno", "BankId", 722),
+            R("tblCategoryAssignDtl", "AccType", "CatId", 723))
+        Assert.Equal("", result)
+        Assert.Equal("Loom House 721", Site.LastCall("rGenMstSave")("@AccName"))
+        Dim bank = Site.LastCall("RSaveBankAssign"), cat = Site.LastCall("RSaveCategoryAssign")
+        Assert.Equal("722", bank("@BankId"))
+        Assert.Equal("723", cat("@CatId"))
+        Assert.Equal(bank("@GenId"), cat("@GenId"))
+        Assert.NotEqual("0", bank("@GenId"))
+        Dim list = Site.Call("WovenService", "RepGenMst", Site.Arg("cond", "AccType='S'"))
+        Assert.Equal("AccType='S'", list.Descendants("Cond").Single().Value)
+        Assert.Equal("AccType='S'", Site.LastCall("ARepGenMst")("@Cond"))
+    End Sub
+
+    <Fact>
+    Public Sub General_purchase_is_saved_with_its_rows_and_taxes_then_retrieved()
+        Dim tax = "TaxName2 PoType TaxPer1 TaxPer2 TaxAmt1 TaxAmt2 SlNo"
+        Dim no = Save("kGenPurSave", "xmlDoc",
+            R("tblFabPurHdr", "PurNo FinYear PoDt DelDt Potype VendorID Reference CompanyID PurType BDetails MDetails PDestination POrigin FShip1 FShip2 FPMTBY FTerms FpTransmit FMode Curr Source ProcessPoNo TaxID SurPer TaxPer TaxAmt SurAmt NetAmt TotAmt ToUnit Type OrderID SampNo ExRate ETA ETD PartShip TranShip ExcessQty DrawBack TestRpt BankID Process ToSupp EntryId",
+              "PONo", 0, "OpType", "New", "Remarks", "general po 731"),
+            R("tblGreyPurDtl", "POSLNO SPNO SALLOW WALLOW Rate nQty Amount Unit SDelDt OpType", "FabID", 732),
+            R("tblPoTaxDtl", tax, "TaxName1", "VAT"), R("tblPoTaxDtl", tax, "TaxName1", "CST"))
+        Assert.Equal("general po 731", Site.LastCall("kGenPurHdr")("@Remarks"))
+        Assert.Equal({no, "732"}, {Site.LastCall("kGenPurDtlsave")("@PONo"), Site.LastCall("kGenPurDtlsave")("@FabID")})
+        Assert.Equal({no, "CST"}, {Site.LastCall("rPoTaxDtlSave")("@PoNo"), Site.LastCall("rPoTaxDtlSave")("@TaxName1")})
+        Assert.Equal(no, Site.Call("WovenService", "GenPurRet", Site.Arg("lngPoNo", no)).Descendants("PONO").Single().Value)
+        Assert.Equal(no, Site.LastCall("kGenPurRet")("@PONO"))
+    End Sub
+
+    <Fact>
+    Public Sub Other_purchase_is_saved_with_its_rows_and_taxes_then_retrieved_and_printed()
+        Dim tax = "TaxName2 PoType TaxPer1 TaxPer2 TaxAmt1 TaxAmt2 SlNo"
+        Dim no = Save("kOthPurSave", "xmlDoc",
+            R("tblOthPurHdr", "PoDt DelDt Potype VendorID CompanyID PurType Curr TaxID SurPer TaxPer TaxAmt SurAmt NetAmt TotAmt ToUnit Type",
+              "PONo", 0, "OpType", "New", "Remarks", "other po 741"),
+            R("tblOthPurDtl", "POSLNO TSPNO Rate nQty Amount Unit OpType", "TrimID", 742),
+            R("tblPoTaxDtl", tax, "TaxName1", "VAT"), R("tblPoTaxDtl", tax, "TaxName1", "Excise"))
+        Assert.Equal("other po 741", Site.LastCall("kOthPurHdr")("@Remarks"))
+        Assert.Equal({no, "742"}, {Site.LastCall("kOthPurDtlsave")("@PONo"), Site.LastCall("kOthPurDtlsave")("@TrimID")})
+        Assert.Equal({no, "Excise"}, {Site.LastCall("rPoTaxDtlSave")("@PoNo"), Site.LastCall("rPoTaxDtlSave")("@TaxName1")})
+        Assert.Equal(no, Site.Call("WovenService", "OthPurRet", Site.Arg("lngPoNo", no)).Descendants("PONO").Single().Value)
+        Assert.Equal(no, Site.LastCall("kOthPurRet")("@PONO"))
+        Assert.Equal(no, Site.Call("WovenService", "OthPurPrint", Site.Arg("lngPoNo", no)).Descendants("PONO").Single().Value)
+        Assert.Equal(no, Site.LastCall("kOthPurPrint")("@PONO"))
+    End Sub
+
+    Public Shared Iterator Function OtherReceiptSaves() As IEnumerable(Of Object())
+        Yield {"kOthRecSave"}
+        Yield {"kOthRecSave1"}
+    End Function
+
+    <Theory, MemberData(NameOf(OtherReceiptSaves))>
+    Public Sub Other_receipt_is_saved_against_its_order_then_retrieved(method As String)
+        Dim no = Save(method, "xmlDoc",
+            R("tblOthRecHdr", "RecsNo Finyear RecDt DcDt Remarks", "RecNo", 0, "PONO", 751, "DCNO", "DC-" & method, "OpType", "New"),
+            R("tblOthRecDtl", "POSLNO TrimID RecSLNO Unit PONO OpType", "RecQty", 752))
+        Assert.Equal({"751", "DC-" & method}, {Site.LastCall("kOthRecHdrSave")("@PONo"), Site.LastCall("kOthRecHdrSave")("@DcNo")})
+        Assert.Equal({no, "752"}, {Site.LastCall("kOthRecDtlsave")("@RecNo"), Site.LastCall("kOthRecDtlsave")("@RecQty")})
+        Dim upd = Site.LastCall("kOthRecUpdate")
+        Assert.Equal({no, "1", "751"}, {upd("@RecNO"), upd("@IntType"), upd("@PONO")})
+        Assert.Equal(no, Site.Call("WovenService", "OthRetEdit", Site.Arg("lngGrNo", no)).Descendants("RecNO").Single().Value)
+        Assert.Equal("751", Site.Call("WovenService", "OthRetNew", Site.Arg("lngPoNo", 751)).Descendants("PONO").Single().Value)
+        Assert.Equal("751", Site.LastCall("kOthRetNew")("@PONO"))
+    End Sub
+
+    <Fact>
+    Public Sub Process_master_and_work_order_processes_are_saved_then_retrieved()
+        Assert.Equal("", Save("ProcessMstSave", "xmlDoc",
+            R("tblProcessMst", "ProcessId ShCode Type JobWork POAllow RecAllow IssueAllow SpecName PoName RecName RetName QcName IssName PoApp GarmentType", "Process", "Embroidery 761", "OpType", "New")))
+        Assert.Equal("Embroidery 761", Site.LastCall("zProcessMst")("@Process"))
+        Assert.Equal("", Save("ProcessSave", "xmlDoc",
+            R("tblProcHdr", "OpType", "WONO", 762, "SLNO", 1, "ProdProcessID", 11), R("tblProcHdr", "OpType", "WONO", 762, "SLNO", 2, "ProdProcessID", 12)))
+        Dim calls = LastCalls("kWOProcSave", 4)
+        Assert.Equal({"Delete", "1", "1", "Update"}, calls.Select(Function(c) c("@OpType")))
+        Assert.Equal({"11", "11", "12", "0"}, calls.Select(Function(c) c("@ProdProcessID")))
+        Assert.All(calls, Sub(c) Assert.Equal("762", c("@WONo")))
+        Assert.Equal("762", Site.Call("WovenService", "ProcessNew", Site.Arg("lngOrderId", 762), Site.Arg("lngType", 1)).Descendants("OrderId").Single().Value)
+        Assert.Equal("762", Site.LastCall("KProcessNew")("@OrderId"))
+        Assert.Equal("763", Site.Call("WovenService", "ProcessEdit", Site.Arg("lngPoNo", 763), Site.Arg("lngType", 1)).Descendants("PoNo").Single().Value)
+        Assert.Equal({"763", "1"}, {Site.LastCall("KProcessEdit")("@PoNo"), Site.LastCall("KProcessEdit")("@lngType")})
+    End Sub
+
+    <Fact>
+    Public Sub Process_assignment_is_saved_retrieved_and_deleted()
+        Assert.Equal("", Save("ProcessAssignSave", "XmlDoc",
+            R("Head", "", "OrderId", 771, "Optype", "New"), R("tblProcessAssign", "", "ProcessID", 5, "Type", "F"), R("tblProcessAssign", "", "ProcessID", 6, "Type", "G")))
+        Assert.Equal({"5", "6"}, LastCalls("rProcessAssignSave", 2).Select(Function(c) c("@ProcessId")))
+        Assert.Equal({"771", "Y"}, {Site.LastCall("rProcessAssignUpdate")("@OrderId"), Site.LastCall("rProcessAssignUpdate")("@Type")})
+        Assert.Equal("771", Site.Call("WovenService", "ProcessAssignRet", Site.Arg("lngOrderId", 771)).Descendants("OrderId").Single().Value)
+        Assert.Equal("771", Site.LastCall("rProcessAssignRet")("@OrderId"))
+        Assert.Equal("", Site.Call("WovenService", "ProcessAssignDelete", Site.Arg("lngOrderId", "771")).Value)
+        Assert.Equal("771", Site.LastCall("rProcessAssignDelete")("@Orderid"))
+        Assert.Equal({"771", "N"}, {Site.LastCall("rProcessAssignUpdate")("@OrderId"), Site.LastCall("rProcessAssignUpdate")("@Type")})
+        Assert.Equal("", Save("tProcessAssignSave", "XmlDoc", R("tblProcessAssign", "", "OrderID", 772, "ProcessID", 7, "Type", "F", "OpType", "New")))
+        Dim t = Site.LastCall("tProcessAssignSave")
+        Assert.Equal({"772", "7", "F", "New"}, {t("@Orderid"), t("@ProcessId"), t("@Type"), t("@OpType")})
+        Assert.Equal("772", Site.Call("WovenService", "tProcessAssignRet", Site.Arg("OrderId", 772)).Descendants("OrderId").Single().Value)
+        Assert.Equal("772", Site.LastCall("tProcessAssignRet")("@OrderId"))
+    End Sub
+
+    <Fact>
+    Public Sub Purchase_is_retrieved_through_its_transfer_file_then_deleted()
+        ' Purchase_Ret writes the rows to c:\Target Transaction Files\COMFile.xml and reads them back: the folder is the server's.
+        Directory.CreateDirectory(Path.Combine(Site.Root, ".run", "host", "c:", "Target Transaction Files"))
+        Dim found = Site.Call("WovenService", "Purchase_Ret", Site.Arg("lngPoNo", 781))
+        Assert.Equal("781", found.Descendants("PoNo").Single().Value)
+        Assert.Equal("781", Site.LastCall("rPurRetreive")("@PoNo"))
+        Assert.Equal("true", Site.Call("WovenService", "Purchase_Delete", Site.Arg("lngPoNo", 781)).Value)
+        Assert.Equal("781", Site.LastCall("rPurDel")("@PoNo"))
+    End Sub
+
+    <Fact>
+    Public Sub Purchase_plan_is_saved_with_its_reminder_mails_then_deleted()
+        Site.Query("INSERT INTO tblcmnfiremaildtl (Refid) VALUES (@p0)", 790)
+        Dim plan = "PlanDt PlanPoDays PlanPoDt PlanFstRecDays PlanFstRecDt PlanSndRecDays PlanSndRecDt PoDeptRcdDt PurLockDt RcdUser Spno"
+        Assert.Equal("", Save("PurPlanSave", "XmlDoc",
+            R("tblPurPlanDtl", plan, "OrderId", 791, "Type", "F", "OpType", "Save", "ItemId", 11),
+            R("tblPurPlanDtl", plan, "OrderId", 791, "Type", "F", "OpType", "Save", "ItemId", 12),
+            R("tblcmnfiremaildtl", "slno RPerson SentBefore Sup", "TMail", "buyer@example.com"),
+            R("tblcmnfiremailhdr", "Process RefType FMail Body DateToSent Remarks", "Subject", "PO due")))
+        Assert.Equal({"11", "12"}, LastCalls("aPurPlanInsert", 2).Select(Function(c) c("@ItemId")))
+        Assert.Equal({"Del", "Upd"}, LastCalls("aPurPlanDelete", 2).Select(Function(c) c("@Optype")))
+        Dim mail = Site.LastCall("mpsavefiremaildtl")
+        Assert.Equal({"buyer@example.com", "790", "F791"}, {mail("@TMail"), mail("@Refid"), mail("@Reftype")})
+        Assert.Equal("PO due", Site.LastCall("mpsavefiremailhdr")("@Subject"))
+        Assert.Equal("", Site.Call("WovenService", "PurPlanDelete", Site.Arg("lngOrderId", 791), Site.Arg("StrType", "F")).Value)
+        Dim del = Site.LastCall("aPurPlanDelete")
+        Assert.Equal({"791", "F", "Del"}, {del("@OrderId"), del("@Type"), del("@OpType")})
     End Sub
 
     <Fact>
