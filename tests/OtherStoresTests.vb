@@ -498,6 +498,140 @@ Public Class OtherStoresTests
         Assert.Equal({"791", "F", "Del"}, {del("@OrderId"), del("@Type"), del("@OpType")})
     End Sub
 
+    ' ---- Error paths that the code checks: an empty document, missing detail tables, a missing optional table.
+    <Fact>
+    Public Sub KBudgetSave_of_a_document_without_tables_writes_nothing_and_returns_0()
+        Dim before = Site.CallsOf("KBudgetSave").Count
+        Assert.Equal("0", Site.Call("WovenService", "KBudgetSave", ("xmlDoc", "<Root />")).Value)
+        Assert.Equal(before, Site.CallsOf("KBudgetSave").Count)
+    End Sub
+
+    Public Shared Iterator Function HeaderOnlySaves() As IEnumerable(Of Object())
+        Yield {"MachDCINSave", "xmldoc", R("tblDcHdr", "DcOutNo DcInDt UserID", "DcInNo", 0, "OpType", "New", "Remarks", "no machines 801"), "kMDCInhdrsave", "kMDCInDtlSave"}
+        Yield {"kProcBILLSave", "xmlDoc", R("tblBillHdr", "SBillNo Finyear billDt PINO PIDt PIAmt PaymentTerms BillAmt AmtDiff EnteredBy PassedBy CheckedBY VendorID CompanyID Type ProcessID",
+              "BillNo", 0, "OpType", "New", "Remarks", "no rows 802"), "kProcBillHdrSave", "kProcBillDtlsave"}
+        Yield {"ProdDCOutSave", "xmldoc", R("tblDcHdr", "Finyear sDcOutNo VendorID DcOutDt CompanyId UserID ProcessID type CurrUnit Ctype", "DcOutNo", 0, "OpType", "New", "Remarks", "no rows 803"),
+              "kGPDCOuthdrsave", "kGPDCOutDtlSave"}
+    End Function
+
+    <Theory, MemberData(NameOf(HeaderOnlySaves))>
+    Public Sub Save_without_its_detail_table_saves_the_header_and_returns_its_number(method As String, docName As String, header As XElement, hdrProc As String, dtlProc As String)
+        Dim details = Site.CallsOf(dtlProc).Count
+        Dim no = Save(method, docName, header)
+        Assert.True(CLng(no) > 0)
+        Assert.Equal(header.Element("Remarks").Value, Site.LastCall(hdrProc)("@Remarks"))
+        Assert.Equal(details, Site.CallsOf(dtlProc).Count)
+    End Sub
+
+    <Fact>
+    Public Sub ProcessSave_without_process_rows_writes_nothing()
+        Dim before = Site.CallsOf("kWOProcSave").Count
+        Assert.Equal("", Save("ProcessSave", "xmlDoc", R("tblOther", "WONO")))
+        Assert.Equal(before, Site.CallsOf("kWOProcSave").Count)
+    End Sub
+
+    <Fact>
+    Public Sub General_master_without_banks_saves_its_categories_only()
+        Dim banks = Site.CallsOf("RSaveBankAssign").Count
+        Assert.Equal("", Save("rGenMstSave", "xmlDoc",
+            R("tblGenMst", "ShCode Addr1 Addr2 Addr3 Area City State Country Pincode Tel Cell Fax Person MailId WebSite STaxNo CTaxNo AreaCode IACNo SBINo RegNo UnitPerProd STINNo Type SwiftCode EUROIBANCode GBPIBANCode USDIBANCode AccNo VATNo CompanyId AccType",
+              "AccId", 811, "OpType", "Edit", "AccName", "Dye Works 811"),
+            R("tblCategoryAssignDtl", "AccType", "CatId", 812)))
+        Assert.Equal(banks, Site.CallsOf("RSaveBankAssign").Count)
+        Assert.Equal({"811", "812"}, {Site.LastCall("RSaveCategoryAssign")("@GenId"), Site.LastCall("RSaveCategoryAssign")("@CatId")})
+    End Sub
+
+    ' ---- Rules the jobs rest on: an edit keeps its number and first reverses what the old document booked; a delete books nothing back.
+    <Fact>
+    Public Sub KBudgetSave_edit_keeps_the_posted_budget_number()
+        Assert.Equal("821", Save("KBudgetSave", "xmlDoc",
+            R("tblBudgetHdr", "OrderId Cur ExRate ArrivedPrice BudgetDt FabricCost TrimCost ProcessCost OverHeadPer OverHead RejectionPer Rejection InterestPer Interest Freight OthExp ProfitPer Profit AgentComPer AgentCom AdjOper AdjValue Remarks IPONO Style Type",
+              "Optype", "Edit", "BudgetNo", 821),
+            R("tblBProcDtl", "Process ProcessID Amount SLNO OpType", "ProcessID", 822)))
+        Assert.Equal({"821", "822"}, {Site.LastCall("kBudgetProcessDtl")("@BudgetNo"), Site.LastCall("kBudgetProcessDtl")("@ProcessID")})
+    End Sub
+
+    <Fact>
+    Public Sub Dc_in_edit_reopens_the_challan_and_replaces_its_rows()
+        Assert.Equal("0", Save("SaveDcIn", "XmlDoc",
+            R("tblDcInHdr", DcInHdr, "DcInNo", 831, "SDcInNo", 9, "OpType", "Edit", "Remarks", "recounted"),
+            R("tblDcInDtl", "OutSno InSno ItemType nQty Unit Rate", "ItemDesc", "Cones 832")))
+        Assert.Equal("831", Site.LastCall("sDcDelInDtl")("@DcInNo"))
+        Assert.Equal({"831", "Edit"}, {Site.LastCall("SSaveDcindtl")("@DcInNo"), Site.LastCall("SSaveDcindtl")("@OpType")})
+        Assert.Equal({"1", "2"}, LastCalls("SUpdateDcIndtl", 2).Select(Function(c) c("@Type")))
+    End Sub
+
+    <Fact>
+    Public Sub Dc_out_edit_replaces_the_rows_of_the_posted_challan()
+        Assert.Equal("0", Save("SaveDcOut", "XmlDoc",
+            R("tblDcOutHdr", DcOutHdr, "DcOutNo", 841, "SDcoutNo", 9, "OpType", "Edit", "Remarks", "recounted"),
+            R("tblDcOutDtl", "OutSno ItemType nQty Unit RetQty Rate insno", "ItemDesc", "Needles 842")))
+        Assert.Equal("841", Site.LastCall("rDcOutDtlDel")("@DcOutNo"))
+        Assert.Equal({"841", "Needles 842"}, {Site.LastCall("rDcOutDtlSave")("@DcOutNo"), Site.LastCall("rDcOutDtlSave")("@ItemDesc")})
+    End Sub
+
+    <Fact>
+    Public Sub Other_receipt_edit_reverses_the_old_receipt_before_booking_the_new()
+        Assert.Equal("851", Save("kOthRecSave", "xmlDoc",
+            R("tblOthRecHdr", "RecsNo Finyear RecDt DcDt Remarks DCNO", "RecNo", 851, "PONO", 852, "OpType", "Edit"),
+            R("tblOthRecDtl", "POSLNO TrimID RecSLNO Unit PONO OpType", "RecQty", 853)))
+        Dim upd = LastCalls("kOthRecUpdate", 2)
+        Assert.Equal({"0", "1"}, upd.Select(Function(c) c("@IntType")))
+        Assert.Equal({"851", "851"}, upd.Select(Function(c) c("@RecNO")))
+    End Sub
+
+    <Fact>
+    Public Sub Process_dc_in_edit_reverses_the_old_balance_and_a_delete_books_none_back()
+        Dim hdr = "Finyear sDcInNo VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit CType Remarks"
+        Assert.Equal("861", Save("ProcDCInSave", "xmldoc", R("tblDcHdr", hdr, "DcInNo", 861, "OpType", "Edit")))
+        Assert.Equal({"0", "1"}, LastCalls("kPDCInUpdate", 2).Select(Function(c) c("@IntType")))
+        Assert.Equal("862", Save("ProcDCInSave", "xmldoc", R("tblDcHdr", hdr, "DcInNo", 862, "OpType", "Delete")))
+        Assert.Equal({"862", "0"}, {Site.LastCall("kPDCInUpdate")("@DcInNO"), Site.LastCall("kPDCInUpdate")("@IntType")})
+    End Sub
+
+    <Fact>
+    Public Sub Garment_process_dc_edit_reverses_the_old_balance_first()
+        Assert.Equal("871", Save("ProdDCInSave", "xmldoc",
+            R("tblDcHdr", "sDcInNo Finyear VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit cType Remarks", "DcInNo", 871, "OpType", "Edit")))
+        Assert.Equal({"0", "1"}, LastCalls("kGPDCInUpdate", 2).Select(Function(c) c("@IntType")))
+        Assert.Equal("872", Site.Call("WovenService", "ProcDCOutSave", Site.Doc("xmldoc",
+            R("tblDcHdr", "sDcOutNo Finyear VendorID DcOutDt CompanyId UserID ProcessID type CurrUnit CType Remarks", "DcOutNo", 872, "OpType", "Edit")), Site.Arg("strType", "P")).Value)
+        Assert.Equal({"0", "1"}, LastCalls("kPDCOUTUpdate", 2).Select(Function(c) c("@IntType")))
+    End Sub
+
+    <Fact>
+    Public Sub Process_assignment_edit_clears_the_old_assignment_first()
+        Dim deletes = Site.CallsOf("rProcessAssignDelete").Count
+        Assert.Equal("", Save("ProcessAssignSave", "XmlDoc", R("Head", "", "OrderId", 881, "Optype", "Edit"), R("tblProcessAssign", "", "ProcessID", 8, "Type", "F")))
+        Assert.Equal(deletes + 1, Site.CallsOf("rProcessAssignDelete").Count)
+        Assert.Equal("881", Site.LastCall("rProcessAssignDelete")("@Orderid"))
+        Assert.Equal({"881", "8"}, {Site.LastCall("rProcessAssignSave")("@OrderId"), Site.LastCall("rProcessAssignSave")("@ProcessId")})
+    End Sub
+
+    <Fact>
+    Public Sub Purchase_plan_lock_inserts_locked_rows_without_clearing_the_plan()
+        Dim deletes = Site.CallsOf("aPurPlanDelete").Count
+        Assert.Equal("", Save("PurPlanSave", "XmlDoc",
+            R("tblPurPlanDtl", "PlanDt PlanPoDays PlanPoDt PlanFstRecDays PlanFstRecDt PlanSndRecDays PlanSndRecDt PoDeptRcdDt PurLockDt RcdUser Spno ItemId", "OrderId", 891, "Type", "T", "OpType", "Lock")))
+        Assert.Equal(deletes, Site.CallsOf("aPurPlanDelete").Count)
+        Assert.Equal({"891", "Lock"}, {Site.LastCall("aPurPlanInsert")("@OrderId"), Site.LastCall("aPurPlanInsert")("@OpType")})
+    End Sub
+
+    <Fact>
+    Public Sub Deleting_a_machine_service_or_a_garment_process_order_writes_the_header_only()
+        Dim parts = Site.CallsOf("HMachServiceDtlSave").Count
+        Assert.Equal("", Save("MachineServiceSave", "xmlDoc",
+            R("tblServiceHdr", "ServiceDate RequestId RespPerId ServPerId TotalCost", "ServiceId", 901, "OpType", "Delete"),
+            R("tblServiceDtl", "UnitId LineId MachineId PartId DescId Nos Cost ServiceType Remarks RefNo")))
+        Assert.Equal({"901", "Delete"}, {Site.LastCall("HMachServiceHdrSave")("@ServiceId"), Site.LastCall("HMachServiceHdrSave")("@OpType")})
+        Assert.Equal(parts, Site.CallsOf("HMachServiceDtlSave").Count)
+        Dim updates = Site.CallsOf("UpdateTblPurProc").Count
+        Assert.Equal("902", Save("GarProcessPOSave", "xmlDoc",
+            R("tblPoHdr", "PurNo Finyear PoDt DelDt ProcessID ProcessDesc RefNo DeliverTo Remarks VendorID CompanyID Amount Type AppUserID Approved AppDt", "PoNo", 902, "OpType", "Delete")))
+        Assert.Equal("902", Site.LastCall("kGProcPohdrSave")("@PoNo"))
+        Assert.Equal(updates, Site.CallsOf("UpdateTblPurProc").Count)
+    End Sub
+
     <Fact>
     Public Sub rPurProcessLoad_loads_the_processes_of_a_garment_type()
         Dim result = Site.Call("WovenService", "rPurProcessLoad", Site.Arg("GarmentType", AscW("K"c)))
