@@ -26,3 +26,6 @@ CREATE TABLE IF NOT EXISTS tblLCRequestDtl (OrderId INTEGER, FactoryFOB REAL);
 CREATE TABLE IF NOT EXISTS tblImageMst (ImageId INTEGER, ImageData BLOB);
 CREATE TABLE IF NOT EXISTS tblOrderImageDtl (Ipono TEXT, ImageId INTEGER);
 CREATE TABLE IF NOT EXISTS tblSampleHdr (SampNo INTEGER, SamplePict BLOB);
+
+-- stores-other
+CREATE TABLE IF NOT EXISTS tblcmnfiremaildtl (Refid INTEGER);
