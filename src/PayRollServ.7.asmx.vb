@@ -91,7 +91,7 @@ Partial Public Class PayRollServ
 
                 Try
                     If dsXml.Tables("tblSetLoanDtl").Rows.Count <> 0 Then
-                        With dsXml.Tables("tblSetDtl")
+                        With dsXml.Tables("tblSetLoanDtl")
                             For introw = 0 To (.Rows.Count - 1)
                                 sqlCmd = New SqlCommand
                                 paramObj = New SqlParameter

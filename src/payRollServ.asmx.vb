@@ -81,6 +81,7 @@ Partial Public Class PayRollServ
 #End Region
 
     Public Function RetDataSet(ByVal XDOC As Xml.XmlDocument) As DataSet
+        Return cnvtToDs(XDOC)
     End Function
 
     <WebMethod(Description:="Category Save")> _
