@@ -29,3 +29,16 @@ CREATE TABLE IF NOT EXISTS tblSampleHdr (SampNo INTEGER, SamplePict BLOB);
 
 -- stores-other
 CREATE TABLE IF NOT EXISTS tblcmnfiremaildtl (Refid INTEGER);
+
+-- payroll
+GO
+-- CheckForDeletion reads Nos: how many journalled saves still use the leave (or company) of @FieldId.
+CREATE PROCEDURE HPayCheckLeaveDeletion @FieldId AS
+SELECT COUNT(*) AS Nos FROM ProcCall
+WHERE ProcName IN ('APayEmpLeaveDtlSaveorEdit', 'HPayLeaveAppDtlSave', 'HPayLeaveUpdate', 'APayLeaveDtlSaveOrEdit', 'HPayDailyAttnSave')
+  AND ParamName = '@LeaveId' AND CAST(ParamValue AS REAL) = @FieldId
+GO
+CREATE PROCEDURE HPayCheckCompanyDeletion @FieldId AS
+SELECT COUNT(*) AS Nos FROM ProcCall
+WHERE ProcName IN ('APayEmployeeSaveorEdit', 'HPayParHdrSave') AND ParamName = '@CompanyId' AND CAST(ParamValue AS REAL) = @FieldId
+GO
