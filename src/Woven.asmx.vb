@@ -165,11 +165,11 @@ Partial Public Class WovenService
             prmTmp = New SqlParameter
             With SqlCmd
                 .Connection = SqlCon
-                .CommandText = "rCountryDelete"
+                .CommandText = "rGarmentDel"
                 .CommandType = CommandType.StoredProcedure
                 .Transaction = sqlTran
             End With
-            prmTmp = SqlCmd.Parameters.Add("@CountryId", Val(intGarmentId))
+            prmTmp = SqlCmd.Parameters.Add("@GarmentId", Val(intGarmentId))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlCmd.ExecuteNonQuery()
             sqlTran.Commit()

@@ -411,7 +411,6 @@ Partial Public Class WovenService
             docData = New System.Xml.XmlDocument
             docData = GetXMLDoc(DS)
 
-            docData = RepCountryMst()
             Return docData
 
         Catch exp As Exception
