@@ -42,3 +42,11 @@ CREATE PROCEDURE HPayCheckCompanyDeletion @FieldId AS
 SELECT COUNT(*) AS Nos FROM ProcCall
 WHERE ProcName IN ('APayEmployeeSaveorEdit', 'HPayParHdrSave') AND ParamName = '@CompanyId' AND CAST(ParamValue AS REAL) = @FieldId
 GO
+
+-- masters
+CREATE TABLE IF NOT EXISTS tblBuyerMst (BuyerId INTEGER, Buyer TEXT, ShCode TEXT);
+CREATE TABLE IF NOT EXISTS tblBuyerLog (BuyerId INTEGER, UserId INTEGER, SLNO INTEGER);
+CREATE TABLE IF NOT EXISTS tblUserMst (UserId INTEGER);
+CREATE TABLE IF NOT EXISTS tblAssortDtl (OrderID INTEGER, Asize TEXT, SizeSlno INTEGER);
+CREATE TABLE IF NOT EXISTS tblGarCompMst (GarmentID INTEGER, ComponentID INTEGER, Slno INTEGER);
+CREATE TABLE IF NOT EXISTS tblComponentMst (ComponentID INTEGER, Component TEXT, CType TEXT);
