@@ -4,3 +4,73 @@
 -- The stand-in's journal of calls to procedures that this file does not define:
 -- one row a parameter, in the order sent (a call without parameters: one row, Ordinal 0).
 CREATE TABLE ProcCall (CallNo INTEGER, ProcName TEXT, Ordinal INTEGER, ParamName TEXT, ParamValue TEXT);
+
+-- merchandising and critical-path
+-- Time and action (critical path): Service.asmx.vb Insert/UpdateCriticalPath, WovenService.13.asmx.vb
+-- (InsertDetails, DeleteCriticalPath, InsertWIP, UpdateTask); ViewColorStylewise is a view in the real database.
+CREATE TABLE IF NOT EXISTS tblCPhdr (TANo INTEGER PRIMARY KEY, TADt TEXT, CompanyId INTEGER, BuyerId INTEGER, OrderNo TEXT, Style TEXT, Type TEXT,
+  Ipono INTEGER, SampleId INTEGER, PlanDtBasedOn TEXT, PlanDtType TEXT, PlanBaseDate TEXT, EntryUserId INTEGER, EntryDt TEXT,
+  LstModifyId INTEGER, LstUpdDt TEXT, Closed INTEGER, Template_Type TEXT);
+CREATE TABLE IF NOT EXISTS tblCPdtl (TANo INTEGER, TrackId INTEGER, First_PlannedDt TEXT, PlannedDt TEXT, LeadDays INTEGER, Depend_TrackId INTEGER,
+  TASlno INTEGER, TaskGroup TEXT);
+CREATE TABLE IF NOT EXISTS tblCPuserdtl (TANo INTEGER, TrackID INTEGER, ColorID INTEGER, UserID INTEGER, ActualDt TEXT, Status TEXT, Remarks TEXT);
+CREATE TABLE IF NOT EXISTS tblCPhistorydtl (TANo INTEGER, TrackID INTEGER, ColorID INTEGER, UserID INTEGER, WIPDt TEXT, WIP TEXT, Slno INTEGER);
+CREATE TABLE IF NOT EXISTS ViewColorStylewise (IPOno INTEGER, ColorID INTEGER);
+CREATE TABLE IF NOT EXISTS tblOrderHdr (IpoNo INTEGER, TAStatus TEXT);
+CREATE TABLE IF NOT EXISTS tblTrackMst (TrackId INTEGER, TrackName TEXT);
+CREATE TABLE IF NOT EXISTS tblTrackAssign (TrackId INTEGER, Type TEXT, DependID INTEGER, Days INTEGER, slNo INTEGER);
+-- Buyer comments (BuyerCmntRet).
+CREATE TABLE IF NOT EXISTS tblBuyerMst (BuyerId INTEGER, Buyer TEXT);
+CREATE TABLE IF NOT EXISTS tblGarmentMst (GarmentId INTEGER, Garment TEXT);
+CREATE TABLE IF NOT EXISTS tblSeasonMst (SeasonId INTEGER, Season TEXT);
+CREATE TABLE IF NOT EXISTS tblCommentHdr (CommentNo INTEGER, BuyerId INTEGER, GarmentId INTEGER, SeasonId INTEGER);
+CREATE TABLE IF NOT EXISTS tblCommentDtl (CommentNo INTEGER, TrackId INTEGER, CommentDt TEXT, SubmitDt TEXT, AppDt TEXT, Comments TEXT, Remarks TEXT, SlNo INTEGER);
+-- Samples (SampleRet, SampleTranRet; TAStatus from the critical path).
+CREATE TABLE IF NOT EXISTS tblSampleHdr (SampNo INTEGER, SamplesNo INTEGER, SampDate TEXT, BuyerID INTEGER, GarmentId INTEGER, CountryID INTEGER,
+  CompId INTEGER, Quantity INTEGER, Instructions TEXT, PatternType TEXT, Purpose TEXT, FabricWash TEXT, GMtWash TEXT, DelReqDate TEXT,
+  MFinished TEXT, JobNo INTEGER, JobDAte TEXT, JToBeCompDate TEXT, JRevived TEXT, JStorage TEXT, JCompDate TEXT, JRemarks TEXT, UserId INTEGER,
+  Style TEXT, WashDesc TEXT, EnqNo INTEGER, OrderId INTEGER, Type TEXT, SBoth TEXT, Others TEXT, OrderNo TEXT, IpoNo INTEGER, ORderDT TEXT,
+  SampleType TEXT, GarmentType TEXT, FabType TEXT, GSM TEXT, Wgt TEXT, AppDt TEXT, Approved TEXT, ArtNo TEXT, Reference TEXT, JobTime TEXT,
+  JobStartDate TEXT, Status TEXT, AppPerson TEXT, AppRemarks TEXT, ReqTime TEXT, ImporterID INTEGER, ModelNo TEXT, WITHGSP TEXT, Fabric TEXT,
+  PackingIns TEXT, SuppId INTEGER, SeasonId INTEGER, UOMId INTEGER, CostNo INTEGER, Amendhis TEXT, TAStatus TEXT);
+CREATE TABLE IF NOT EXISTS tblCountryMst (CountryID INTEGER, Country TEXT);
+CREATE TABLE IF NOT EXISTS tblCompanyMst (CompanyID INTEGER, Company TEXT);
+CREATE TABLE IF NOT EXISTS tblUserMst (UserId INTEGER, UserName TEXT);
+CREATE TABLE IF NOT EXISTS tblEnqHdr (EnqNo INTEGER, EnqsNo INTEGER, EnqDt TEXT);
+CREATE TABLE IF NOT EXISTS CostHdr (CostNo INTEGER, CostsNo INTEGER, CostDt TEXT);
+CREATE TABLE IF NOT EXISTS tblUomMst (UOMId INTEGER, UOMDesc TEXT, UOMCode TEXT);
+CREATE TABLE IF NOT EXISTS KPurchaseUnit (TypeId INTEGER, UnitName TEXT);
+CREATE TABLE IF NOT EXISTS tblSampleAssort (SampNo INTEGER, ColorId INTEGER, Colour TEXT, ASize TEXT, SizeSlNo INTEGER, ColorSlNo INTEGER, OrdQty INTEGER);
+CREATE TABLE IF NOT EXISTS tblSampleFabricDtl (SampNo INTEGER, FabID INTEGER, Position TEXT, Fabric_ColorId INTEGER, Garment_ColorId INTEGER,
+  Qty REAL, Cons REAL, UOMId INTEGER, Allow REAL, TotCons REAL, StylishId INTEGER, FromQuasanix TEXT, MainFabric TEXT, Source TEXT,
+  SuppId INTEGER, Remarks TEXT, Color TEXT, Unit TEXT, SLNO INTEGER);
+CREATE TABLE IF NOT EXISTS tblFabricMst (FabID INTEGER, ItemCode TEXT, TypeID INTEGER, WeavenID INTEGER, ContentID INTEGER, CountID INTEGER,
+  Rate REAL, Width TEXT, OpStock REAL, StockQty REAL, GSM TEXT);
+CREATE TABLE IF NOT EXISTS tblTypeMst (TypeID INTEGER, ItemType TEXT);
+CREATE TABLE IF NOT EXISTS tblContentMst (ContentID INTEGER, Content TEXT);
+CREATE TABLE IF NOT EXISTS tblCountMst (CountID INTEGER, Counts TEXT);
+CREATE TABLE IF NOT EXISTS tblColorMst (ColorId INTEGER, ColorDesc TEXT);
+CREATE TABLE IF NOT EXISTS tblStylishMst (StylishId INTEGER, StylishDesc TEXT);
+CREATE TABLE IF NOT EXISTS tblGenMst (AccId INTEGER, AccName TEXT);
+CREATE TABLE IF NOT EXISTS tblSampleTrims (SampNo INTEGER, TrimID INTEGER, Garment_ColorId INTEGER, GrSize TEXT, Qty REAL, Cons REAL, Price REAL,
+  UOMId INTEGER, Allow REAL, TotCons REAL, StylishId INTEGER, FromQuasanix TEXT, Source TEXT, SuppId INTEGER, Remarks TEXT, Unit TEXT, TSLNO INTEGER);
+CREATE TABLE IF NOT EXISTS tblTrimMst (TrimID INTEGER, ItemDesc TEXT, TypeID INTEGER, ContentID INTEGER, ItemCode TEXT, ITColor TEXT, ITSize TEXT,
+  ITStyle TEXT, OpStock REAL, StockQty REAL);
+CREATE TABLE IF NOT EXISTS tblProdProcessMst (ProdProcessId INTEGER, ProdName TEXT);
+CREATE TABLE IF NOT EXISTS tblSampleProdDtl (SampNo INTEGER, ProdProcessID INTEGER, SLNO INTEGER);
+CREATE TABLE IF NOT EXISTS tblSampApp (SampNo INTEGER, AppDesc TEXT, ExpDt TEXT, SLNO INTEGER);
+-- Tables that the procedure bodies below read.
+CREATE TABLE IF NOT EXISTS tblOrderDtl (IpoNo INTEGER, OrderId INTEGER);
+CREATE TABLE IF NOT EXISTS tblPurHdr (PoNo INTEGER);
+GO
+-- GetBuyerMaxNo and GetSalesMaxNo read column 0 of the first row: the next document number.
+CREATE PROCEDURE zMaxBuyer AS
+SELECT ifnull(MAX(IpoNo), 0) + 1 AS MaxIpoNo FROM tblOrderHdr
+GO
+CREATE PROCEDURE rMaxSales AS
+SELECT ifnull(MAX(PoNo), 0) + 1 AS MaxPoNo FROM tblPurHdr
+GO
+-- OrderSlnoInsert numbers the orders of each IPO from the rows it reads by name (Ipono, OrderId), in IPO order.
+CREATE PROCEDURE TempSlnoRet AS
+SELECT IpoNo AS Ipono, OrderId FROM tblOrderDtl ORDER BY IpoNo, OrderId
+GO

@@ -158,7 +158,17 @@ Public Class Database
     Private Shared ReadOnly Rewrites As KeyValuePair(Of Regex, String)() = {
         R("\bisnull\s*\(", "ifnull("), ' isnull(a, b)
         R("\bgetdate\s*\(\s*\)", "datetime('now', 'localtime')"), ' getdate()
-        R("\bdbo\.", "") ' the owner prefix dbo.
+        R("\bdbo\.", ""), ' the owner prefix dbo.
+        R("\bif\s+exists\s*\(\s*select\s+\*\s+from\s+sysobjects\s+where\s+name\s*=\s*'(\w+)'\s*\)\s*drop\s+table\s+(\w+)", "drop table if exists $2;"), ' if exists(select * from sysobjects where name = 'T') drop table T
+        R("\bselect\s+((?:(?!\b(?:from|into)\b).)+?)\s+into\s+(\w+)\s+from\b", "; create table $2 as select $1 from"), ' select ... into T from ...
+        R("\bdelete\s+(?!from\b)(\w+)\s+from\s+((?:(?!\bwhere\b).)*?\b\1\s+(?:as\s+)?(?!where\b)(\w+)(?:(?!\bwhere\b).)*?)\s+where\s+(.+?)(?=\s+(?:insert|update|delete|drop|create)\b|\s*;|\s*$)", "; delete from $1 where rowid in (select $3.rowid from $2 where $4);"), ' delete T from ... T as A ... where ... (T aliased)
+        R("\bdelete\s+(?!from\b)(\w+)\s+from\s+((?:(?!\bwhere\b).)*?)\s+where\s+(.+?)(?=\s+(?:insert|update|delete|drop|create)\b|\s*;|\s*$)", "; delete from $1 where rowid in (select $1.rowid from $2 where $3);"), ' delete T from ... T ... where ...
+        R("\bdelete\s+(?!from\b)(\w+)\s+where\b", "delete from $1 where"), ' delete T where ... (no FROM)
+        R("\bselect\s+@@identity\b", "; select last_insert_rowid()"), ' insert ... select @@Identity
+        R("\bconvert\s*\(\s*varchar\s*\(\s*\d+\s*\)\s*,\s*([^,()]+?)\s*,\s*103\s*\)", "strftime('%d/%m/%Y', $1)"), ' Convert(varchar(n), x, 103): dd/mm/yyyy
+        R("\bconvert\s*\(\s*varchar\s*\(\s*\d+\s*\)\s*,\s*([^,()]+?)\s*,\s*108\s*\)", "strftime('%H:%M:%S', $1)"), ' Convert(varchar(n), x, 108): hh:mm:ss
+        R("\bfrom\s+((?:(?!\bwhere\b).)*?)\s*,\s*(\w+)\s+(\w+)\s+where\s+((?:(?!\bwhere\b).)*?)(\w+\.\w+)\s*\*=\s*\3\.(\w+)", "from $1 left join $2 $3 on $5 = $3.$6 where $4 1=1"), ' old outer join A.x *= B.y (B the last table of the FROM list)
+        R("\bfrom\s+((?:(?!\bwhere\b).)*?)\s*,\s*(\w+)\s+(\w+)\s+where\s+((?:(?!\bwhere\b).)*?)\b\3\.(\w+)\s*=\*\s*(\w+\.\w+)", "from $1 left join $2 $3 on $3.$5 = $6 where $4 1=1") ' old outer join B.y =* A.x (B the last table of the FROM list)
     }
 
     ''' <summary>Turns the T-SQL forms that the code's given SQL uses into SQLite's.</summary>
