@@ -243,6 +243,272 @@ Public Class MerchandisingTests
         End Select
     End Sub
 
+    ' ---- time and action (critical path): the code's own SQL ----
+
+    Private Shared ReadOnly Day1 As New Date(2026, 3, 1)
+
+    Private Shared Function CriticalPath(taNo As Integer, bulk As Boolean, ipo As Integer, sampNo As Integer, style As String, withDetail As Boolean) As DataSet
+        Dim ds = MakeSet(MakeTable("Header", New Object() {"CriticalPathNo", taNo, "CriticalPathDate", Day1, "CompanyID", 1, "BuyerID", 2, "OrderNo", "PO-70", "Style", style,
+            "OrderTypeIsBulk", bulk, "IpoNo", ipo, "sampleID", sampNo, "PlanDateBasedOn", 1, "OrderDate", Day1, "ShipDate", Day1.AddDays(60), "PlanBasedOnDate", Day1,
+            "PlanDateIsForward", False, "CreatorID", 3, "CreationDate", Day1, "LastUpdaterID", 3, "LastUpdationDate", Day1, "Closed", False, "Template", "T1"}))
+        If withDetail Then
+            ds.Tables.Add(MakeTable("Detail",
+                New Object() {"TaskID", 1, "FirstPlannedDate", Day1.AddDays(5), "PlannedDate", Day1.AddDays(5), "Days", 5, "DependantTaskID", 0, "SerialNo", 1, "IsTaskColorWise", True},
+                New Object() {"TaskID", 2, "FirstPlannedDate", Day1.AddDays(9), "PlannedDate", Day1.AddDays(9), "Days", 4, "DependantTaskID", 1, "SerialNo", 2, "IsTaskColorWise", False}))
+            ds.Tables.Add(MakeTable("UserDetail", New Object() {"TaskID", 1, "UserID", 5}, New Object() {"TaskID", 2, "UserID", 6}))
+        End If
+        Return ds
+    End Function
+
+    Private Shared Function UserRows(taNo As Integer) As String()
+        Return Sql("SELECT TrackID, ColorID, UserID, ActualDt FROM tblCPuserdtl WHERE TANo = @p0 ORDER BY TrackID, ColorID", taNo).Rows.Cast(Of DataRow)().
+            Select(Function(r) String.Join("/", r.ItemArray.Select(Function(v) Convert.ToString(v)))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Critical_path_of_a_bulk_order_is_inserted_updated_and_deleted()
+        Sql("INSERT INTO tblOrderHdr (IpoNo, TAStatus) VALUES (701, 'N'); INSERT INTO ViewColorStylewise VALUES (701, 11); INSERT INTO ViewColorStylewise VALUES (701, 12)")
+        Dim taNo = CInt(CallW("InsertCriticalPath", DataSetArg("CriticalPathS", CriticalPath(0, True, 701, 0, "ST-70", True))).Value)
+        Assert.Equal("ST-70/B/S/B", String.Join("/", Sql("SELECT Style, Type, PlanDtBasedOn, PlanDtType FROM tblCPhdr WHERE TANo = @p0", taNo).Rows(0).ItemArray))
+        Assert.Equal({"1/5/2026-03-06 00:00:00/C", "2/4/2026-03-10 00:00:00/D"},
+                     Sql("SELECT TrackId, LeadDays, First_PlannedDt, TaskGroup FROM tblCPdtl WHERE TANo = @p0 ORDER BY TrackId", taNo).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("/", r.ItemArray)))
+        ' A colour-wise task gets one user row per colour of the order; the others keep theirs.
+        Assert.Equal({"1/11/5/2026-03-06 00:00:00", "1/12/5/2026-03-06 00:00:00", "2//6/2026-03-10 00:00:00"}, UserRows(taNo))
+        Assert.Equal("Y", Scalar("SELECT TAStatus FROM tblOrderHdr WHERE IpoNo = 701"))
+
+        Assert.Equal("true", CallW("UpdateCriticalPath", DataSetArg("CriticalPathS", CriticalPath(taNo, True, 701, 0, "ST-71", True))).Value)
+        Assert.Equal("ST-71/2026-04-30 00:00:00", String.Join("/", Sql("SELECT Style, PlanBaseDate FROM tblCPhdr WHERE TANo = @p0", taNo).Rows(0).ItemArray))
+        Assert.Equal(3, UserRows(taNo).Length)
+
+        Assert.Equal("true", CallW("DeleteCriticalPath", DataSetArg("CriticalPathS", CriticalPath(taNo, True, 701, 0, "ST-71", False))).Value)
+        Assert.Equal(0L, Scalar("SELECT (SELECT COUNT(*) FROM tblCPhdr WHERE TANo = @p0) + (SELECT COUNT(*) FROM tblCPdtl WHERE TANo = @p0) + (SELECT COUNT(*) FROM tblCPuserdtl WHERE TANo = @p0)", taNo))
+        Assert.Equal("N", Scalar("SELECT TAStatus FROM tblOrderHdr WHERE IpoNo = 701"))
+    End Sub
+
+    <Fact>
+    Public Sub Critical_path_of_a_sample_marks_the_sample_and_keeps_one_user_row_a_task()
+        Sql("INSERT INTO tblSampleHdr (SampNo, TAStatus) VALUES (72, 'N')")
+        Dim taNo = CInt(CallW("InsertCriticalPath", DataSetArg("CriticalPathS", CriticalPath(0, False, 0, 72, "ST-72", True))).Value)
+        Assert.Equal("S", Scalar("SELECT Type FROM tblCPhdr WHERE TANo = @p0", taNo))
+        Assert.Equal({"1/0/5/2026-03-06 00:00:00", "2//6/2026-03-10 00:00:00"}, UserRows(taNo))
+        Assert.Equal("Y", Scalar("SELECT TAStatus FROM tblSampleHdr WHERE SampNo = 72"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateTask_records_the_completion_of_a_users_task()
+        Sql("INSERT INTO tblCPuserdtl (TANo, TrackID, ColorID, UserID) VALUES (901, 4, 0, 7)")
+        CallW("UpdateTask", DataSetArg("DS", MakeSet(MakeTable("Task",
+            New Object() {"Tano", 901, "TaskID", 4, "ColorID", 0, "UserID", 7, "CompletedDate", Day1.AddDays(2), "Completed", True, "Remarks", "cut done"}))))
+        Assert.Equal("2026-03-03 00:00:00/Y/cut done", String.Join("/", Sql("SELECT ActualDt, Status, Remarks FROM tblCPuserdtl WHERE TANo = 901").Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub InsertWIP_writes_the_latest_progress_note_of_the_chosen_task()
+        Dim ds = MakeSet(MakeTable("Task", New Object() {"Tano", 902, "TaskID", 3, "ColorID", 11, "UserID", 5}, New Object() {"Tano", 902, "TaskID", 4, "ColorID", 12, "UserID", 6}),
+                         MakeTable("WIP", New Object() {"Comments", "started", "Slno", 1}, New Object() {"Comments", "half done", "Slno", 2}))
+        CallW("InsertWIP", DataSetArg("DS", ds), Site.Arg("TaskIndex", 1))
+        Assert.Equal("4/12/6/half done/2", String.Join("/", Sql("SELECT TrackID, ColorID, UserID, WIP, Slno FROM tblCPhistorydtl WHERE TANo = 902").Rows(0).ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub GetTaskAssignMent_lists_tracks_with_their_dependency_or_none()
+        Sql("INSERT INTO tblTrackMst VALUES (501, 'Cutting'); INSERT INTO tblTrackMst VALUES (502, 'Sewing');" &
+            "INSERT INTO tblTrackAssign VALUES (501, 'B', 0, 2, 1); INSERT INTO tblTrackAssign VALUES (502, 'B', 501, 3, 2)")
+        Dim rows = CallW("GetTaskAssignMent").Descendants("Table").Where(Function(t) CInt(t.Element("TrackId").Value) > 500).ToList()
+        Assert.Equal({"Cutting/", "Sewing/Cutting"}, rows.Select(Function(t) t.Element("TrackName").Value & "/" & t.Element("Depend").Value))
+    End Sub
+
+    ' ---- retrievals that run the code's own SQL over rows of the schema ----
+
+    <Fact>
+    Public Sub BuyerCmntRet_returns_the_comment_header_and_dated_details()
+        Sql("INSERT INTO tblBuyerMst VALUES (602, 'Zara'); INSERT INTO tblGarmentMst VALUES (603, 'Shirt'); INSERT INTO tblSeasonMst VALUES (604, 'Summer');" &
+            "INSERT INTO tblCommentHdr VALUES (31, 602, 603, 604); INSERT INTO tblTrackMst VALUES (605, 'Fit');" &
+            "INSERT INTO tblCommentDtl VALUES (31, 605, '2026-03-05 00:00:00', '2026-03-06 00:00:00', '2026-03-07 00:00:00', 'fits', 'ok', 1)")
+        Dim result = CallW("BuyerCmntRet", Site.Arg("IntCommentNo", 31))
+        Assert.Equal("Zara/Shirt/Summer", String.Join("/", {"Buyer", "Garment", "Season"}.Select(Function(c) result.Descendants("Header").Single().Element(c).Value)))
+        Assert.Equal("Fit/05/03/2026/06/03/2026/fits", String.Join("/", {"TrackName", "CommentDt", "SubmitDt", "Comments"}.Select(Function(c) result.Descendants("Details").Single().Element(c).Value)))
+    End Sub
+
+    Private Shared samplesSeeded As Boolean
+
+    ''' <summary>A sample with its assortment, fabric, trim, process and approval rows, and the masters they point to.</summary>
+    Private Shared Sub SeedSample(sampNo As Integer, importerId As Integer)
+        If Not samplesSeeded Then
+            Sql("INSERT INTO tblCompanyMst VALUES (701, 'Callavel'); INSERT INTO tblBuyerMst VALUES (702, 'Zara'); INSERT INTO tblBuyerMst VALUES (712, 'Inditex');" &
+                "INSERT INTO tblGarmentMst VALUES (703, 'Shirt'); INSERT INTO tblSeasonMst VALUES (704, 'Summer'); INSERT INTO tblCountryMst VALUES (706, 'India');" &
+                "INSERT INTO tblUserMst VALUES (707, 'rita'); INSERT INTO tblEnqHdr VALUES (708, 3, '2026-02-01 00:00:00'); INSERT INTO CostHdr VALUES (709, 4, '2026-02-15 00:00:00');" &
+                "INSERT INTO tblUomMst VALUES (710, 'Pieces', 'PCS'); INSERT INTO KPurchaseUnit VALUES (711, 'Unit A'); INSERT INTO tblColorMst VALUES (713, 'Red');" &
+                "INSERT INTO tblFabricMst VALUES (714, 'F-714', 717, 718, 719, 720, 2.5, '58', 10, 5, '180'); INSERT INTO tblTypeMst VALUES (717, 'Woven');" &
+                "INSERT INTO tblTypeMst VALUES (718, 'Twill'); INSERT INTO tblContentMst VALUES (719, 'Cotton'); INSERT INTO tblCountMst VALUES (720, '40s');" &
+                "INSERT INTO tblStylishMst VALUES (715, 'Classic'); INSERT INTO tblGenMst VALUES (716, 'Mills Ltd');" &
+                "INSERT INTO tblTrimMst VALUES (721, 'Button', 717, 719, 'T-721', 'White', '12L', 'Round', 100, 0); INSERT INTO tblProdProcessMst VALUES (722, 'Washing')")
+            samplesSeeded = True
+        End If
+        Sql("INSERT INTO tblSampleHdr (SampNo, SamplesNo, SampDate, BuyerID, GarmentId, CountryID, CompId, Quantity, Style, UserId, EnqNo, CostNo, SeasonId, UOMId, SuppId," &
+            " ImporterID, ReqTime, DelReqDate, Purpose) VALUES (@p0, 9, '2026-03-01 00:00:00', 702, 703, 706, 701, 6, 'S-41', 707, 708, 709, 704, 710, 711, @p1," &
+            " '2026-03-01 10:30:00', '2026-03-10 00:00:00', 'Fit'); INSERT INTO tblSampleAssort VALUES (@p0, 713, 'Red', 'M', 1, 1, 6);" &
+            "INSERT INTO tblSampleFabricDtl VALUES (@p0, 714, 'Body', 713, 703, 6, 1.5, 710, 0.1, 1.6, 715, 'N', 'Y', 'L', 716, 'main', 'Red', 'M', 1);" &
+            "INSERT INTO tblSampleTrims VALUES (@p0, 721, 703, 'M', 6, 1, 0.2, 710, 0, 1, 715, 'N', 'L', 716, 'button', 'Pcs', 1);" &
+            "INSERT INTO tblSampleProdDtl VALUES (@p0, 722, 1); INSERT INTO tblSampApp VALUES (@p0, 'Lab dip', '2026-03-04', 1)", sampNo, importerId)
+    End Sub
+
+    Private Shared Function Values(result As XElement, table As String, ParamArray columns As String()) As String
+        Return String.Join("/", columns.Select(Function(c) result.Descendants(table).Single().Element(c).Value))
+    End Function
+
+    <Fact>
+    Public Sub SampleRet_returns_the_sample_with_its_details_and_an_importer_only_where_there_is_one()
+        SeedSample(41, 712)
+        SeedSample(42, 0)
+        Dim result = CallW("SampleRet", Site.Arg("lngSampNo", 41))
+        Assert.Equal("01/03/2026/Zara/Shirt/India/Callavel/Inditex/10:30:00/Fit", Values(result, "tblHeader", "SampDt", "Buyer", "Garment", "Country", "Company", "Importer", "ReqTime", "Purpose"))
+        Assert.Equal("Red/M/6", Values(result, "tblSampleAssort", "Colour", "ASize", "OrdQty"))
+        Assert.Equal("Woven/Cotton/Twill/40s/15", Values(result, "tblSampleFabricDtls", "ItemType", "Content", "Weaven", "Counts", "Stock"))
+        Assert.Equal("Button/T-721", Values(result, "tblSampleTrims", "ItemDesc", "ItemCode"))
+        Assert.Equal("Washing/Lab dip", Values(result, "tblSampleProdProcess", "ProdName") & "/" & Values(result, "tblSampApp", "AppDesc"))
+        ' The importer is an outer join: a sample without one still comes back, with an empty importer.
+        Assert.Equal("Zara/", Values(CallW("SampleRet", Site.Arg("lngSampNo", 42)), "tblHeader", "Buyer", "Importer"))
+    End Sub
+
+    <Fact>
+    Public Sub SampleTranRet_returns_the_sample_joined_to_its_masters()
+        SeedSample(43, 712)
+        Dim result = CallW("SampleTranRet", Site.Arg("lngSampNo", 43))
+        Assert.Equal("01/03/2026/Callavel/rita/01/02/2026/15/02/2026/Summer/Pieces/Unit A/10/03/2026/10:30:00",
+                     Values(result, "tblHeader", "SampDate", "Company", "UserName", "EnqDt", "CostDt", "Season", "UOMDesc", "UnitName", "DelReqDate", "ReqTime"))
+        Assert.Equal("F-714/Red/Shirt/Cotton/180/Classic/Mills Ltd", Values(result, "tblSampleFabricDtls", "ItemCode", "ColorDesc", "Garment", "Composition", "GSM", "StylishDesc", "AccName"))
+        Assert.Equal("T-721/PCS", Values(result, "tblSampleTrims", "ItemCode", "UomCode"))
+        Assert.Equal("Inditex", Values(result, "tblImporter", "Importer"))
+    End Sub
+
+    ' ---- jobs that read the server's files ----
+
+    Private Shared Function HostPath(ParamArray parts As String()) As String
+        Return Path.Combine({Site.Root, ".run", "host"}.Concat(parts).ToArray())
+    End Function
+
+    ''' <summary>CreateXMLFile saves the document as C:\Target Transaction Files\COMFile.xml, a folder that the server has.</summary>
+    Private Shared Sub CreateXmlFile(spec As String)
+        Directory.CreateDirectory(HostPath("C:", "Target Transaction Files"))
+        CallW("CreateXMLFile", ("xmlDoc", DocXml(spec)))
+    End Sub
+
+    <Fact>
+    Public Sub Buyer_order_is_saved_from_the_server_files_retrieved_and_deleted()
+        Sql("INSERT INTO tblOrderHdr (IpoNo, TAStatus) VALUES (7400, 'N')")
+        Dim nextIpo = CLng(Scalar("SELECT MAX(IpoNo) FROM tblOrderHdr")) + 1
+        CreateXmlFile("tblOrderMst: IpoDate=2026-03-01 CompId BuyerId=2 TotQty=100 FabType=W OpType=New | tblOrderDtl: OrderId=0 CompId BuyerId=2 GarmentIds=3 CountryId=6" &
+                      " OrderNo=PO-74 Style=ST-74 OrderDt=2026-03-01 Unit=Pcs SeasonId=4 ShipDt=2026-05-01 Qty=100 Rate=4 Curr=USD ShipMode=Sea CatId=1 Dest=Hamburg ArtNo=A74 OpType=New")
+        Assert.Equal("true", CallW("BuyerOrderSave", Site.Arg("strOptype", "New"), Site.Arg("lngIPoNo", 0)).Value)
+        Assert.Equal(nextIpo.ToString(), Site.LastCall("rBuyerOrderHdrIns")("@IpoNo"))
+        Assert.Equal(nextIpo.ToString() & "/PO-74/ST-74", String.Join("/", {"@IpoNo", "@OrderNo", "@Style"}.Select(Function(k) Site.LastCall("rBuyerOrderDtlIns")(k))))
+
+        File.WriteAllText(HostPath("C:", "BuyerOrder.Xml"), DocXml("tblBuyerHdr: IPONO=0 CompanyId BuyerId=2 IPODt=2026-03-01 PckDt=2026-04-01 UserId=3 TotalQty=100 WithLc=N" &
+            " Term1=FOB Term2=- OrderType=B Sample=N OpType=New IsAmend=N GarmentType=W | tblBuyerDtl: OrderId=0 GarmentId=3 CompanyId BuyerId=2 SeasonId=4 CountryId=6 OrderNo=PO-75" &
+            " Style=ST-75 ArtNo=A75 Qty=100 Rate=4 Curr=USD Unit=Pcs ShipMode=Sea OrderDt=2026-03-01 ShipDt=2026-05-01 FacDelDt=2026-04-20 Dest=Hamburg CatCode=C1 IsAmend=N" &
+            " | tblInstDtl: Inst=Fold_flat SLNO OpType=New"))
+        Dim ipoNo = CallW("tBuyerOrderSave").Value
+        Assert.Equal(ipoNo & "/PO-75", Site.LastCall("tSaveBuyerOrderDetail")("@IPONO") & "/" & Site.LastCall("tSaveBuyerOrderDetail")("@OrderNo"))
+        Assert.Equal(ipoNo & "/Fold flat", Site.LastCall("kBuyInstSave")("@IPONo") & "/" & Site.LastCall("kBuyInstSave")("@Inst"))
+
+        Assert.Equal(ipoNo, CallW("tBuyerOrderRetrieve", Site.Arg("IPONO", ipoNo)).Descendants("IPONO").Single().Value)
+        Assert.Equal("", CallW("tBuyerOrderDelete", Site.Arg("IPONO", ipoNo)).Value)
+        Assert.Equal(ipoNo, Site.LastCall("tBuyerOrderDelete")("@IPONO"))
+    End Sub
+
+    <Fact>
+    Public Sub BuyerOrder_Ret_writes_the_order_to_the_transaction_file_and_BuyerOrder_Delete_removes_it()
+        Directory.CreateDirectory(HostPath("C:", "Target Transaction Files"))
+        Dim result = CallW("BuyerOrder_Ret", Site.Arg("lngIPoNo", 88))
+        Assert.Equal("88", result.Descendants("IPoNo").Single().Value)
+        Assert.Contains("<IPoNo>88</IPoNo>", File.ReadAllText(HostPath("C:", "Target Transaction Files", "COMFile.xml")))
+        Assert.Equal("true", CallW("BuyerOrder_Delete", Site.Arg("lngIPoNo", 88)).Value)
+        Assert.Equal("88", Site.LastCall("rBuyerOrderDel")("@IPoNo"))
+    End Sub
+
+    <Fact>
+    Public Sub SalesSave_numbers_a_new_purchase_and_saves_its_lines_from_the_transaction_file()
+        Sql("INSERT INTO tblPurHdr (PoNo) VALUES (3100)")
+        Dim nextPo = CLng(Scalar("SELECT MAX(PoNo) FROM tblPurHdr")) + 1
+        CreateXmlFile("tblPurHdr: PoDate=2026-03-01 DelDate=2026-03-20 SupId=15 OpType=New | tblPurDtl: ItemId=31 Rate=2 nQty=10 Amount=20 Unit=Pcs | tblPurDtl: ItemId=32 Rate=3 nQty=5 Amount=15 Unit=Pcs")
+        Assert.Equal("true", CallW("SalesSave", Site.Arg("strOptype", "New"), Site.Arg("lngPoNo", 0)).Value)
+        Assert.Equal(nextPo & "/15", Site.LastCall("rPurhdrIns")("@PoNo") & "/" & Site.LastCall("rPurhdrIns")("@SupId"))
+        Assert.Equal({nextPo & "/1/31", nextPo & "/2/32"}, Site.CallsOf("rPurDtlIns").Skip(Site.CallsOf("rPurDtlIns").Count - 2).Select(Function(c) c("@PoNo") & "/" & c("@PoSNo") & "/" & c("@ItemId")))
+    End Sub
+
+    <Fact>
+    Public Sub OrderSlnoInsert_numbers_the_orders_of_each_IPO_from_one()
+        Sql("INSERT INTO tblOrderDtl VALUES (7501, 31); INSERT INTO tblOrderDtl VALUES (7501, 32); INSERT INTO tblOrderDtl VALUES (7502, 33)")
+        CallW("OrderSlnoInsert")
+        Assert.Equal({"7501/31/1", "7501/32/2", "7502/33/1"}, Site.CallsOf("TempSlnoInsert").Where(Function(c) c("@Ipono").StartsWith("750")).
+                     Select(Function(c) c("@Ipono") & "/" & c("@OrderId") & "/" & c("@OrderSlno")).ToArray().Reverse().Take(3).Reverse())
+    End Sub
+
+    ' ---- error paths that the code checks ----
+
+    Public Shared ReadOnly Property MissingTables As IEnumerable(Of Object())
+        Get
+            Return New List(Of Object()) From {
+                {"rAssortmentInsert", "XmlDoc", "tblAssortHdr: Orderid=63 Color=Red ColorSlNo Qty OrderQty Allow AssortType=R Rate Optype=New ColorId AssortId", "rAssortHdrInsert"},
+                {"bCAssortmentInsert", "XmlDoc", "tblAssortDtl: Orderid=64 Color=Blue ColorSlNo Qty OrderQty ASize=L SizeSlNo Ratio Optype=New OrderSlno ConSlno ColorId", "bCAssortDtlnsert"},
+                {"zBuyerOrderCmnt", "XmlDoc", "tblCommentDtl: TrackId=7 CommentDt=2026-03-02 SubmitDt=2026-03-03 AppDt=2026-03-04 Comments=c Remarks=- OpType=New", "zBuyerCmntsDtl"}
+            }
+        End Get
+    End Property
+
+    <Theory, MemberData(NameOf(MissingTables))>
+    Public Sub A_document_without_the_table_the_save_starts_from_returns_the_error_and_saves_nothing(method As String, arg As String, spec As String, proc As String)
+        Dim before = Site.CallsOf(proc).Count
+        Assert.Contains("Object reference", CallW(method, (arg, DocXml(spec))).Value)
+        Assert.Equal(before, Site.CallsOf(proc).Count)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateCriticalPath_without_details_rolls_back_and_returns_false()
+        Dim taNo = CInt(CallW("InsertCriticalPath", DataSetArg("CriticalPathS", CriticalPath(0, False, 0, 73, "ST-73", True))).Value)
+        Assert.Equal("false", CallW("UpdateCriticalPath", DataSetArg("CriticalPathS", CriticalPath(taNo, False, 0, 73, "ST-74", False))).Value)
+        Assert.Equal("ST-73", Scalar("SELECT Style FROM tblCPhdr WHERE TANo = @p0", taNo))
+        Assert.Equal(2, UserRows(taNo).Length)
+    End Sub
+
+    ' ---- rules the jobs rest on ----
+
+    <Fact>
+    Public Sub Editing_buyer_comments_deletes_the_details_before_writing_them_under_the_same_number()
+        Dim result = CallW("zBuyerOrderCmnt", ("XmlDoc", DocXml("tblCommentHdr: CommentNo=31 CommentDt=2026-03-02 GarmentId=3 SeasonId=4 OrderNo=PO-5 Style=ST-5 ArtNo=A5 Type=B" &
+            " CompanyId BuyerId=2 Refer=r OpType=Edit | tblCommentDtl: TrackId=8 CommentDt=2026-03-02 SubmitDt=2026-03-03 AppDt=2026-03-04 Comments=refit Remarks=- OpType=Edit")))
+        Assert.Equal("31", result.Value)
+        Assert.Equal({"31/8/Delete", "31/8/Edit"}, Site.CallsOf("zBuyerCmntsDtl").Skip(Site.CallsOf("zBuyerCmntsDtl").Count - 2).Select(Function(c) c("@CommentNo") & "/" & c("@TrackId") & "/" & c("@OpType")))
+    End Sub
+
+    <Fact>
+    Public Sub An_approved_pre_costing_is_also_saved_as_factory_costing()
+        Dim result = CallW("bPreCostingSave", ("xmlDoc", DocXml("tblPreCostHdr: " & PreCostHdr.Replace("AppFlag=N", "AppFlag=Y").Replace("Style=ST-20", "Style=ST-21") &
+            " Approved=Y FinFactoryPrice=4 Ref_CostNo=0")), Site.Arg("BoolFactory", "false"))
+        Assert.True(CLng(result.Elements().Last().Value) > 0)
+        Dim factory = Site.LastCall("bFactoryCostingHdrSave")
+        Assert.Equal("ST-21/1/Y", factory("@Style") & "/" & factory("@FromCosting") & "/" & factory("@Approved"))
+    End Sub
+
+    <Fact>
+    Public Sub Deleting_an_order_cancellation_reopens_it_and_saves_no_lines()
+        Dim before = Site.CallsOf("VOrderCancelDtlSave").Count
+        Dim result = CallW("VOrderCancellationSave", ("xmlDoc", DocXml("tblCancelHdr: OpType=Delete CancelId=55 CancelDt=2026-03-06 Orderid=33 Reason=late TotQty=10 TotHoldQty=0 Cancelby=3")))
+        Assert.Equal("55", result.Value)
+        Assert.Equal("55/0", Site.LastCall("bordCancelUpd")("@CancelId") & "/" & Site.LastCall("bordCancelUpd")("@Type"))
+        Assert.Equal("Delete", Site.LastCall("VOrderCancelHdrSave")("@OpType"))
+        Assert.Equal(before, Site.CallsOf("VOrderCancelDtlSave").Count)
+    End Sub
+
+    <Fact>
+    Public Sub Editing_an_enquiry_keeps_its_number()
+        Dim result = CallW("kEnquirySave", ("xmlDoc", DocXml("tblEnqHdr: " & EnqHdr.Replace("EnqNo=0", "EnqNo=12").Replace("OpType=New", "OpType=Edit") &
+            " | tblEnqFabricDtl: SLNO FabType=W Content=Linen Reference=R1 Design=D Counts=60s Width=58 Cons=1.2 Unit=M OpType=Edit")))
+        Assert.Equal("12", result.Value)
+        Assert.Equal("12/Linen", Site.LastCall("kEnqFabricDtlSave")("@EnqNo") & "/" & Site.LastCall("kEnqFabricDtlSave")("@Content"))
+    End Sub
+
     ' ---- posted columns of the larger documents ----
 
     Private Const BuyerHdrV2 = "tblBuyerHdr: IPONO=0 CompanyId BuyerId=2 IPODt=2026-03-01 PckDt=2026-04-01 UserId=3 TotalQty=100 WithLc=N Term1=FOB Term2=- IsAmend=N GarmentType=W Amendby=0" &

@@ -27,7 +27,7 @@ Public Class Database
     End Sub
 
     Private Shared Function Bare(name As String) As String
-        Return name.Split("."c).Last().Trim("["c, "]"c)
+        Return name.Split("."c).Last().Trim().Trim("["c, "]"c) ' SQL Server ignores trailing spaces in a name
     End Function
 
     Public Function ExecuteSql(sql As String, params As List(Of RpcParam)) As Outcome
