@@ -214,10 +214,10 @@ Public Class MastersTests
         Assert.Equal(before + 1, Calls("ARepBuyerMst"))
 
         ' buyers in the user's log come flagged (BuyerControl 1), the others with 0
-        Site.Query("INSERT INTO tblBuyerMst (BuyerId, Buyer, ShCode) VALUES (701, 'Alpha', 'AL'), (702, 'Beta', 'BE')")
-        Site.Query("INSERT INTO tblBuyerLog (BuyerId, UserId, SLNO) VALUES (702, 71, 1)")
+        Site.Query("INSERT INTO tblBuyerMst (BuyerId, Buyer, ShCode) VALUES (7701, 'Alpha', 'AL'), (7702, 'Beta', 'BE')")
+        Site.Query("INSERT INTO tblBuyerLog (BuyerId, UserId, SLNO) VALUES (7702, 71, 1)")
         Dim rows = Site.Call(WS, "BuyerRet", Site.Arg("lngUserID", 71)).Descendants("tblBuyerDtl").
-            ToDictionary(Function(e) e.Element("Buyer").Value, Function(e) e.Element("BuyerControl").Value)
+            Where(Function(e) {"Alpha", "Beta"}.Contains(e.Element("Buyer").Value)).ToDictionary(Function(e) e.Element("Buyer").Value, Function(e) e.Element("BuyerControl").Value)
         Assert.Equal("0", rows("Alpha"))
         Assert.Equal("1", rows("Beta"))
 
