@@ -1,7 +1,5 @@
-Imports System.Xml
-
 Module modCommon
-    Public Function cnvtToDs(ByVal xdoc As XmlDocument) As DataSet
+    Public Function cnvtToDs(ByVal xdoc As Xml.XmlDocument) As DataSet
         Return New WovenService().cnvtToDs(xdoc)
     End Function
 End Module
