@@ -162,15 +162,15 @@ Partial Public Class WovenService
                 drSub("Color") = ""
 
                 If Val(CutSlipNo) = 0 Then
-                    dtSizeTable = GetSizeWiseRet(lngOrderId, DT.Rows(i)("Color"), lngWoNo, "Y", 0)
+                    dtSizeTable = GetSizeWiseRet(lngOrderId, DT.Rows(i)("ColorId"), lngWoNo, "Y", 0)
                 Else
-                    dtSizeTable = GetSizeWiseRet(lngOrderId, DT.Rows(i)("Color"), lngWoNo, "R", CutSlipNo)
+                    dtSizeTable = GetSizeWiseRet(lngOrderId, DT.Rows(i)("ColorId"), lngWoNo, "R", CutSlipNo)
                 End If
 
                 For ii = 0 To dtColorTable.Rows.Count - 1
-                    drRow(ii + 1) = Val(dtSizeTable.Rows(ii)("OrderQty"))
-                    drDetailRow(ii + 1) = Val(dtSizeTable.Rows(ii)("EnterQty"))
-                    drSub(ii + 1) = Val(dtSizeTable.Rows(ii)("BalQty"))
+                    drRow(ii + 8) = Val(dtSizeTable.Rows(ii)("OrderQty"))
+                    drDetailRow(ii + 8) = Val(dtSizeTable.Rows(ii)("EnterQty"))
+                    drSub(ii + 8) = Val(dtSizeTable.Rows(ii)("BalQty"))
                 Next
 
                 dtTable.Rows.Add(drRow)

@@ -158,7 +158,9 @@ Public Class Database
     Private Shared ReadOnly Rewrites As KeyValuePair(Of Regex, String)() = {
         R("\bisnull\s*\(", "ifnull("), ' isnull(a, b)
         R("\bgetdate\s*\(\s*\)", "datetime('now', 'localtime')"), ' getdate()
-        R("\bdbo\.", "") ' the owner prefix dbo.
+        R("\bdbo\.", ""), ' the owner prefix dbo.
+        R("\bupdate\s+(\w+)\s+set\s+([^()]+?)\s+from\s+\1\s+(?:as\s+)?(\w+)\s*,\s*", "UPDATE $1 AS $3 SET $2 FROM "), ' update X set ... from X A, Y B where ...
+        R("(?<=[^\s;])\s+(?=(?:update\s+\w+\s+set|delete\s+from)\s)", "; ") ' statements of one batch run together without ';'
     }
 
     ''' <summary>Turns the T-SQL forms that the code's given SQL uses into SQLite's.</summary>
