@@ -267,7 +267,7 @@ Public Class MerchandisingTests
 
     <Fact>
     Public Sub Critical_path_of_a_bulk_order_is_inserted_updated_and_deleted()
-        Sql("INSERT INTO tblOrderHdr (IpoNo, TAStatus) VALUES (701, 'N'); INSERT INTO ViewColorStylewise VALUES (701, 11); INSERT INTO ViewColorStylewise VALUES (701, 12)")
+        Sql("INSERT INTO tblOrderHdr (IpoNo, TAStatus) VALUES (701, 'N'); INSERT INTO ViewColorStylewise (IPOno, ColorID) VALUES (701, 11); INSERT INTO ViewColorStylewise (IPOno, ColorID) VALUES (701, 12)")
         Dim taNo = CInt(CallW("InsertCriticalPath", DataSetArg("CriticalPathS", CriticalPath(0, True, 701, 0, "ST-70", True))).Value)
         Assert.Equal("ST-70/B/S/B", String.Join("/", Sql("SELECT Style, Type, PlanDtBasedOn, PlanDtType FROM tblCPhdr WHERE TANo = @p0", taNo).Rows(0).ItemArray))
         Assert.Equal({"1/5/2026-03-06 00:00:00/C", "2/4/2026-03-10 00:00:00/D"},
@@ -312,8 +312,8 @@ Public Class MerchandisingTests
 
     <Fact>
     Public Sub GetTaskAssignMent_lists_tracks_with_their_dependency_or_none()
-        Sql("INSERT INTO tblTrackMst VALUES (501, 'Cutting'); INSERT INTO tblTrackMst VALUES (502, 'Sewing');" &
-            "INSERT INTO tblTrackAssign VALUES (501, 'B', 0, 2, 1); INSERT INTO tblTrackAssign VALUES (502, 'B', 501, 3, 2)")
+        Sql("INSERT INTO tblTrackMst (TrackId, TrackName) VALUES (501, 'Cutting'); INSERT INTO tblTrackMst (TrackId, TrackName) VALUES (502, 'Sewing');" &
+            "INSERT INTO tblTrackAssign (TrackId, Type, DependID, Days, slNo) VALUES (501, 'B', 0, 2, 1); INSERT INTO tblTrackAssign (TrackId, Type, DependID, Days, slNo) VALUES (502, 'B', 501, 3, 2)")
         Dim rows = CallW("GetTaskAssignMent").Descendants("Table").Where(Function(t) CInt(t.Element("TrackId").Value) > 500).ToList()
         Assert.Equal({"Cutting/", "Sewing/Cutting"}, rows.Select(Function(t) t.Element("TrackName").Value & "/" & t.Element("Depend").Value))
     End Sub
@@ -322,9 +322,9 @@ Public Class MerchandisingTests
 
     <Fact>
     Public Sub BuyerCmntRet_returns_the_comment_header_and_dated_details()
-        Sql("INSERT INTO tblBuyerMst (BuyerId, Buyer) VALUES (602, 'Zara'); INSERT INTO tblGarmentMst VALUES (603, 'Shirt'); INSERT INTO tblSeasonMst VALUES (604, 'Summer');" &
-            "INSERT INTO tblCommentHdr VALUES (31, 602, 603, 604); INSERT INTO tblTrackMst VALUES (605, 'Fit');" &
-            "INSERT INTO tblCommentDtl VALUES (31, 605, '2026-03-05 00:00:00', '2026-03-06 00:00:00', '2026-03-07 00:00:00', 'fits', 'ok', 1)")
+        Sql("INSERT INTO tblBuyerMst (BuyerId, Buyer) VALUES (602, 'Zara'); INSERT INTO tblGarmentMst (GarmentId, Garment) VALUES (603, 'Shirt'); INSERT INTO tblSeasonMst (SeasonId, Season) VALUES (604, 'Summer');" &
+            "INSERT INTO tblCommentHdr (CommentNo, BuyerId, GarmentId, SeasonId) VALUES (31, 602, 603, 604); INSERT INTO tblTrackMst (TrackId, TrackName) VALUES (605, 'Fit');" &
+            "INSERT INTO tblCommentDtl (CommentNo, TrackId, CommentDt, SubmitDt, AppDt, Comments, Remarks, SlNo) VALUES (31, 605, '2026-03-05 00:00:00', '2026-03-06 00:00:00', '2026-03-07 00:00:00', 'fits', 'ok', 1)")
         Dim result = CallW("BuyerCmntRet", Site.Arg("IntCommentNo", 31))
         Assert.Equal("Zara/Shirt/Summer", String.Join("/", {"Buyer", "Garment", "Season"}.Select(Function(c) result.Descendants("Header").Single().Element(c).Value)))
         Assert.Equal("Fit/05/03/2026/06/03/2026/fits", String.Join("/", {"TrackName", "CommentDt", "SubmitDt", "Comments"}.Select(Function(c) result.Descendants("Details").Single().Element(c).Value)))
@@ -335,22 +335,22 @@ Public Class MerchandisingTests
     ''' <summary>A sample with its assortment, fabric, trim, process and approval rows, and the masters they point to.</summary>
     Private Shared Sub SeedSample(sampNo As Integer, importerId As Integer)
         If Not samplesSeeded Then
-            Sql("INSERT INTO tblCompanyMst VALUES (701, 'Callavel'); INSERT INTO tblBuyerMst (BuyerId, Buyer) VALUES (702, 'Zara'); INSERT INTO tblBuyerMst (BuyerId, Buyer) VALUES (712, 'Inditex');" &
-                "INSERT INTO tblGarmentMst VALUES (703, 'Shirt'); INSERT INTO tblSeasonMst VALUES (704, 'Summer'); INSERT INTO tblCountryMst VALUES (706, 'India');" &
-                "INSERT INTO tblUserMst (UserId, UserName) VALUES (707, 'rita'); INSERT INTO tblEnqHdr VALUES (708, 3, '2026-02-01 00:00:00'); INSERT INTO CostHdr VALUES (709, 4, '2026-02-15 00:00:00');" &
-                "INSERT INTO tblUomMst VALUES (710, 'Pieces', 'PCS'); INSERT INTO KPurchaseUnit VALUES (711, 'Unit A'); INSERT INTO tblColorMst VALUES (713, 'Red');" &
-                "INSERT INTO tblFabricMst VALUES (714, 'F-714', 717, 718, 719, 720, 2.5, '58', 10, 5, '180'); INSERT INTO tblTypeMst VALUES (717, 'Woven');" &
-                "INSERT INTO tblTypeMst VALUES (718, 'Twill'); INSERT INTO tblContentMst VALUES (719, 'Cotton'); INSERT INTO tblCountMst VALUES (720, '40s');" &
-                "INSERT INTO tblStylishMst VALUES (715, 'Classic'); INSERT INTO tblGenMst VALUES (716, 'Mills Ltd');" &
-                "INSERT INTO tblTrimMst VALUES (721, 'Button', 717, 719, 'T-721', 'White', '12L', 'Round', 100, 0); INSERT INTO tblProdProcessMst VALUES (722, 'Washing')")
+            Sql("INSERT INTO tblCompanyMst (CompanyID, Company) VALUES (701, 'Callavel'); INSERT INTO tblBuyerMst (BuyerId, Buyer) VALUES (702, 'Zara'); INSERT INTO tblBuyerMst (BuyerId, Buyer) VALUES (712, 'Inditex');" &
+                "INSERT INTO tblGarmentMst (GarmentId, Garment) VALUES (703, 'Shirt'); INSERT INTO tblSeasonMst (SeasonId, Season) VALUES (704, 'Summer'); INSERT INTO tblCountryMst (CountryID, Country) VALUES (706, 'India');" &
+                "INSERT INTO tblUserMst (UserId, UserName) VALUES (707, 'rita'); INSERT INTO tblEnqHdr (EnqNo, EnqsNo, EnqDt) VALUES (708, 3, '2026-02-01 00:00:00'); INSERT INTO CostHdr (CostNo, CostsNo, CostDt) VALUES (709, 4, '2026-02-15 00:00:00');" &
+                "INSERT INTO tblUomMst (UOMId, UOMDesc, UOMCode) VALUES (710, 'Pieces', 'PCS'); INSERT INTO KPurchaseUnit (TypeId, UnitName) VALUES (711, 'Unit A'); INSERT INTO tblColorMst (ColorId, ColorDesc) VALUES (713, 'Red');" &
+                "INSERT INTO tblFabricMst (FabID, ItemCode, TypeID, WeavenID, ContentID, CountID, Rate, Width, OpStock, StockQty, GSM) VALUES (714, 'F-714', 717, 718, 719, 720, 2.5, '58', 10, 5, '180'); INSERT INTO tblTypeMst (TypeID, ItemType) VALUES (717, 'Woven');" &
+                "INSERT INTO tblTypeMst (TypeID, ItemType) VALUES (718, 'Twill'); INSERT INTO tblContentMst (ContentID, Content) VALUES (719, 'Cotton'); INSERT INTO tblCountMst (CountID, Counts) VALUES (720, '40s');" &
+                "INSERT INTO tblStylishMst (StylishId, StylishDesc) VALUES (715, 'Classic'); INSERT INTO tblGenMst (AccId, AccName) VALUES (716, 'Mills Ltd');" &
+                "INSERT INTO tblTrimMst (TrimID, ItemDesc, TypeID, ContentID, ItemCode, ITColor, ITSize, ITStyle, OpStock, StockQty) VALUES (721, 'Button', 717, 719, 'T-721', 'White', '12L', 'Round', 100, 0); INSERT INTO tblProdProcessMst (ProdProcessId, ProdName) VALUES (722, 'Washing')")
             samplesSeeded = True
         End If
         Sql("INSERT INTO tblSampleHdr (SampNo, SamplesNo, SampDate, BuyerID, GarmentId, CountryID, CompId, Quantity, Style, UserId, EnqNo, CostNo, SeasonId, UOMId, SuppId," &
             " ImporterID, ReqTime, DelReqDate, Purpose) VALUES (@p0, 9, '2026-03-01 00:00:00', 702, 703, 706, 701, 6, 'S-41', 707, 708, 709, 704, 710, 711, @p1," &
-            " '2026-03-01 10:30:00', '2026-03-10 00:00:00', 'Fit'); INSERT INTO tblSampleAssort VALUES (@p0, 713, 'Red', 'M', 1, 1, 6);" &
-            "INSERT INTO tblSampleFabricDtl VALUES (@p0, 714, 'Body', 713, 703, 6, 1.5, 710, 0.1, 1.6, 715, 'N', 'Y', 'L', 716, 'main', 'Red', 'M', 1);" &
-            "INSERT INTO tblSampleTrims VALUES (@p0, 721, 703, 'M', 6, 1, 0.2, 710, 0, 1, 715, 'N', 'L', 716, 'button', 'Pcs', 1);" &
-            "INSERT INTO tblSampleProdDtl VALUES (@p0, 722, 1); INSERT INTO tblSampApp VALUES (@p0, 'Lab dip', '2026-03-04', 1)", sampNo, importerId)
+            " '2026-03-01 10:30:00', '2026-03-10 00:00:00', 'Fit'); INSERT INTO tblSampleAssort (SampNo, ColorId, Colour, ASize, SizeSlNo, ColorSlNo, OrdQty) VALUES (@p0, 713, 'Red', 'M', 1, 1, 6);" &
+            "INSERT INTO tblSampleFabricDtl (SampNo, FabID, Position, Fabric_ColorId, Garment_ColorId, Qty, Cons, UOMId, Allow, TotCons, StylishId, FromQuasanix, MainFabric, Source, SuppId, Remarks, Color, Unit, SLNO) VALUES (@p0, 714, 'Body', 713, 703, 6, 1.5, 710, 0.1, 1.6, 715, 'N', 'Y', 'L', 716, 'main', 'Red', 'M', 1);" &
+            "INSERT INTO tblSampleTrims (SampNo, TrimID, Garment_ColorId, GrSize, Qty, Cons, Price, UOMId, Allow, TotCons, StylishId, FromQuasanix, Source, SuppId, Remarks, Unit, TSLNO) VALUES (@p0, 721, 703, 'M', 6, 1, 0.2, 710, 0, 1, 715, 'N', 'L', 716, 'button', 'Pcs', 1);" &
+            "INSERT INTO tblSampleProdDtl (SampNo, ProdProcessID, SLNO) VALUES (@p0, 722, 1); INSERT INTO tblSampApp (SampNo, AppDesc, ExpDt, SLNO) VALUES (@p0, 'Lab dip', '2026-03-04', 1)", sampNo, importerId)
     End Sub
 
     Private Shared Function Values(result As XElement, table As String, ParamArray columns As String()) As String
@@ -439,7 +439,7 @@ Public Class MerchandisingTests
 
     <Fact>
     Public Sub OrderSlnoInsert_numbers_the_orders_of_each_IPO_from_one()
-        Sql("INSERT INTO tblOrderDtl VALUES (7501, 31); INSERT INTO tblOrderDtl VALUES (7501, 32); INSERT INTO tblOrderDtl VALUES (7502, 33)")
+        Sql("INSERT INTO tblOrderDtl (IpoNo, OrderId) VALUES (7501, 31); INSERT INTO tblOrderDtl (IpoNo, OrderId) VALUES (7501, 32); INSERT INTO tblOrderDtl (IpoNo, OrderId) VALUES (7502, 33)")
         CallW("OrderSlnoInsert")
         Assert.Equal({"7501/31/1", "7501/32/2", "7502/33/1"}, Site.CallsOf("TempSlnoInsert").Where(Function(c) c("@Ipono").StartsWith("750")).
                      Select(Function(c) c("@Ipono") & "/" & c("@OrderId") & "/" & c("@OrderSlno")).ToArray().Reverse().Take(3).Reverse())

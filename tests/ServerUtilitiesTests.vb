@@ -180,7 +180,7 @@ Public Class ServerUtilitiesTests
             Assert.Equal("Data Source=127.0.0.1,1;Initial Catalog=Other", Setting("ConnectionString"))
         Finally
             File.WriteAllBytes(config, original)
+            Site.Restart()
         End Try
-        Site.Call("Service1", "HelloWorld")
     End Sub
 End Class

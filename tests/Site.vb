@@ -16,6 +16,11 @@ Public Class Site
         If Not output.Contains(Url) Then Throw New InvalidOperationException("start failed: " & output)
     End Sub
 
+    ''' <summary>Starts the site afresh: on Mono the host stops answering once a change to Web.config restarts the application.</summary>
+    Public Shared Sub Restart()
+        RunStart("")
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         RunStart("stop")
     End Sub
