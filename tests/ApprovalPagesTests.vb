@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Net
-
 ' The approval pages, opened by URL as the link in a mail opens them.
 <Collection("site")>
 Public Class ApprovalPagesTests

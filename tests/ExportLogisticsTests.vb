@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ' Export documents and logistics (area export-logistics): each job over SOAP, as its users run it.
 ' A call is written as its arguments, "|" between them:
 '   "name"                      a number of its own,

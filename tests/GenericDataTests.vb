@@ -1,6 +1,3 @@
-Imports System.Data
-Imports System.IO
-
 ' The pass-through data methods: SQL text and procedures named by the caller, and the USP_ savers.
 <Collection("site")>
 Public Class GenericDataTests

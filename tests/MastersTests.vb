@@ -1,7 +1,5 @@
 ' Jobs of the masters area (season, stylish, buyer, company, UOM, parameters ... and the Rep...Mst look-ups),
 ' run over SOAP on the started site as users run them, checked on what came back and on what reached the stand-in.
-Imports System.Data
-Imports System.IO
 
 ''' <summary>A master job of the usual shape: save a posted row, read it back, delete it; each step optional.</summary>
 Public Class MasterJob

@@ -1,7 +1,3 @@
-Imports System.Data
-Imports System.IO
-Imports System.Runtime.CompilerServices
-
 ' Merchandising and critical path (WovenService): each job over SOAP, with what reached the SQL Server stand-in.
 <Collection("site")>
 Public Class MerchandisingTests

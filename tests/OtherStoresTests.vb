@@ -1,5 +1,3 @@
-Imports System.IO
-
 ' Other purchase, processes, DC in/out, bills, budgets, lots, jobs, machines and tax details (WovenService):
 ' each job called over SOAP as its users run it, checked on what came back and on what reached the stand-in.
 <Collection("site")>

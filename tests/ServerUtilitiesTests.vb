@@ -1,5 +1,3 @@
-Imports System.IO
-
 ' Files, images, users and rights, configuration, and the other utility methods.
 <Collection("site")>
 Public Class ServerUtilitiesTests

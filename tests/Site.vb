@@ -1,9 +1,3 @@
-Imports System.Data
-Imports System.Data.SqlClient
-Imports System.IO
-Imports System.Net
-Imports System.Text
-
 ''' <summary>Starts the site once through the repository's start script, as users do, and stops it after.</summary>
 Public Class Site
     Implements IDisposable

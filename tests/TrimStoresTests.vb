@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ' Trim stores and purchase (area stores-trim): each job over SOAP, then the error paths and rules the code checks.
 <Collection("site")>
 Public Class TrimStoresTests

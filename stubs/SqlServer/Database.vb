@@ -1,8 +1,6 @@
 ' Part of the SQL Server stand-in: the data, in an SQLite database made fresh from Schema.sql at each start.
 ' SQL text runs in SQLite after the rewrites below; a procedure that Schema.sql defines runs its body;
 ' any other procedure call is recorded in the table ProcCall and answered with its own input.
-Imports System.Text.RegularExpressions
-Imports Mono.Data.Sqlite
 
 Public Class Database
     Private ReadOnly connection As SqliteConnection

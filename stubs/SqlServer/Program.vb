@@ -1,9 +1,6 @@
 ' A stand-in for Microsoft SQL Server, which can't be had here: it speaks the TDS protocol that
 ' System.Data.SqlClient uses, on 127.0.0.1, and keeps its data in SQLite (Mono.Data.Sqlite).
 ' Usage: mono SqlServerStandIn.exe PORT SCHEMA.sql
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 
 Module Program
     Function Main(args As String()) As Integer

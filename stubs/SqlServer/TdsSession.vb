@@ -1,6 +1,4 @@
 ' Part of the SQL Server stand-in: one client connection speaking TDS 7.4 (MS-TDS), without encryption.
-Imports System.Globalization
-Imports System.Net.Sockets
 
 ''' <summary>A parameter as a client sent it in an RPC request.</summary>
 Public Class RpcParam
