@@ -16,11 +16,6 @@ Public Class FabricStoresTests
         Return If(e Is Nothing, Nothing, e.Value)
     End Function
 
-    Private Shared Function LastCalls(proc As String, count As Integer) As List(Of Dictionary(Of String, String))
-        Dim calls = Site.CallsOf(proc)
-        Return calls.Skip(calls.Count - count).ToList()
-    End Function
-
     ''' <summary>Asserts that a retrieval sent each value to its procedure and got it back in the returned document.</summary>
     Private Shared Sub AssertSentAndEchoed(result As XElement, proc As String, ParamArray pairs As String())
         Dim sent = Site.LastCall(proc)
@@ -404,14 +399,14 @@ Public Class FabricStoresTests
     <Fact>
     Public Sub Editing_a_receipt_reverses_its_balances_before_saving_and_multi_receipts_use_their_own_update()
         Woven("kFabRecSave", ReceiptDoc(4109, "Edit", 820), A("Type", 0))
-        Dim updates = LastCalls("kFabRecUpdate", 2)
+        Dim updates = Site.LastCalls("kFabRecUpdate", 2)
         Assert.Equal({"820", "0", "4109"}, {updates(0)("@RecNO"), updates(0)("@IntType"), updates(0)("@PONO")})
         Assert.Equal({"820", "1", "4109"}, {updates(1)("@RecNO"), updates(1)("@IntType"), updates(1)("@PONO")})
 
         Dim plain = Site.CallsOf("kFabRecUpdate").Count
         Assert.Equal("821", Woven("kFabRecSave", ReceiptDoc(4109, "Edit", 821), A("Type", 1)).Value)
         Assert.Equal(plain, Site.CallsOf("kFabRecUpdate").Count)
-        Dim multi = LastCalls("kMultiFabRecUpdate", 2)
+        Dim multi = Site.LastCalls("kMultiFabRecUpdate", 2)
         Assert.Equal({"821", "0", "0"}, {multi(0)("@RecNO"), multi(0)("@IntType"), multi(0)("@PONO")})
         Assert.Equal({"821", "1", "0"}, {multi(1)("@RecNO"), multi(1)("@IntType"), multi(1)("@PONO")})
     End Sub

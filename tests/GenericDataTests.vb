@@ -8,15 +8,6 @@ Public Class GenericDataTests
         Return ("Parameters", "<SqlParameter><ParameterName>" & name & "</ParameterName><Value " & XsiString & ">" & value & "</Value></SqlParameter>")
     End Function
 
-    ''' <summary>A DataSet argument, as a .NET client sends it: its schema, then its diffgram.</summary>
-    Private Shared Function DataSetArg(name As String, ds As DataSet) As (String, String)
-        Dim schema As New StringWriter(), data As New StringWriter()
-        ds.WriteXmlSchema(schema)
-        ds.WriteXml(data, XmlWriteMode.DiffGram)
-        Dim rows = XDocument.Parse(data.ToString()).Root.ToString().Replace("<" & ds.DataSetName & ">", "<" & ds.DataSetName & " xmlns="""">")
-        Return (name, XDocument.Parse(schema.ToString()).Root.ToString() & rows)
-    End Function
-
     Private Shared Function Table(name As String, columns As String(), ParamArray rows As Object()()) As DataTable
         Dim t As New DataTable(name)
         For Each c In columns
@@ -28,10 +19,6 @@ Public Class GenericDataTests
         Return t
     End Function
 
-    Private Shared Function Values(result As XElement, name As String) As List(Of String)
-        Return result.Descendants().Where(Function(e) e.Name.LocalName = name).Select(Function(e) e.Value).ToList()
-    End Function
-
     <Theory>
     <InlineData("WovenService", "ExecuteQuery")>
     <InlineData("ExportServ", "ExecuteQuery")>
@@ -41,7 +28,7 @@ Public Class GenericDataTests
         Site.Query("CREATE TABLE IF NOT EXISTS Colour (Id INT, Name TEXT)")
         Site.Query("INSERT INTO Colour VALUES (@p0, @p1)", 31, method & service)
         Dim result = Site.Call(service, method, Site.Arg("StrQry", "SELECT Name FROM Colour WHERE Id = 31"))
-        Assert.Contains(method & service, Values(result, "Name"))
+        Assert.Contains(method & service, Site.Values(result, "Name"))
     End Sub
 
     <Fact>
@@ -60,11 +47,10 @@ Public Class GenericDataTests
 
     <Fact>
     Public Sub RemoteQuery_runs_on_the_connection_the_caller_names()
-        Dim config = XDocument.Load(Path.Combine(Site.Root, "src", "Web.config"))
-        Dim connection = config.Descendants("add").First(Function(e) e.@key = "ConnectionString").@value
+        Dim connection = Site.Setting("ConnectionString")
         Dim result = Site.Call("WovenService", "RemoteQuery", Site.Arg("StrQry", "SELECT 'remote' AS Answer"), Site.Arg("UseWeb", "false"),
                                Site.Arg("Connection", connection & ";Initial Catalog="), Site.Arg("DataBase", "Woven"))
-        Assert.Equal({"remote"}, Values(result, "Answer"))
+        Assert.Equal({"remote"}, Site.Values(result, "Answer"))
     End Sub
 
     <Theory>
@@ -81,7 +67,7 @@ Public Class GenericDataTests
     Public Sub Procedure_methods_pass_a_parameter_array_on_to_the_procedure()
         Dim result = Site.Call("WovenService", "FillDatasetFromProcedure", Site.Arg("ProcedureName", "rBuyerRet"), OneParameter("@BuyerCode", "B-17"))
         Assert.Equal("B-17", Site.LastCall("rBuyerRet")("@BuyerCode"))
-        Assert.Equal({"B-17"}, Values(result, "BuyerCode"))
+        Assert.Equal({"B-17"}, Site.Values(result, "BuyerCode"))
         Site.Call("WovenService", "ReturnDatasetFromProcedure", Site.Arg("ProcedureName", "rBuyerList"), OneParameter("@BuyerCode", "B-18"))
         Assert.Equal("B-18", Site.LastCall("rBuyerList")("@BuyerCode"))
         Assert.Equal("", Site.Call("WovenService", "ExecuteProcedure", Site.Arg("ProcedureName", "rBuyerDel"), OneParameter("@BuyerCode", "B-19")).Value)
@@ -95,14 +81,14 @@ Public Class GenericDataTests
         Assert.Equal("", Site.Call("WovenService", "EcecuteQuery", Site.Arg("Query", "CREATE TABLE Gauge (G INT); INSERT INTO Gauge VALUES (12)")).Value)
         Assert.Equal(12L, CLng(Site.Query("SELECT G FROM Gauge").Rows(0)(0)))
         Dim result = Site.Call("WovenService", "FillDatasetFromQuery", Site.Arg("Query", "SELECT G FROM Gauge"))
-        Assert.Equal({"12"}, Values(result, "G"))
+        Assert.Equal({"12"}, Site.Values(result, "G"))
     End Sub
 
     <Fact>
     Public Sub Rejected_sql_comes_back_as_the_methods_error_text_or_table()
         Assert.Contains("NoSuchTable", Site.Call("WovenService", "EcecuteQuery", Site.Arg("Query", "DELETE FROM NoSuchTable")).Value)
-        Assert.Contains("NoSuchTable", Values(Site.Call("WovenService", "FillDatasetFromQuery", Site.Arg("Query", "SELECT * FROM NoSuchTable")), "Message").Single())
-        Assert.Contains("NoSuchTable", Values(Site.Call("WovenService", "RemoteQuery", Site.Arg("StrQry", "SELECT * FROM NoSuchTable"),
+        Assert.Contains("NoSuchTable", Site.Values(Site.Call("WovenService", "FillDatasetFromQuery", Site.Arg("Query", "SELECT * FROM NoSuchTable")), "Message").Single())
+        Assert.Contains("NoSuchTable", Site.Values(Site.Call("WovenService", "RemoteQuery", Site.Arg("StrQry", "SELECT * FROM NoSuchTable"),
                                                         Site.Arg("UseWeb", "true"), Site.Arg("Connection", ""), Site.Arg("DataBase", "")), "Message").Single())
     End Sub
 
@@ -110,7 +96,7 @@ Public Class GenericDataTests
     Public Sub FillDatasetFromProcedureForTAStatusLogin_sends_the_user_and_status()
         Dim result = Site.Call("WovenService", "FillDatasetFromProcedureForTAStatusLogin", Site.Arg("StrProcName", "vTAStatusLogin"), Site.Arg("IntUserId", 14), Site.Arg("StrStatus", "Open"))
         Assert.Equal("14", Site.LastCall("vTAStatusLogin")("@UserID"))
-        Assert.Equal({"Open"}, Values(result, "Status"))
+        Assert.Equal({"Open"}, Site.Values(result, "Status"))
     End Sub
 
     <Fact>
@@ -125,7 +111,7 @@ Public Class GenericDataTests
     Public Sub MasterSave_sends_the_document_to_the_named_procedure()
         Dim ds As New DataSet("Doc")
         ds.Tables.Add(Table("tblCurrencyMst", {"CurrId", "Currency"}, New Object() {"0", "INR"}))
-        Assert.Equal("", Site.Call("WovenService", "MasterSave", Site.Arg("ProcName", "USP_tblCurrencyMst"), DataSetArg("GetDocXMll", ds),
+        Assert.Equal("", Site.Call("WovenService", "MasterSave", Site.Arg("ProcName", "USP_tblCurrencyMst"), Site.DataSetArg("GetDocXMll", ds),
                                    Site.Arg("AutoGenrateId", 0), Site.Arg("OpType", "New")).Value)
         Dim sent = Site.LastCall("USP_tblCurrencyMst")
         Assert.Contains("<Currency>INR</Currency>", sent("@GetDoc"))
@@ -139,7 +125,7 @@ Public Class GenericDataTests
         Dim ds As New DataSet("Doc")
         ds.Tables.Add(Table(header, {"DocId", "Remarks"}, New Object() {"0", "first"}))
         ds.Tables.Add(Table(detail, {"DocId", "Qty"}, New Object() {"0", "4"}, New Object() {"0", "6"}))
-        Dim number = Site.Call("WovenService", method, DataSetArg("GetDS", ds), Site.Arg("MaxIDColName", "DocId"), Site.Arg("OpType", "Edit")).Value
+        Dim number = Site.Call("WovenService", method, Site.DataSetArg("GetDS", ds), Site.Arg("MaxIDColName", "DocId"), Site.Arg("OpType", "Edit")).Value
         Assert.Equal(Site.LastCall("USP_" & header)("@AutoGenrateId"), "0")
         Dim detailCall = Site.LastCall("USP_" & detail)
         Assert.Equal(number, detailCall("@AutoGenrateId"))
@@ -152,7 +138,7 @@ Public Class GenericDataTests
         Dim ds As New DataSet("Doc")
         ds.Tables.Add(Table("tblTrimPurchaseHdr", {"Trim_Po_Id", "Terms_Template_Id", "DocAttachId", "Remarks"}, New Object() {"0", "0", "0", "po"}))
         ds.Tables.Add(Table("tblTrimPurchaseDtl", {"Trim_Po_Id", "TrimId"}, New Object() {"0", "55"}))
-        Dim number = Site.Call("WovenService", "Trims_HeaderAndDetail_Save", DataSetArg("GetDS", ds), Site.Arg("OpType", "New")).Value
+        Dim number = Site.Call("WovenService", "Trims_HeaderAndDetail_Save", Site.DataSetArg("GetDS", ds), Site.Arg("OpType", "New")).Value
         Assert.Equal(number, Site.LastCall("USP_tblTrimPurchaseDtl")("@AutoGenrateId"))
         Dim update = Site.LastCall("USP_Update_Ordered_TrimSpec")
         Assert.Equal({number, "1"}, {update("@Trim_Po_Id"), update("@IntOptype")})

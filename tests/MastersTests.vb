@@ -58,10 +58,6 @@ Public Class MastersTests
         Next
     End Sub
 
-    Private Shared Function Values(result As XElement, name As String) As List(Of String)
-        Return result.Descendants(name).Select(Function(e) e.Value).ToList()
-    End Function
-
     Private Shared Function J(name As String) As MasterJob
         Return New MasterJob With {.Name = name}
     End Function
@@ -158,7 +154,7 @@ Public Class MastersTests
             Dim sent = Last(s.Proc)
             For Each a In s.Args ' the stand-in answers with its input, so the retrieval's XML holds it
                 Assert.Equal(Text(a.Value), sent(a.Param))
-                Assert.Contains(Text(a.Value), Values(result, a.Param.TrimStart("@"c)))
+                Assert.Contains(Text(a.Value), Site.Values(result, a.Param.TrimStart("@"c)))
             Next
         Next
         If job.DelMethod IsNot Nothing Then
@@ -205,7 +201,7 @@ Public Class MastersTests
         Assert.Equal(newId, Last("RSaveCountryAssgin")("@BuyerId"))
         Assert.Equal("18", Last("RSaveCountryAssgin")("@CountryId"))
 
-        Assert.Equal("7", Values(Site.Call(WS, "rBuyerDet", Site.Arg("lngBuyerId", 7)), "BuyerId").Single())
+        Assert.Equal("7", Site.Values(Site.Call(WS, "rBuyerDet", Site.Arg("lngBuyerId", 7)), "BuyerId").Single())
         Assert.Equal("7", Last("rBuyerDet")("@BuyerId"))
         Dim before = Calls("ARepBuyerMst")
         Assert.True(Site.Call(WS, "RepBuyerMst").Descendants("NewDataSet").Any())
@@ -235,7 +231,7 @@ Public Class MastersTests
 
         Dim log = Site.Call(WS, "RepBuyerLogMst", Site.Arg("Cond", 81))
         Assert.Equal("81", Last("aRepBuyerLogMst")("@UserId"))
-        Assert.Equal("81", Values(log, "UserId").Single())
+        Assert.Equal("81", Site.Values(log, "UserId").Single())
     End Sub
 
     <Fact>
@@ -244,8 +240,8 @@ Public Class MastersTests
         Site.Query("INSERT INTO tblBuyerMst (BuyerId, Buyer, ShCode) VALUES (901, 'Gamma', 'GA'), (902, 'Delta', 'DE')")
         Site.Query("INSERT INTO tblBuyerLog (BuyerId, UserId, SLNO) VALUES (902, 91, 1), (901, 91, 2)")
         Dim result = Site.Call(WS, "SelBuyerRet", Site.Arg("lngUserID", 91))
-        Assert.Equal({"Delta", "Gamma"}, Values(result, "Buyer"))
-        Assert.All(Values(result, "BuyerControl"), Sub(v) Assert.Equal("1", v))
+        Assert.Equal({"Delta", "Gamma"}, Site.Values(result, "Buyer"))
+        Assert.All(Site.Values(result, "BuyerControl"), Sub(v) Assert.Equal("1", v))
     End Sub
 
     <Fact>
@@ -290,8 +286,8 @@ Public Class MastersTests
         Site.Query("INSERT INTO tblComponentMst (ComponentID, Component, CType) VALUES (41, 'Sleeve', 'M'), (42, 'Label', 'T'), (43, 'Body', 'M')")
         Site.Query("INSERT INTO tblGarCompMst (GarmentID, ComponentID, Slno) VALUES (402, 41, 2), (402, 42, 1), (402, 43, 1)")
         Dim result = Site.Call(WS, "ComponentRet", Site.Arg("lngOrderID", 401), Site.Arg("lngGarmentId", 402))
-        Assert.Equal({"M", "L"}, Values(result, "Asize"))
-        Assert.Equal({"Body", "Sleeve"}, Values(result, "Component"))
+        Assert.Equal({"M", "L"}, Site.Values(result, "Asize"))
+        Assert.Equal({"Body", "Sleeve"}, Site.Values(result, "Component"))
 
         Assert.Equal("", Site.Call(WS, "rComponentDel", Site.Arg("intComponentId", 41), Site.Arg("tval", "M")).Value)
         Assert.Equal("41", Last("rComponentDel")("@ComponentId"))
@@ -310,8 +306,8 @@ Public Class MastersTests
         Assert.Equal({"41", "43"}, comps.Select(Function(c) c("@ComponentId")))
         Assert.All(comps, Sub(c) Assert.Equal(newId, c("@GarmentId")))
 
-        Assert.Equal("51", Values(Site.Call(WS, "GarmentMstRet", Site.Arg("lngGarmentId", 51)), "GarmentId").Single())
-        Assert.Equal("TOP", Values(Site.Call(WS, "RepGarmentMst", Site.Arg("Cond", "TOP")), "Cond").Single())
+        Assert.Equal("51", Site.Values(Site.Call(WS, "GarmentMstRet", Site.Arg("lngGarmentId", 51)), "GarmentId").Single())
+        Assert.Equal("TOP", Site.Values(Site.Call(WS, "RepGarmentMst", Site.Arg("Cond", "TOP")), "Cond").Single())
         Assert.Equal("TOP", Last("ARepGarmentMst")("@Cond"))
 
         Dim countryDeletes = Calls("rCountryDelete")
@@ -372,19 +368,6 @@ Public Class MastersTests
         Assert.Equal(Numbered("MsaveDelhistory", "@TranNO"), result)
     End Sub
 
-    ''' <summary>A DataSet argument as the SOAP clients send it: its schema, then its diffgram.</summary>
-    Private Shared Function DataSetArg(name As String, ds As DataSet) As (String, String)
-        Dim schema As New XDocument(), data As New XDocument()
-        Using w = schema.CreateWriter()
-            ds.WriteXmlSchema(w)
-        End Using
-        Using w = data.CreateWriter()
-            ds.WriteXml(w, XmlWriteMode.DiffGram)
-        End Using
-        data.Root.Elements().First().Add(New XAttribute("xmlns", "")) ' the rows are in no namespace, not in the method's
-        Return (name, schema.Root.ToString(SaveOptions.DisableFormatting) & data.Root.ToString(SaveOptions.DisableFormatting))
-    End Function
-
     <Fact>
     Public Sub History_row_of_the_posted_data_set_is_saved()
         Dim ds As New DataSet("History")
@@ -393,7 +376,7 @@ Public Class MastersTests
             t.Columns.Add(c)
         Next
         t.Rows.Add("3", "17", "2", "Edited buyer", "Buyer: A -> B", "typo")
-        Assert.Equal("1", Site.Call(WS, "SaveHistory", DataSetArg("DsHistory", ds)).Value)
+        Assert.Equal("1", Site.Call(WS, "SaveHistory", Site.DataSetArg("DsHistory", ds)).Value)
         AssertSent("SaveHistory", {"UserId", 3, "Form_Id", 17, "Transaction_Type", 2, "Transaction_Comments", "Edited buyer",
                                    "TrackChanges", "Buyer: A -> B", "reason", "typo"})
     End Sub
@@ -426,9 +409,9 @@ Public Class MastersTests
         Assert.Equal("", Site.Call(WS, "SaveParameters", Site.Doc("xmlDOC", Site.Row("tblParameters", all))).Value)
         AssertSent("sSaveParameters", all)
 
-        Assert.Equal("5", Values(Site.Call(WS, "RetParameterDtl", Site.Arg("lngEvalId", 5)), "CompanyId").Single())
+        Assert.Equal("5", Site.Values(Site.Call(WS, "RetParameterDtl", Site.Arg("lngEvalId", 5)), "CompanyId").Single())
         Assert.Equal("5", Last("WParameterRet")("@CompanyId"))
-        Assert.Equal("5", Values(Site.Call(WS, "RetParameters", Site.Arg("CompanyID", 5)), "CompanyID").Single())
+        Assert.Equal("5", Site.Values(Site.Call(WS, "RetParameters", Site.Arg("CompanyID", 5)), "CompanyID").Single())
         Assert.Equal("5", Last("sReturnParameters")("@CompanyID"))
     End Sub
 

@@ -35,15 +35,6 @@ Public Class MerchandisingTests
         Return ds
     End Function
 
-    ''' <summary>A DataSet argument as ASP.NET web services take it: its schema, then its diffgram.</summary>
-    Private Shared Function DataSetArg(name As String, ds As DataSet) As (String, String)
-        Dim diff As New StringWriter()
-        ds.WriteXml(diff, XmlWriteMode.DiffGram)
-        Dim data = XDocument.Parse(diff.ToString()).Root
-        data.Elements().First().Add(New XAttribute("xmlns", "")) ' rows in no namespace, not the method's
-        Return (name, XDocument.Parse(ds.GetXmlSchema()).Root.ToString() & data.ToString())
-    End Function
-
     ''' <summary>A typed table: each row as name, value pairs; the first row's values give the column types.</summary>
     Private Shared Function MakeTable(name As String, ParamArray rows As Object()()) As DataTable
         Dim t As New DataTable(name)
@@ -67,7 +58,7 @@ Public Class MerchandisingTests
         Return list.Select(Function(a)
                                Dim kv = a.Split({"="c}, 2)
                                If kv(1).StartsWith("@") Then Return (kv(0), DocXml(kv(1).Substring(1)))
-                               If kv(1).StartsWith("%") Then Return DataSetArg(kv(0), SpecDataSet(kv(1).Substring(1)))
+                               If kv(1).StartsWith("%") Then Return Site.DataSetArg(kv(0), SpecDataSet(kv(1).Substring(1)))
                                Return Site.Arg(kv(0), kv(1))
                            End Function).ToArray()
     End Function
@@ -264,7 +255,7 @@ Public Class MerchandisingTests
     <Fact>
     Public Sub Critical_path_of_a_bulk_order_is_inserted_updated_and_deleted()
         Sql("INSERT INTO tblOrderHdr (IpoNo, TAStatus) VALUES (701, 'N'); INSERT INTO ViewColorStylewise (IPOno, ColorID) VALUES (701, 11); INSERT INTO ViewColorStylewise (IPOno, ColorID) VALUES (701, 12)")
-        Dim taNo = CInt(CallW("InsertCriticalPath", DataSetArg("CriticalPathS", CriticalPath(0, True, 701, 0, "ST-70", True))).Value)
+        Dim taNo = CInt(CallW("InsertCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(0, True, 701, 0, "ST-70", True))).Value)
         Assert.Equal("ST-70/B/S/B", String.Join("/", Sql("SELECT Style, Type, PlanDtBasedOn, PlanDtType FROM tblCPhdr WHERE TANo = @p0", taNo).Rows(0).ItemArray))
         Assert.Equal({"1/5/2026-03-06 00:00:00/C", "2/4/2026-03-10 00:00:00/D"},
                      Sql("SELECT TrackId, LeadDays, First_PlannedDt, TaskGroup FROM tblCPdtl WHERE TANo = @p0 ORDER BY TrackId", taNo).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("/", r.ItemArray)))
@@ -272,11 +263,11 @@ Public Class MerchandisingTests
         Assert.Equal({"1/11/5/2026-03-06 00:00:00", "1/12/5/2026-03-06 00:00:00", "2//6/2026-03-10 00:00:00"}, UserRows(taNo))
         Assert.Equal("Y", Scalar("SELECT TAStatus FROM tblOrderHdr WHERE IpoNo = 701"))
 
-        Assert.Equal("true", CallW("UpdateCriticalPath", DataSetArg("CriticalPathS", CriticalPath(taNo, True, 701, 0, "ST-71", True))).Value)
+        Assert.Equal("true", CallW("UpdateCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(taNo, True, 701, 0, "ST-71", True))).Value)
         Assert.Equal("ST-71/2026-04-30 00:00:00", String.Join("/", Sql("SELECT Style, PlanBaseDate FROM tblCPhdr WHERE TANo = @p0", taNo).Rows(0).ItemArray))
         Assert.Equal(3, UserRows(taNo).Length)
 
-        Assert.Equal("true", CallW("DeleteCriticalPath", DataSetArg("CriticalPathS", CriticalPath(taNo, True, 701, 0, "ST-71", False))).Value)
+        Assert.Equal("true", CallW("DeleteCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(taNo, True, 701, 0, "ST-71", False))).Value)
         Assert.Equal(0L, Scalar("SELECT (SELECT COUNT(*) FROM tblCPhdr WHERE TANo = @p0) + (SELECT COUNT(*) FROM tblCPdtl WHERE TANo = @p0) + (SELECT COUNT(*) FROM tblCPuserdtl WHERE TANo = @p0)", taNo))
         Assert.Equal("N", Scalar("SELECT TAStatus FROM tblOrderHdr WHERE IpoNo = 701"))
     End Sub
@@ -284,7 +275,7 @@ Public Class MerchandisingTests
     <Fact>
     Public Sub Critical_path_of_a_sample_marks_the_sample_and_keeps_one_user_row_a_task()
         Sql("INSERT INTO tblSampleHdr (SampNo, TAStatus) VALUES (72, 'N')")
-        Dim taNo = CInt(CallW("InsertCriticalPath", DataSetArg("CriticalPathS", CriticalPath(0, False, 0, 72, "ST-72", True))).Value)
+        Dim taNo = CInt(CallW("InsertCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(0, False, 0, 72, "ST-72", True))).Value)
         Assert.Equal("S", Scalar("SELECT Type FROM tblCPhdr WHERE TANo = @p0", taNo))
         Assert.Equal({"1/0/5/2026-03-06 00:00:00", "2//6/2026-03-10 00:00:00"}, UserRows(taNo))
         Assert.Equal("Y", Scalar("SELECT TAStatus FROM tblSampleHdr WHERE SampNo = 72"))
@@ -293,7 +284,7 @@ Public Class MerchandisingTests
     <Fact>
     Public Sub UpdateTask_records_the_completion_of_a_users_task()
         Sql("INSERT INTO tblCPuserdtl (TANo, TrackID, ColorID, UserID) VALUES (901, 4, 0, 7)")
-        CallW("UpdateTask", DataSetArg("DS", MakeSet(MakeTable("Task",
+        CallW("UpdateTask", Site.DataSetArg("DS", MakeSet(MakeTable("Task",
             New Object() {"Tano", 901, "TaskID", 4, "ColorID", 0, "UserID", 7, "CompletedDate", Day1.AddDays(2), "Completed", True, "Remarks", "cut done"}))))
         Assert.Equal("2026-03-03 00:00:00/Y/cut done", String.Join("/", Sql("SELECT ActualDt, Status, Remarks FROM tblCPuserdtl WHERE TANo = 901").Rows(0).ItemArray))
     End Sub
@@ -302,7 +293,7 @@ Public Class MerchandisingTests
     Public Sub InsertWIP_writes_the_latest_progress_note_of_the_chosen_task()
         Dim ds = MakeSet(MakeTable("Task", New Object() {"Tano", 902, "TaskID", 3, "ColorID", 11, "UserID", 5}, New Object() {"Tano", 902, "TaskID", 4, "ColorID", 12, "UserID", 6}),
                          MakeTable("WIP", New Object() {"Comments", "started", "Slno", 1}, New Object() {"Comments", "half done", "Slno", 2}))
-        CallW("InsertWIP", DataSetArg("DS", ds), Site.Arg("TaskIndex", 1))
+        CallW("InsertWIP", Site.DataSetArg("DS", ds), Site.Arg("TaskIndex", 1))
         Assert.Equal("4/12/6/half done/2", String.Join("/", Sql("SELECT TrackID, ColorID, UserID, WIP, Slno FROM tblCPhistorydtl WHERE TANo = 902").Rows(0).ItemArray))
     End Sub
 
@@ -462,8 +453,8 @@ Public Class MerchandisingTests
 
     <Fact>
     Public Sub UpdateCriticalPath_without_details_rolls_back_and_returns_false()
-        Dim taNo = CInt(CallW("InsertCriticalPath", DataSetArg("CriticalPathS", CriticalPath(0, False, 0, 73, "ST-73", True))).Value)
-        Assert.Equal("false", CallW("UpdateCriticalPath", DataSetArg("CriticalPathS", CriticalPath(taNo, False, 0, 73, "ST-74", False))).Value)
+        Dim taNo = CInt(CallW("InsertCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(0, False, 0, 73, "ST-73", True))).Value)
+        Assert.Equal("false", CallW("UpdateCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(taNo, False, 0, 73, "ST-74", False))).Value)
         Assert.Equal("ST-73", Scalar("SELECT Style FROM tblCPhdr WHERE TANo = @p0", taNo))
         Assert.Equal(2, UserRows(taNo).Length)
     End Sub

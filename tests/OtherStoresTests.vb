@@ -17,12 +17,6 @@ Public Class OtherStoresTests
         Return Site.Call("WovenService", method, Site.Doc(docName, rows)).Value
     End Function
 
-    ''' <summary>The last n journalled calls of a procedure, oldest first.</summary>
-    Private Shared Function LastCalls(proc As String, n As Integer) As List(Of Dictionary(Of String, String))
-        Dim calls = Site.CallsOf(proc)
-        Return calls.Skip(Math.Max(0, calls.Count - n)).ToList()
-    End Function
-
     Private Shared Function Args(spec As String) As (String, String)()
         Return spec.Split(";"c).Where(Function(s) s <> "").Select(Function(s) Site.Arg(s.Split("="c)(0).TrimStart("~"c), s.Split("="c)(1))).ToArray()
     End Function
@@ -222,7 +216,7 @@ Public Class OtherStoresTests
             R("tblServiceDtl", "UnitId LineId MachineId PartId DescId Nos Cost ServiceType Remarks", "RefNo", "REF-593"))
         Assert.Equal("", result)
         Assert.Equal("591", Site.LastCall("HMachServiceHdrSave")("@TotalCost"))
-        Dim parts = LastCalls("HMachServiceDtlSave", 2)
+        Dim parts = Site.LastCalls("HMachServiceDtlSave", 2)
         Assert.Equal({"REF-592", "REF-593"}, parts.Select(Function(p) p("@RefNo")))
         Assert.Single(parts.Select(Function(p) p("@ServiceId")).Distinct())
         Assert.NotEqual("0", parts(0)("@ServiceId"))
@@ -254,7 +248,7 @@ Public Class OtherStoresTests
         Assert.Equal("", Save("kJobSave", "xmlDoc",
             R("tblJobDtl", "jobNo UserID StartFlag StartDate StartTime EndFlag EndDate EndTime Remarks OpType", "SampNo", 621, "SLNo", 1, "ProcDetails", "Cutting"),
             R("tblJobDtl", "jobNo UserID StartFlag StartDate StartTime EndFlag EndDate EndTime Remarks OpType", "SampNo", 621, "SLNo", 2, "ProcDetails", "Stitching")))
-        Dim rows = LastCalls("kJobDtlSave", 2)
+        Dim rows = Site.LastCalls("kJobDtlSave", 2)
         Assert.Equal({"Cutting", "Stitching"}, rows.Select(Function(r) r("@ProcDetails")))
         Assert.Equal({"621", "621"}, rows.Select(Function(r) r("@SampNo")))
     End Sub
@@ -309,7 +303,7 @@ Public Class OtherStoresTests
             R("tblTermsAndCond", "SLNO", "IndType", "PO", "CompanyID", 671, "Description", "Pay in 30 days", "IND", "1"),
             R("tblTermsAndCond", "SLNO", "IndType", "PO", "CompanyID", 671, "Description", "Deliver by sea", "IND", "2"))
         Assert.Equal("", result)
-        Dim calls = LastCalls("kTermsAndCond", 3)
+        Dim calls = Site.LastCalls("kTermsAndCond", 3)
         Assert.Equal({"Delete", "Save", "Save"}, calls.Select(Function(c) c("@OpType")))
         Assert.Equal({"671", "PO"}, {calls(0)("@CompanyID"), calls(0)("@IndType")})
         Assert.Equal({"Pay in 30 days", "Deliver by sea"}, calls.Skip(1).Select(Function(c) c("@Description")))
@@ -320,7 +314,7 @@ Public Class OtherStoresTests
         Dim cols = "VehTranId VOT VIT DriverID Prog Traveller TravellerID TranType Type TotHrs SecId VehMDt VEHINDT StartKM EndKM FuelRefil Mode"
         Dim result = Save("VehMOvSave", "XmlDoc", R("tblVehMov", cols, "VehNo", "TN-681", "Driver", "Ravi"), R("tblVehMov", cols, "VehNo", "TN-682", "Driver", "Mani"))
         Assert.Equal("", result)
-        Dim calls = LastCalls("MsaveVehmov", 2)
+        Dim calls = Site.LastCalls("MsaveVehmov", 2)
         Assert.Equal({"TN-681", "TN-682"}, calls.Select(Function(c) c("@VehNo")))
         Assert.Equal({"Ravi", "Mani"}, calls.Select(Function(c) c("@Driver")))
     End Sub
@@ -438,7 +432,7 @@ Public Class OtherStoresTests
         Assert.Equal("Embroidery 761", Site.LastCall("zProcessMst")("@Process"))
         Assert.Equal("", Save("ProcessSave", "xmlDoc",
             R("tblProcHdr", "OpType", "WONO", 762, "SLNO", 1, "ProdProcessID", 11), R("tblProcHdr", "OpType", "WONO", 762, "SLNO", 2, "ProdProcessID", 12)))
-        Dim calls = LastCalls("kWOProcSave", 4)
+        Dim calls = Site.LastCalls("kWOProcSave", 4)
         Assert.Equal({"Delete", "1", "1", "Update"}, calls.Select(Function(c) c("@OpType")))
         Assert.Equal({"11", "11", "12", "0"}, calls.Select(Function(c) c("@ProdProcessID")))
         Assert.All(calls, Sub(c) Assert.Equal("762", c("@WONo")))
@@ -452,7 +446,7 @@ Public Class OtherStoresTests
     Public Sub Process_assignment_is_saved_retrieved_and_deleted()
         Assert.Equal("", Save("ProcessAssignSave", "XmlDoc",
             R("Head", "", "OrderId", 771, "Optype", "New"), R("tblProcessAssign", "", "ProcessID", 5, "Type", "F"), R("tblProcessAssign", "", "ProcessID", 6, "Type", "G")))
-        Assert.Equal({"5", "6"}, LastCalls("rProcessAssignSave", 2).Select(Function(c) c("@ProcessId")))
+        Assert.Equal({"5", "6"}, Site.LastCalls("rProcessAssignSave", 2).Select(Function(c) c("@ProcessId")))
         Assert.Equal({"771", "Y"}, {Site.LastCall("rProcessAssignUpdate")("@OrderId"), Site.LastCall("rProcessAssignUpdate")("@Type")})
         Assert.Equal("771", Site.Call("WovenService", "ProcessAssignRet", Site.Arg("lngOrderId", 771)).Descendants("OrderId").Single().Value)
         Assert.Equal("771", Site.LastCall("rProcessAssignRet")("@OrderId"))
@@ -486,8 +480,8 @@ Public Class OtherStoresTests
             R("tblPurPlanDtl", plan, "OrderId", 791, "Type", "F", "OpType", "Save", "ItemId", 12),
             R("tblcmnfiremaildtl", "slno RPerson SentBefore Sup", "TMail", "buyer@example.com"),
             R("tblcmnfiremailhdr", "Process RefType FMail Body DateToSent Remarks", "Subject", "PO due")))
-        Assert.Equal({"11", "12"}, LastCalls("aPurPlanInsert", 2).Select(Function(c) c("@ItemId")))
-        Assert.Equal({"Del", "Upd"}, LastCalls("aPurPlanDelete", 2).Select(Function(c) c("@Optype")))
+        Assert.Equal({"11", "12"}, Site.LastCalls("aPurPlanInsert", 2).Select(Function(c) c("@ItemId")))
+        Assert.Equal({"Del", "Upd"}, Site.LastCalls("aPurPlanDelete", 2).Select(Function(c) c("@Optype")))
         Dim mail = Site.LastCall("mpsavefiremaildtl")
         Assert.Equal({"buyer@example.com", "790", "F791"}, {mail("@TMail"), mail("@Refid"), mail("@Reftype")})
         Assert.Equal("PO due", Site.LastCall("mpsavefiremailhdr")("@Subject"))
@@ -556,7 +550,7 @@ Public Class OtherStoresTests
             R("tblDcInDtl", "OutSno InSno ItemType nQty Unit Rate", "ItemDesc", "Cones 832")))
         Assert.Equal("831", Site.LastCall("sDcDelInDtl")("@DcInNo"))
         Assert.Equal({"831", "Edit"}, {Site.LastCall("SSaveDcindtl")("@DcInNo"), Site.LastCall("SSaveDcindtl")("@OpType")})
-        Assert.Equal({"1", "2"}, LastCalls("SUpdateDcIndtl", 2).Select(Function(c) c("@Type")))
+        Assert.Equal({"1", "2"}, Site.LastCalls("SUpdateDcIndtl", 2).Select(Function(c) c("@Type")))
     End Sub
 
     <Fact>
@@ -573,7 +567,7 @@ Public Class OtherStoresTests
         Assert.Equal("851", Save("kOthRecSave", "xmlDoc",
             R("tblOthRecHdr", "RecsNo Finyear RecDt DcDt Remarks DCNO", "RecNo", 851, "PONO", 852, "OpType", "Edit"),
             R("tblOthRecDtl", "POSLNO TrimID RecSLNO Unit PONO OpType", "RecQty", 853)))
-        Dim upd = LastCalls("kOthRecUpdate", 2)
+        Dim upd = Site.LastCalls("kOthRecUpdate", 2)
         Assert.Equal({"0", "1"}, upd.Select(Function(c) c("@IntType")))
         Assert.Equal({"851", "851"}, upd.Select(Function(c) c("@RecNO")))
     End Sub
@@ -582,7 +576,7 @@ Public Class OtherStoresTests
     Public Sub Process_dc_in_edit_reverses_the_old_balance_and_a_delete_books_none_back()
         Dim hdr = "Finyear sDcInNo VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit CType Remarks"
         Assert.Equal("861", Save("ProcDCInSave", "xmldoc", R("tblDcHdr", hdr, "DcInNo", 861, "OpType", "Edit")))
-        Assert.Equal({"0", "1"}, LastCalls("kPDCInUpdate", 2).Select(Function(c) c("@IntType")))
+        Assert.Equal({"0", "1"}, Site.LastCalls("kPDCInUpdate", 2).Select(Function(c) c("@IntType")))
         Assert.Equal("862", Save("ProcDCInSave", "xmldoc", R("tblDcHdr", hdr, "DcInNo", 862, "OpType", "Delete")))
         Assert.Equal({"862", "0"}, {Site.LastCall("kPDCInUpdate")("@DcInNO"), Site.LastCall("kPDCInUpdate")("@IntType")})
     End Sub
@@ -591,10 +585,10 @@ Public Class OtherStoresTests
     Public Sub Garment_process_dc_edit_reverses_the_old_balance_first()
         Assert.Equal("871", Save("ProdDCInSave", "xmldoc",
             R("tblDcHdr", "sDcInNo Finyear VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit cType Remarks", "DcInNo", 871, "OpType", "Edit")))
-        Assert.Equal({"0", "1"}, LastCalls("kGPDCInUpdate", 2).Select(Function(c) c("@IntType")))
+        Assert.Equal({"0", "1"}, Site.LastCalls("kGPDCInUpdate", 2).Select(Function(c) c("@IntType")))
         Assert.Equal("872", Site.Call("WovenService", "ProcDCOutSave", Site.Doc("xmldoc",
             R("tblDcHdr", "sDcOutNo Finyear VendorID DcOutDt CompanyId UserID ProcessID type CurrUnit CType Remarks", "DcOutNo", 872, "OpType", "Edit")), Site.Arg("strType", "P")).Value)
-        Assert.Equal({"0", "1"}, LastCalls("kPDCOUTUpdate", 2).Select(Function(c) c("@IntType")))
+        Assert.Equal({"0", "1"}, Site.LastCalls("kPDCOUTUpdate", 2).Select(Function(c) c("@IntType")))
     End Sub
 
     <Fact>

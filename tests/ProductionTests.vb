@@ -11,10 +11,6 @@ Public Class ProductionTests
         Return args
     End Function
 
-    Private Shared Function Values(result As XElement, name As String) As List(Of String)
-        Return result.Descendants(name).Select(Function(e) e.Value).ToList()
-    End Function
-
     Private Shared Sub Seed(sql As String, ParamArray values As Object())
         Site.Query(sql, values)
     End Sub
@@ -77,7 +73,7 @@ Public Class ProductionTests
         AssertSent(procName, expected)
         For Each pair In expected.Split("|"c)
             Dim kv = pair.Split({"="c}, 2)
-            Assert.Equal(kv(1), Values(result, kv(0).TrimStart("@"c)).Single())
+            Assert.Equal(kv(1), Site.Values(result, kv(0).TrimStart("@"c)).Single())
         Next
     End Sub
 
@@ -207,11 +203,11 @@ Public Class ProductionTests
               INSERT INTO tblProdProcessMst (ProdProcessId, ProdName, ProdPurchase) VALUES (540, 'Pressing', 'N');
               INSERT INTO tblLoadDtl (ItemID, GarType, Type, SLNo) VALUES (510, 'Blazer', 'Y', 1), (520, 'Blazer', 'F', 2), (530, 'Blazer', 'T', 3), (540, 'Blazer', 'P', 4)")
         Dim details = Call_("DefaultDetails", Site.Arg("strType", "Blazer"))
-        Assert.Equal("Slub", Values(details, "YarnName").Single())
+        Assert.Equal("Slub", Site.Values(details, "YarnName").Single())
         Assert.Equal({"F520"}, details.Descendants("tblDefaultFabricDetails").Elements("ItemCode").Select(Function(e) e.Value))
-        Assert.Equal("Plain", Values(details, "Weaven").Single())
-        Assert.Equal("Horn button", Values(details, "ItemDesc").Single())
-        Assert.Equal("Pressing", Values(details, "ProdName").Single())
+        Assert.Equal("Plain", Site.Values(details, "Weaven").Single())
+        Assert.Equal("Horn button", Site.Values(details, "ItemDesc").Single())
+        Assert.Equal("Pressing", Site.Values(details, "ProdName").Single())
 
         Assert.Equal("1", Call_("tDefaultDetail", Site.Doc("xmlDoc", Site.Row("tblDefaultDtl", "GarmentId", 561, "ItemId", 520, "Type", "F", "SlNo", 1, "Optype", "New"))).Value)
         AssertSent("tDefaultDtl", "@GarmentId=561|@ItemId=520|@Type=F|@SlNo=1|@OpType=New")
@@ -221,11 +217,11 @@ Public Class ProductionTests
               INSERT INTO QryTrimMst (TrimID, ItemType, TypeID, Content, ContentID, ItemCode, ItemDesc, ITColor, ITSize, ITStyle) VALUES (530, 'Button', 504, 'Linen', 501, 'T530', 'Horn button', 'Brown', '24L', 'Round')")
         Dim saved = Call_("DefaultRet", Site.Arg("lngGarmentNo", 561))
         Assert.Equal("520", saved.Descendants("tblSampleFabricDetails").Elements("fabId").Single().Value)
-        Assert.Equal("510", Values(saved, "YarnID").Single())
+        Assert.Equal("510", Site.Values(saved, "YarnID").Single())
         Assert.Equal("530", saved.Descendants("tblSampleTrims").Elements("TrimID").Single().Value)
         Assert.Equal("Pressing", saved.Descendants("tblProcess").Elements("ProdName").Single().Value)
 
-        Assert.Equal("561", Values(Call_("tDefaultDtlRet", Site.Arg("GarmentId", 561)), "GarmentId").Single())
+        Assert.Equal("561", Site.Values(Call_("tDefaultDtlRet", Site.Arg("GarmentId", 561)), "GarmentId").Single())
         AssertSent("tDefaultDtlRet", "@GarmentId=561")
         Assert.Equal("1", Call_("tDefaultDelete", Site.Arg("GarmentId", 561)).Value)
         AssertSent("tDefaultDelete", "@GarmentId=561")
@@ -240,7 +236,7 @@ Public Class ProductionTests
         AssertSent("tYarnSpec", "@OrderId=579|@ProcessId=2|@Cons=1.2|@Position=Body|@QtyPcs=80|@OpType=New")
         AssertSent("tYarnCounts", "@OrderId=579|@ASize=M|@Color=Red|@Qty=80")
         Dim spec = Call_("tYarnSpecRet", Site.Arg("OrderId", 579), Site.Arg("ProcessId", 2))
-        Assert.Equal("579", Values(spec, "OrderId").Single())
+        Assert.Equal("579", Site.Values(spec, "OrderId").Single())
         AssertSent("tYarnSpecRet", "@OrderId=579|@ProcessId=2")
         Assert.Equal("1", Call_("tYarnSpecDelete", Site.Arg("ORderId", 579), Site.Arg("ProcessId", 2)).Value)
         AssertSent("tYarnSpecDelete", "@OrderId=579|@ProcessId=2")
@@ -281,7 +277,7 @@ Public Class ProductionTests
         AssertSent("kPatternSave", "@Style=PT-9|@OpType=New|@PatternNo=0")
         AssertSent("kPatFabRef", "@PAtNo=" & no & "|@Weaven=Twill|@CutWidth=58|@Cons=1.5")
         AssertSent("kMark", "@PAtNo=" & no & "|@Weaven=Twill|@ConsPerPc=1.4")
-        Assert.Equal(no, Values(Call_("PatternRet", Site.Arg("lngPatNo", no)), "PatternNO").Single())
+        Assert.Equal(no, Site.Values(Call_("PatternRet", Site.Arg("lngPatNo", no)), "PatternNO").Single())
         AssertSent("kPatternRet", "@PatternNO=" & no)
     End Sub
 
@@ -296,7 +292,7 @@ Public Class ProductionTests
         Assert.Equal({"Wash cold", "Fold"}, saves.Select(Function(c) c("@Ins1")))
         Assert.Equal({"1", "2"}, saves.Select(Function(c) c("@SLNo")))
         Dim inst = Call_("InstRet", Site.Arg("lngWONO", 270), Site.Arg("strType", "W"))
-        Assert.Equal("270", Values(inst, "WONO").Single())
+        Assert.Equal("270", Site.Values(inst, "WONO").Single())
         AssertSent("kInstRet", "@WONO=270|@Type=W")
     End Sub
 
@@ -304,11 +300,11 @@ Public Class ProductionTests
 
     <Fact>
     Public Sub Bom_job_retrieves_new_and_saved_receipts_prints_and_deletes_a_receipt()
-        Assert.Equal("615", Values(Call_("kBomRecNew", Site.Arg("IssueNo", 615), Site.Arg("Type", " F ")), "Issueno").Single())
+        Assert.Equal("615", Site.Values(Call_("kBomRecNew", Site.Arg("IssueNo", 615), Site.Arg("Type", " F ")), "Issueno").Single())
         AssertSent("KBomRecNew", "@Issueno=615|@Type=F")
-        Assert.Equal("614", Values(Call_("kBomRecEdit", Site.Arg("RecNo", 614), Site.Arg("Type", "T")), "BomRecNo").Single())
+        Assert.Equal("614", Site.Values(Call_("kBomRecEdit", Site.Arg("RecNo", 614), Site.Arg("Type", "T")), "BomRecNo").Single())
         AssertSent("KBomRecEdit", "@BomRecNo=614|@Type=T")
-        Assert.Equal("612", Values(Call_("BomPrint", Site.Arg("lngNo", 612), Site.Arg("Type", 2)), "lngNo").Single())
+        Assert.Equal("612", Site.Values(Call_("BomPrint", Site.Arg("lngNo", 612), Site.Arg("Type", 2)), "lngNo").Single())
         AssertSent("KBomPrint", "@lngNo=612|@Type=2")
         Assert.Equal("", Call_("KBomRecDel", Site.Arg("lngRecNo", 613), Site.Arg("StrType", 5)).Value)
         AssertSent("rBOMFabRecUpdate", "@SplNo=613|@Type=0")
@@ -317,7 +313,7 @@ Public Class ProductionTests
 
     <Fact>
     Public Sub Bomi_job_retrieves_a_saved_issue_and_deletes_it()
-        Assert.Equal("617", Values(Call_("kBomIssEdit", Site.Arg("lngBomIssNo", 617), Site.Arg("Type", 3)), "BomIssNo").Single())
+        Assert.Equal("617", Site.Values(Call_("kBomIssEdit", Site.Arg("lngBomIssNo", 617), Site.Arg("Type", 3)), "BomIssNo").Single())
         AssertSent("kBomIssEdit", "@BomIssNo=617|@Type=3")
         Assert.Equal("", Call_("KBomIssDel", Site.Arg("lngIssueNo", 616), Site.Arg("StrType", 3)).Value)
         AssertSent("rBOMTrimIssueUpdate", "@SplNo=616|@Type=0")
@@ -416,8 +412,8 @@ Public Class ProductionTests
     Public Sub Workorder_job_saves_retrieves_prints_and_deletes_a_work_order()
         SeedOrder(860)
         Dim fresh = Call_("WorkOrderDetNew", Site.Arg("lngIpono", 860))
-        Assert.Equal({"M", "L"}, Values(fresh, "ASize"))
-        Assert.Equal({"100", "80", "6.25"}, {Values(fresh, "AM").Single(), Values(fresh, "AL").Single(), Values(fresh, "Buyer_Price").Single()})
+        Assert.Equal({"M", "L"}, Site.Values(fresh, "ASize"))
+        Assert.Equal({"100", "80", "6.25"}, {Site.Values(fresh, "AM").Single(), Site.Values(fresh, "AL").Single(), Site.Values(fresh, "Buyer_Price").Single()})
 
         Dim woNo = CLng(Call_("WorkOrderSave", WorkOrderDoc("Normal", "New", 0, 860)).Value)
         Assert.True(woNo > 0)
@@ -432,10 +428,10 @@ Public Class ProductionTests
         Assert.Equal({"90", "70", "3.5", "ORD860"}, {rows("E").Element("AM").Value, rows("E").Element("AL").Value, rows("E").Element("Rate").Value, rows("E").Element("OrderNo").Value})
         Assert.Equal({"5", "4"}, {rows("A").Element("AM").Value, rows("A").Element("AL").Value})
         Assert.Equal({"10", "10"}, {rows("B").Element("AM").Value, rows("B").Element("AL").Value})
-        Assert.Equal("0", Values(saved, "Nos").Single())
+        Assert.Equal("0", Site.Values(saved, "Nos").Single())
 
-        Assert.Equal(woNo.ToString(), Values(Call_("WorkOrderHdrRet", Site.Arg("lngWONO", woNo)), "WoNo").Single())
-        Assert.Equal(woNo.ToString(), Values(Call_("WorkOrderPrint", Site.Arg("StrProcName", "rWoPrint"), Site.Arg("StrWONO", woNo), Site.Arg("StrType", "W"), Site.Arg("StrStatus", "O")), "Wono").Single())
+        Assert.Equal(woNo.ToString(), Site.Values(Call_("WorkOrderHdrRet", Site.Arg("lngWONO", woNo)), "WoNo").Single())
+        Assert.Equal(woNo.ToString(), Site.Values(Call_("WorkOrderPrint", Site.Arg("StrProcName", "rWoPrint"), Site.Arg("StrWONO", woNo), Site.Arg("StrType", "W"), Site.Arg("StrStatus", "O")), "Wono").Single())
         AssertSent("rWoPrint", "@Wono=" & woNo & "|@Type=W|@Status=O")
 
         Assert.Equal("", Call_("WorkOrderDelete", Site.Arg("lngWoNo", woNo)).Value)
@@ -453,7 +449,7 @@ Public Class ProductionTests
         Assert.Equal({"100", "80"}, {rows("T").Element("AM").Value, rows("T").Element("AL").Value})
         Assert.Equal({"90", "70", "Red"}, {rows("E").Element("AM").Value, rows("E").Element("AL").Value, rows("E").Element("Color").Value})
         Assert.Equal({"10", "10"}, {rows("B").Element("AM").Value, rows("B").Element("AL").Value})
-        Assert.Equal({"M", "L"}, Values(slip, "ASize"))
+        Assert.Equal({"M", "L"}, Site.Values(slip, "ASize"))
         ' A saved cut slip reads its quantities through mRetSizewisedetRet_Ex.
         Dim saved = Call_("WorkOrderRet_CutSlip", Site.Arg("lngWoNo", 959), Site.Arg("lngOrderId", 960), Site.Arg("CutSlipNo", 3))
         Assert.Equal({"90", "70"}, saved.Descendants("Details").Where(Function(e) e.Element("Type").Value = "E").Elements().Where(Function(e) e.Name.LocalName.StartsWith("A")).Select(Function(e) e.Value))
@@ -581,7 +577,7 @@ Public Class ProductionTests
         SeedOrder(1060)
         SeedWorkOrderLines(1059, 1060)
         Seed("INSERT INTO tblDailyProdDtl (ProdNo, WoNo, Color, ASize, ProdProcessId, nQty, RetQty) VALUES (10591, 1059, 'Red', 'M', 2, 5, 0), (10592, 1059, 'Red', 'L', 2, 5, 0)")
-        Assert.Equal("2", Values(Call_("WorkOrderRet", Site.Arg("lngWoNo", 1059), Site.Arg("lngIpono", 1060), Site.Arg("StrMode", "Normal")), "Nos").Single())
+        Assert.Equal("2", Site.Values(Call_("WorkOrderRet", Site.Arg("lngWoNo", 1059), Site.Arg("lngIpono", 1060), Site.Arg("StrMode", "Normal")), "Nos").Single())
     End Sub
 
     <Fact>

@@ -3,14 +3,6 @@
 Public Class ServerUtilitiesTests
     Private Shared ReadOnly HostDirectory As String = Path.Combine(Site.Root, ".run", "host")
 
-    Private Shared Function Values(result As XElement, name As String) As List(Of String)
-        Return result.Descendants().Where(Function(e) e.Name.LocalName = name).Select(Function(e) e.Value).ToList()
-    End Function
-
-    Private Shared Function Setting(key As String) As String
-        Return XDocument.Load(Path.Combine(Site.Root, "src", "Web.config")).Descendants("add").First(Function(e) e.@key = key).@value
-    End Function
-
     <Fact>
     Public Sub HelloWorld_answers_hello_world()
         Assert.Equal("Hello World", Site.Call("Service1", "HelloWorld").Value)
@@ -46,7 +38,7 @@ Public Class ServerUtilitiesTests
     Public Sub Retrievals_send_their_input_and_return_the_procedures_rows(method As String, args As (String, String)(), proc As String, param As String, value As String)
         Dim result = Site.Call("WovenService", method, args)
         Assert.Equal(value, Site.LastCall(proc)(param))
-        Assert.Contains(value, Values(result, param.TrimStart("@"c)))
+        Assert.Contains(value, Site.Values(result, param.TrimStart("@"c)))
     End Sub
 
     Public Shared Iterator Function Saves() As IEnumerable(Of Object())
@@ -110,16 +102,16 @@ Public Class ServerUtilitiesTests
         Site.Query("INSERT INTO tblImageMst (ImageId, ImageData) VALUES (64, @p0)", New Byte() {4, 5})
         Site.Query("INSERT INTO tblOrderImageDtl (Ipono, ImageId) VALUES ('I64', 64)")
         Site.Query("INSERT INTO tblSampleHdr (SampNo, SamplePict) VALUES (65, @p0)", New Byte() {6})
-        Assert.Equal({Convert.ToBase64String({4, 5})}, Values(Site.Call("WovenService", "GetImage", Site.Arg("Ipono", "I64")), "ImageData"))
-        Assert.Equal({Convert.ToBase64String({4, 5})}, Values(Site.Call("WovenService", "VImageRetrive", Site.Arg("ImageId", 64)), "ImageData"))
-        Assert.Equal({Convert.ToBase64String({6})}, Values(Site.Call("WovenService", "BSampleImage", Site.Arg("SampNo", 65)), "SamplePict"))
+        Assert.Equal({Convert.ToBase64String({4, 5})}, Site.Values(Site.Call("WovenService", "GetImage", Site.Arg("Ipono", "I64")), "ImageData"))
+        Assert.Equal({Convert.ToBase64String({4, 5})}, Site.Values(Site.Call("WovenService", "VImageRetrive", Site.Arg("ImageId", 64)), "ImageData"))
+        Assert.Equal({Convert.ToBase64String({6})}, Site.Values(Site.Call("WovenService", "BSampleImage", Site.Arg("SampNo", 65)), "SamplePict"))
     End Sub
 
     <Fact>
     Public Sub FileWrite_then_FileRead_gives_back_the_lines()
         Directory.CreateDirectory(Path.Combine(HostDirectory, "Notes"))
         Assert.Equal("Record Written Successfully", Site.Call("WovenService", "FileWrite", Site.Arg("LineBytes", "first" & vbCrLf & "second"), Site.Arg("Foldername", "Notes"), Site.Arg("FileName", "a.txt")).Value)
-        Dim lines = Values(Site.Call("WovenService", "FileRead", Site.Arg("Foldername", "Notes"), Site.Arg("FileName", "a.txt")), "string")
+        Dim lines = Site.Values(Site.Call("WovenService", "FileRead", Site.Arg("Foldername", "Notes"), Site.Arg("FileName", "a.txt")), "string")
         Assert.Equal({"first", "second"}, lines.Take(2))
     End Sub
 
@@ -162,11 +154,11 @@ Public Class ServerUtilitiesTests
 
     <Fact>
     Public Sub Configuration_methods_read_the_sites_settings()
-        Assert.Equal(Setting("ConnectionString"), Site.Call("WovenService", "ReturnConString").Value)
-        Assert.Equal(Setting("ConnectionString") & vbLf & " From : WovenService", Site.Call("WovenService", "GetConfiguration").Value)
-        Assert.Equal(Setting("ConnectionString").Split(";"c).Where(Function(p) Not p.StartsWith("Password=")), Values(Site.Call("WovenService", "Connection_Informations"), "string"))
-        Assert.Equal(Setting("StaticIP_Mail"), Site.Call("WovenService", "GetURL").Value)
-        Assert.Equal(Setting("StaticIP_MailOutside"), Site.Call("WovenService", "GetURLOutSide").Value)
+        Assert.Equal(Site.Setting("ConnectionString"), Site.Call("WovenService", "ReturnConString").Value)
+        Assert.Equal(Site.Setting("ConnectionString") & vbLf & " From : WovenService", Site.Call("WovenService", "GetConfiguration").Value)
+        Assert.Equal(Site.Setting("ConnectionString").Split(";"c).Where(Function(p) Not p.StartsWith("Password=")), Site.Values(Site.Call("WovenService", "Connection_Informations"), "string"))
+        Assert.Equal(Site.Setting("StaticIP_Mail"), Site.Call("WovenService", "GetURL").Value)
+        Assert.Equal(Site.Setting("StaticIP_MailOutside"), Site.Call("WovenService", "GetURLOutSide").Value)
     End Sub
 
     <Fact>
@@ -175,7 +167,7 @@ Public Class ServerUtilitiesTests
         Dim original = File.ReadAllBytes(config)
         Try
             Assert.Equal("", Site.Call("WovenService", "SetConfiguration", Site.Arg("ConnectionString", "Data Source=127.0.0.1,1;Initial Catalog=Other")).Value)
-            Assert.Equal("Data Source=127.0.0.1,1;Initial Catalog=Other", Setting("ConnectionString"))
+            Assert.Equal("Data Source=127.0.0.1,1;Initial Catalog=Other", Site.Setting("ConnectionString"))
         Finally
             File.WriteAllBytes(config, original)
             Site.Restart()

@@ -70,11 +70,14 @@ Public Class Site
         Return If(result, New XElement(XName.Get(method & "Result", ns)))
     End Function
 
+    ''' <summary>A setting of the site's Web.config.</summary>
+    Public Shared Function Setting(key As String) As String
+        Return XDocument.Load(Path.Combine(Root, "src", "Web.config")).Descendants("add").First(Function(e) e.@key = key).@value
+    End Function
+
     ''' <summary>Runs SQL on the SQL Server stand-in, as the site's ConnectionString names it; the first result set comes back.</summary>
     Public Shared Function Query(sql As String, ParamArray values As Object()) As DataTable
-        Dim config = XDocument.Load(Path.Combine(Root, "src", "Web.config"))
-        Dim connectionString = config.Descendants("add").First(Function(e) e.@key = "ConnectionString").@value
-        Using connection As New SqlConnection(connectionString), command As New SqlCommand(sql, connection)
+        Using connection As New SqlConnection(Setting("ConnectionString")), command As New SqlCommand(sql, connection)
             For i = 0 To values.Length - 1
                 command.Parameters.AddWithValue("@p" & i, values(i))
             Next
@@ -92,6 +95,12 @@ Public Class Site
         Dim rows = Query("SELECT CallNo, ParamName, ParamValue FROM ProcCall WHERE ProcName = @p0 ORDER BY CallNo, Ordinal", procName)
         Return rows.Rows.Cast(Of DataRow)().GroupBy(Function(r) CLng(r(0))).Select(
             Function(g) g.Where(Function(r) Not IsDBNull(r(1))).ToDictionary(Function(r) CStr(r(1)), Function(r) If(IsDBNull(r(2)), Nothing, CStr(r(2))))).ToList()
+    End Function
+
+    ''' <summary>The last calls of a procedure that the stand-in journalled, oldest first.</summary>
+    Public Shared Function LastCalls(procName As String, count As Integer) As List(Of Dictionary(Of String, String))
+        Dim calls = CallsOf(procName)
+        Return calls.Skip(Math.Max(0, calls.Count - count)).ToList()
     End Function
 
     ''' <summary>The parameters of the last call of a procedure that the stand-in journalled, by name.</summary>
@@ -112,6 +121,20 @@ Public Class Site
             e.Add(New XElement(CStr(pairs(i)), Convert.ToString(pairs(i + 1), Globalization.CultureInfo.InvariantCulture)))
         Next
         Return e
+    End Function
+
+    ''' <summary>A DataSet argument, as a .NET client sends it: its schema, then its diffgram, whose rows are in no namespace.</summary>
+    Public Shared Function DataSetArg(name As String, ds As DataSet) As (String, String)
+        Dim diff As New StringWriter()
+        ds.WriteXml(diff, XmlWriteMode.DiffGram)
+        Dim data = XDocument.Parse(diff.ToString()).Root
+        data.Elements().First().Add(New XAttribute("xmlns", ""))
+        Return (name, XDocument.Parse(ds.GetXmlSchema()).Root.ToString() & data.ToString())
+    End Function
+
+    ''' <summary>The texts of the elements of a name in a result, wherever they stand.</summary>
+    Public Shared Function Values(result As XElement, name As String) As List(Of String)
+        Return result.Descendants().Where(Function(e) e.Name.LocalName = name).Select(Function(e) e.Value).ToList()
     End Function
 
     ''' <summary>A plain string argument, escaped.</summary>
