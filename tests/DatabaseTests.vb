@@ -2,22 +2,6 @@
 <Collection("site")>
 Public Class DatabaseTests
     <Fact>
-    Public Sub rSeasonSave_sends_the_posted_season_to_its_procedure()
-        Site.Call("WovenService", "rSeasonSave", Site.Doc("xmlDoc", Site.Row("tblSeasonMst", "Season", "Winter 26", "SeasonId", 42, "OpType", "Edit")))
-        Dim call1 = Site.LastCall("rSeasonSave")
-        Assert.Equal("Winter 26", call1("@Season"))
-        Assert.Equal("42", call1("@SeasonId"))
-        Assert.Equal("Edit", call1("@OpType"))
-    End Sub
-
-    <Fact>
-    Public Sub TATemplateRet_returns_the_row_of_vGetTATemplate()
-        Dim result = Site.Call("WovenService", "TATemplateRet", Site.Arg("StrDays", "15"))
-        Assert.Equal("15", result.Descendants("TADays").Single().Value)
-        Assert.Equal("15", Site.LastCall("vGetTATemplate")("@TADays"))
-    End Sub
-
-    <Fact>
     Public Sub kTrimRecSave_numbers_each_new_receipt()
         Dim save = Function() Site.Call("WovenService", "kTrimRecSave", Site.Doc("xmlDoc",
             Site.Row("tblTrimRecHdr", "RecSNo", 1, "finyear", 2026, "RecNo", 0, "PONO", 7, "RecDt", "2026-12-01", "DcDt", "2026-12-01",

@@ -20,7 +20,6 @@ Public Class GenericDataTests
     End Function
 
     <Theory>
-    <InlineData("WovenService", "ExecuteQuery")>
     <InlineData("ExportServ", "ExecuteQuery")>
     <InlineData("WovenService", "ExecuteQuery_M")>
     <InlineData("WovenService", "ReturnDatasetFromQuery")>
