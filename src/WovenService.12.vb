@@ -159,11 +159,12 @@ Partial Public Class WovenService
         Dim FullFileName As String = Foldername & "\" & FileName
         Dim fileRecord As String
         Dim count As Integer
-        Dim SR As StreamReader = New StreamReader(FullFileName)
+        Dim SR As StreamReader
         Dim FileContents(0) As String
         count = 0
 
         Try
+            SR = New StreamReader(FullFileName)
             Do
                 ReDim Preserve FileContents(count)
                 fileRecord = SR.ReadLine()

@@ -108,11 +108,12 @@ Public Class ServerUtilitiesTests
     End Sub
 
     <Fact>
-    Public Sub FileWrite_then_FileRead_gives_back_the_lines()
+    Public Sub FileWrite_then_FileRead_gives_back_the_lines_or_the_error()
         Directory.CreateDirectory(Path.Combine(HostDirectory, "Notes"))
         Assert.Equal("Record Written Successfully", Site.Call("WovenService", "FileWrite", Site.Arg("LineBytes", "first" & vbCrLf & "second"), Site.Arg("Foldername", "Notes"), Site.Arg("FileName", "a.txt")).Value)
         Dim lines = Site.Values(Site.Call("WovenService", "FileRead", Site.Arg("Foldername", "Notes"), Site.Arg("FileName", "a.txt")), "string")
         Assert.Equal({"first", "second"}, lines.Take(2))
+        Assert.Contains("missing.txt", Site.Values(Site.Call("WovenService", "FileRead", Site.Arg("Foldername", "Notes"), Site.Arg("FileName", "missing.txt")), "string").Single())
     End Sub
 
     <Fact>
