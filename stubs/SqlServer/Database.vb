@@ -168,7 +168,6 @@ Public Class Database
         R("\bconvert\s*\(\s*varchar\s*\(\s*\d+\s*\)\s*,\s*([^,()]+?)\s*,\s*108\s*\)", "strftime('%H:%M:%S', $1)"), ' Convert(varchar(n), x, 108): hh:mm:ss
         R("\bfrom\s+((?:(?!\bwhere\b).)*?)\s*,\s*(\w+)\s+(\w+)\s+where\s+((?:(?!\bwhere\b).)*?)(\w+\.\w+)\s*\*=\s*\3\.(\w+)", "from $1 left join $2 $3 on $5 = $3.$6 where $4 1=1"), ' old outer join A.x *= B.y (B the last table of the FROM list)
         R("\bfrom\s+((?:(?!\bwhere\b).)*?)\s*,\s*(\w+)\s+(\w+)\s+where\s+((?:(?!\bwhere\b).)*?)\b\3\.(\w+)\s*=\*\s*(\w+\.\w+)", "from $1 left join $2 $3 on $3.$5 = $6 where $4 1=1"), ' old outer join B.y =* A.x (B the last table of the FROM list)
-        R("\bupdate\s+(\w+)\s+set\s+([^()]+?)\s+from\s+\1\s+(?:as\s+)?(\w+)\s*,\s*", "UPDATE $1 AS $3 SET $2 FROM "), ' update X set ... from X A, Y B where ...
         R("(?<=[^\s;])\s+(?=(?:update\s+\w+\s+set|delete\s+from)\s)", "; ") ' statements of one batch run together without ';'
     }
 
