@@ -577,6 +577,7 @@ Partial Public Class WovenService
             End If
 
             sqlTran.Commit()
+            Return StrReturn
 
         Catch sqlExec As SqlException
             sqlTran.Rollback()

@@ -181,6 +181,14 @@ Public Class MastersTests
         Assert.Equal(Numbered(proc, "@" & idColumn), result)
     End Sub
 
+    <Fact>
+    Public Sub New_type_gets_the_number_its_procedure_gives()
+        Dim pairs = {"ItemType", "Elastic", "TypeId", 0, "Type", "T", "OpType", "New"}
+        Dim result = Site.Call(WS, "rTypeSave", Site.Doc("xmlDoc", Site.Row("tblTypeMst", pairs))).Value
+        AssertSent("rTypeSave", pairs)
+        Assert.Equal(Numbered("rTypeSave", "@TypeId"), result)
+    End Sub
+
     ' ---- jobs of their own shape -----------------------------------------------------------------
 
     <Fact>
