@@ -462,8 +462,7 @@ Public Class OtherStoresTests
 
     <Fact>
     Public Sub Purchase_is_retrieved_through_its_transfer_file_then_deleted()
-        ' Purchase_Ret writes the rows to c:\Target Transaction Files\COMFile.xml and reads them back: the folder is the server's.
-        Directory.CreateDirectory(Path.Combine(Site.Root, ".run", "host", "c:", "Target Transaction Files"))
+        ' Purchase_Ret writes the rows to c:\Target Transaction Files\COMFile.xml and reads them back: the start makes the folder.
         Dim found = Site.Call("WovenService", "Purchase_Ret", Site.Arg("lngPoNo", 781))
         Assert.Equal("781", found.Descendants("PoNo").Single().Value)
         Assert.Equal("781", Site.LastCall("rPurRetreive")("@PoNo"))
