@@ -270,6 +270,8 @@ Public Class MerchandisingTests
         Assert.Equal("true", CallW("DeleteCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(taNo, True, 701, 0, "ST-71", False))).Value)
         Assert.Equal(0L, Scalar("SELECT (SELECT COUNT(*) FROM tblCPhdr WHERE TANo = @p0) + (SELECT COUNT(*) FROM tblCPdtl WHERE TANo = @p0) + (SELECT COUNT(*) FROM tblCPuserdtl WHERE TANo = @p0)", taNo))
         Assert.Equal("N", Scalar("SELECT TAStatus FROM tblOrderHdr WHERE IpoNo = 701"))
+        ' as with SQL Server's identity, a deleted path's number is not given again
+        Assert.True(CInt(CallW("InsertCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(0, True, 701, 0, "ST-72", True))).Value) > taNo)
     End Sub
 
     <Fact>

@@ -455,6 +455,21 @@ Public Class ProductionTests
         Assert.Equal({"90", "70"}, saved.Descendants("Details").Where(Function(e) e.Element("Type").Value = "E").Elements().Where(Function(e) e.Name.LocalName.StartsWith("A")).Select(Function(e) e.Value))
     End Sub
 
+    <Fact>
+    Public Sub A_size_that_the_work_order_lacks_shows_the_order_quantity_and_0_entered()
+        SeedOrder(970)
+        Seed("INSERT INTO tblWoDtl (WoNo, OrderId, Color, ColorId, ASize, SizeId, WOQty, AllowQty, Allow, Rate, RowType, Factory_Delivery_Date) VALUES (969, 970, 'Red', 1, 'L', 12, 60, 3, 5, 3.5, 'E', '2026-05-01')")
+        Dim workOrder = Call_("WorkOrderRet", Site.Arg("lngWoNo", 969), Site.Arg("lngIpono", 970), Site.Arg("StrMode", "Normal"))
+        For Each read In {workOrder, Call_("WorkOrderRet_CutSlip", Site.Arg("lngWoNo", 969), Site.Arg("lngOrderId", 970), Site.Arg("CutSlipNo", 0))}
+            Dim rows = read.Descendants("Details").ToDictionary(Function(e) e.Element("Type").Value)
+            Assert.Equal({"100", "80"}, {rows("T").Element("AM").Value, rows("T").Element("AL").Value})
+            Assert.Equal({"0", "60"}, {rows("E").Element("AM").Value, rows("E").Element("AL").Value})
+            Assert.Equal({"100", "20"}, {rows("B").Element("AM").Value, rows("B").Element("AL").Value})
+        Next
+        ' the colour's rate stands in its entered row, though its first size has no line
+        Assert.Equal("3.5", workOrder.Descendants("Details").Single(Function(e) e.Element("Type").Value = "E").Element("Rate").Value)
+    End Sub
+
     ' ---------------------------------------------------------------- daily production
 
     <Fact>

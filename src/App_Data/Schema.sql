@@ -54,7 +54,7 @@ CREATE TABLE IF NOT EXISTS tblComponentMst (ComponentID INTEGER, Component TEXT,
 -- merchandising and critical-path
 -- Time and action (critical path): Service.asmx.vb Insert/UpdateCriticalPath, WovenService.13.asmx.vb
 -- (InsertDetails, DeleteCriticalPath, InsertWIP, UpdateTask); ViewColorStylewise is a view in the real database.
-CREATE TABLE IF NOT EXISTS tblCPhdr (TANo INTEGER PRIMARY KEY, TADt TEXT, CompanyId INTEGER, BuyerId INTEGER, OrderNo TEXT, Style TEXT, Type TEXT, Ipono INTEGER, SampleId INTEGER, PlanDtBasedOn TEXT, PlanDtType TEXT, PlanBaseDate TEXT, EntryUserId INTEGER, EntryDt TEXT, LstModifyId INTEGER, LstUpdDt TEXT, Closed INTEGER, Template_Type TEXT);
+CREATE TABLE IF NOT EXISTS tblCPhdr (TANo INTEGER PRIMARY KEY AUTOINCREMENT, TADt TEXT, CompanyId INTEGER, BuyerId INTEGER, OrderNo TEXT, Style TEXT, Type TEXT, Ipono INTEGER, SampleId INTEGER, PlanDtBasedOn TEXT, PlanDtType TEXT, PlanBaseDate TEXT, EntryUserId INTEGER, EntryDt TEXT, LstModifyId INTEGER, LstUpdDt TEXT, Closed INTEGER, Template_Type TEXT);
 CREATE TABLE IF NOT EXISTS tblCPdtl (TANo INTEGER, TrackId INTEGER, First_PlannedDt TEXT, PlannedDt TEXT, LeadDays INTEGER, Depend_TrackId INTEGER, TASlno INTEGER, TaskGroup TEXT);
 CREATE TABLE IF NOT EXISTS tblCPuserdtl (TANo INTEGER, TrackID INTEGER, ColorID INTEGER, UserID INTEGER, ActualDt TEXT, Status TEXT, Remarks TEXT);
 CREATE TABLE IF NOT EXISTS tblCPhistorydtl (TANo INTEGER, TrackID INTEGER, ColorID INTEGER, UserID INTEGER, WIPDt TEXT, WIP TEXT, Slno INTEGER);
@@ -136,23 +136,34 @@ SELECT DISTINCT W.RowType AS Type, O.OrderNo, O.OrderId, O.Color, O.ColorId, W.F
 FROM tblWoDtl W JOIN tblOrderDtl O ON O.OrderId = W.OrderId AND O.ColorId = W.ColorId
 WHERE W.WoNo = @WoNo AND W.OrderId = @Ipono ORDER BY O.ColorId
 GO
+-- The size-wise bodies answer one row for each size of the order (as rDistinctSize lists them), 0 where the
+-- colour or the work order has none; Allow and Rate are the colour's, from its work-order lines.
 CREATE PROCEDURE rWoSizeWiseDetRet @OrderId, @ColorId, @WoNo AS
-SELECT A.SizeId, A.Qty AS OrderQty, W.WOQty AS EnterQty, W.AllowQty, A.Qty - W.WOQty AS BalQty, W.Allow, W.Rate
-FROM tblAssortDtl A JOIN tblWoDtl W ON W.OrderId = A.OrderID AND W.ColorId = A.ColorId AND W.SizeId = A.SizeId
-WHERE A.OrderID = @OrderId AND A.ColorId = @ColorId AND W.WoNo = @WoNo ORDER BY A.SizeSlNo
+SELECT S.SizeId, S.OrderQty, S.EnterQty, S.AllowQty, S.OrderQty - S.EnterQty AS BalQty,
+ ifnull((SELECT MAX(Allow) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId), 0) AS Allow,
+ ifnull((SELECT MAX(Rate) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId), 0) AS Rate
+FROM (SELECT D.SizeId, D.SizeSlNo,
+ ifnull((SELECT SUM(Qty) FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS OrderQty,
+ ifnull((SELECT SUM(WOQty) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS EnterQty,
+ ifnull((SELECT SUM(AllowQty) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS AllowQty
+ FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D) S ORDER BY S.SizeSlNo
 GO
 CREATE PROCEDURE mRetWodtl @WoNo AS
 SELECT DISTINCT RowType AS Type, Color, ColorId FROM tblWoDtl WHERE WoNo = @WoNo ORDER BY ColorId
 GO
 CREATE PROCEDURE mRetSizewisedetRet @OrderId, @ColorId, @WoNo AS
-SELECT A.SizeId, A.Qty AS OrderQty, W.WOQty AS EnterQty, A.Qty - W.WOQty AS BalQty
-FROM tblAssortDtl A JOIN tblWoDtl W ON W.OrderId = A.OrderID AND W.ColorId = A.ColorId AND W.SizeId = A.SizeId
-WHERE A.OrderID = @OrderId AND A.ColorId = @ColorId AND W.WoNo = @WoNo ORDER BY A.SizeSlNo
+SELECT S.SizeId, S.OrderQty, S.EnterQty, S.OrderQty - S.EnterQty AS BalQty
+FROM (SELECT D.SizeId, D.SizeSlNo,
+ ifnull((SELECT SUM(Qty) FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS OrderQty,
+ ifnull((SELECT SUM(WOQty) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS EnterQty
+ FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D) S ORDER BY S.SizeSlNo
 GO
 CREATE PROCEDURE mRetSizewisedetRet_Ex @OrderId, @ColorId, @WoNo, @CutSlipNo AS
-SELECT A.SizeId, A.Qty AS OrderQty, W.WOQty AS EnterQty, A.Qty - W.WOQty AS BalQty
-FROM tblAssortDtl A JOIN tblWoDtl W ON W.OrderId = A.OrderID AND W.ColorId = A.ColorId AND W.SizeId = A.SizeId
-WHERE A.OrderID = @OrderId AND A.ColorId = @ColorId AND W.WoNo = @WoNo ORDER BY A.SizeSlNo
+SELECT S.SizeId, S.OrderQty, S.EnterQty, S.OrderQty - S.EnterQty AS BalQty
+FROM (SELECT D.SizeId, D.SizeSlNo,
+ ifnull((SELECT SUM(Qty) FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS OrderQty,
+ ifnull((SELECT SUM(WOQty) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS EnterQty
+ FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D) S ORDER BY S.SizeSlNo
 GO
 -- A work order with production entries may not be deleted: Nos counts them.
 CREATE PROCEDURE bWoValidation @Wono AS
