@@ -91,6 +91,16 @@ Public Class ServerUtilitiesTests
     End Sub
 
     <Fact>
+    Public Sub FindMACAddress_answers_the_MAC_address_of_an_adapter_of_this_machine()
+        ' the adapters that are up, not the loopback, hold an address and are not a WAN link; none: the answer is empty
+        Dim macs = NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().Where(
+            Function(n) n.OperationalStatus = NetworkInformation.OperationalStatus.Up AndAlso n.NetworkInterfaceType <> NetworkInformation.NetworkInterfaceType.Loopback AndAlso
+                        n.GetIPProperties().UnicastAddresses.Count > 0 AndAlso Not n.Description.ToUpper().Contains("WAN")).Select(Function(n) n.GetPhysicalAddress().ToString()).ToList()
+        Dim answer = Site.Call("WovenService", "FindMACAddress").Value
+        If macs.Count = 0 Then Assert.Equal("", answer) Else Assert.Contains(answer, macs)
+    End Sub
+
+    <Fact>
     Public Sub Testing_saves_both_seasons()
         Site.Call("WovenService", "Testing", Site.Arg("strSeason1", "Spring 27"), Site.Arg("strSeason2", "Autumn 27"))
         Dim seasons = Site.CallsOf("rSeasonSave").Select(Function(c) c("@Season")).ToList()
