@@ -139,31 +139,30 @@ GO
 -- The size-wise bodies answer one row for each size of the order (as rDistinctSize lists them), 0 where the
 -- colour or the work order has none; Allow and Rate are the colour's, from its work-order lines.
 CREATE PROCEDURE rWoSizeWiseDetRet @OrderId, @ColorId, @WoNo AS
-SELECT S.SizeId, S.OrderQty, S.EnterQty, S.AllowQty, S.OrderQty - S.EnterQty AS BalQty,
- ifnull((SELECT MAX(Allow) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId), 0) AS Allow,
- ifnull((SELECT MAX(Rate) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId), 0) AS Rate
-FROM (SELECT D.SizeId, D.SizeSlNo,
- ifnull((SELECT SUM(Qty) FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS OrderQty,
- ifnull((SELECT SUM(WOQty) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS EnterQty,
- ifnull((SELECT SUM(AllowQty) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS AllowQty
- FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D) S ORDER BY S.SizeSlNo
+SELECT D.SizeId, ifnull(A.Qty, 0) AS OrderQty, ifnull(W.WOQty, 0) AS EnterQty, ifnull(W.AllowQty, 0) AS AllowQty, ifnull(A.Qty, 0) - ifnull(W.WOQty, 0) AS BalQty,
+ ifnull(C.Allow, 0) AS Allow, ifnull(C.Rate, 0) AS Rate
+FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D
+LEFT JOIN (SELECT SizeId, SUM(Qty) AS Qty FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId GROUP BY SizeId) A ON A.SizeId = D.SizeId
+LEFT JOIN (SELECT SizeId, SUM(WOQty) AS WOQty, SUM(AllowQty) AS AllowQty FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId GROUP BY SizeId) W ON W.SizeId = D.SizeId
+LEFT JOIN (SELECT MAX(Allow) AS Allow, MAX(Rate) AS Rate FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId) C
+ORDER BY D.SizeSlNo
 GO
 CREATE PROCEDURE mRetWodtl @WoNo AS
 SELECT DISTINCT RowType AS Type, Color, ColorId FROM tblWoDtl WHERE WoNo = @WoNo ORDER BY ColorId
 GO
 CREATE PROCEDURE mRetSizewisedetRet @OrderId, @ColorId, @WoNo AS
-SELECT S.SizeId, S.OrderQty, S.EnterQty, S.OrderQty - S.EnterQty AS BalQty
-FROM (SELECT D.SizeId, D.SizeSlNo,
- ifnull((SELECT SUM(Qty) FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS OrderQty,
- ifnull((SELECT SUM(WOQty) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS EnterQty
- FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D) S ORDER BY S.SizeSlNo
+SELECT D.SizeId, ifnull(A.Qty, 0) AS OrderQty, ifnull(W.WOQty, 0) AS EnterQty, ifnull(A.Qty, 0) - ifnull(W.WOQty, 0) AS BalQty
+FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D
+LEFT JOIN (SELECT SizeId, SUM(Qty) AS Qty FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId GROUP BY SizeId) A ON A.SizeId = D.SizeId
+LEFT JOIN (SELECT SizeId, SUM(WOQty) AS WOQty FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId GROUP BY SizeId) W ON W.SizeId = D.SizeId
+ORDER BY D.SizeSlNo
 GO
 CREATE PROCEDURE mRetSizewisedetRet_Ex @OrderId, @ColorId, @WoNo, @CutSlipNo AS
-SELECT S.SizeId, S.OrderQty, S.EnterQty, S.OrderQty - S.EnterQty AS BalQty
-FROM (SELECT D.SizeId, D.SizeSlNo,
- ifnull((SELECT SUM(Qty) FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS OrderQty,
- ifnull((SELECT SUM(WOQty) FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId AND SizeId = D.SizeId), 0) AS EnterQty
- FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D) S ORDER BY S.SizeSlNo
+SELECT D.SizeId, ifnull(A.Qty, 0) AS OrderQty, ifnull(W.WOQty, 0) AS EnterQty, ifnull(A.Qty, 0) - ifnull(W.WOQty, 0) AS BalQty
+FROM (SELECT DISTINCT ASize, SizeId, SizeSlNo FROM tblAssortDtl WHERE OrderID = @OrderId) D
+LEFT JOIN (SELECT SizeId, SUM(Qty) AS Qty FROM tblAssortDtl WHERE OrderID = @OrderId AND ColorId = @ColorId GROUP BY SizeId) A ON A.SizeId = D.SizeId
+LEFT JOIN (SELECT SizeId, SUM(WOQty) AS WOQty FROM tblWoDtl WHERE WoNo = @WoNo AND OrderId = @OrderId AND ColorId = @ColorId GROUP BY SizeId) W ON W.SizeId = D.SizeId
+ORDER BY D.SizeSlNo
 GO
 -- A work order with production entries may not be deleted: Nos counts them.
 CREATE PROCEDURE bWoValidation @Wono AS
