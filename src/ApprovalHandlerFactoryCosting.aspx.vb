@@ -22,21 +22,25 @@ Public Class ApprovalHandlerFactoryCosting
         Dim UserId As String
 
 
-        If Request.QueryString("TrasactionId").ToString() <> "" Then
+        Try
+        If Request.QueryString("TrasactionId") <> "" Then
             TransId = Request.QueryString("TrasactionId").ToString()
 
-            If Request.QueryString("UserId").ToString() <> "" Then
+            If Request.QueryString("UserId") <> "" Then
                 UserId = Request.QueryString("UserId").ToString()
             End If
 
 
-            If Request.QueryString("UserDate").ToString() <> "" Then
+            If Request.QueryString("UserDate") <> "" Then
                 UserDate = Request.QueryString("UserDate").ToString()
             End If
 
             Getupdatestatus(Convert.ToInt64(TransId), Convert.ToInt64(UserId), Convert.ToString(UserDate))
 
         End If
+        Finally
+            DisposeConnect()
+        End Try
     End Sub
 
     Private Function UpdateFactoryCosting(ByVal transId As Integer, ByVal UserId As Integer, ByVal UserDate As String) As Integer
