@@ -108,6 +108,9 @@ Public Class ExportServ
         Catch ex As Exception
             RES = False
             ERR = ex.Message
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -117,7 +120,7 @@ Public Class ExportServ
             Return New WovenService().StockCheck(lngIssNo, lngWONo, OpType)
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
     <WebMethod()> _
@@ -141,7 +144,7 @@ Public Class ExportServ
         Dim FirstStr As String
         If xdoc.DocumentElement.HasChildNodes Then
             For Each xNodes In xdoc.DocumentElement.ChildNodes
-                If FirstStr <> xNodes.Name Then
+                If Not DS.Tables.Contains(xNodes.Name) Then
                     FirstStr = xNodes.Name
                     xDT = New DataTable(FirstStr)
                     ChildXRow = xDT.NewRow
@@ -153,9 +156,11 @@ Public Class ExportServ
                     xDT.Rows.Add(ChildXRow)
                     DS.Tables.Add(xDT)
                 Else
+                    xDT = DS.Tables(xNodes.Name)
                     ChildXRow = xDT.NewRow
                     For counter = 0 To xNodes.ChildNodes.Count - 1
                         xNode = xNodes.ChildNodes.Item(counter)
+                        If Not xDT.Columns.Contains(xNode.Name) Then xDT.Columns.Add(xNode.Name)
                         ChildXRow(xNode.Name) = Trim(xNodes.ChildNodes(counter).InnerText)
                     Next
                     xDT.Rows.Add(ChildXRow)
@@ -269,7 +274,9 @@ Public Class ExportServ
             Return XmlDoc
 
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -355,7 +362,7 @@ Public Class ExportServ
             sqlTran.Commit()
         Catch exp As SqlClient.SqlException
             sqlTran.Rollback()
-            MsgBox(exp.Message.ToString)
+            ERR = exp.Message
             Return exp.Message
 
         Finally
@@ -371,8 +378,12 @@ Public Class ExportServ
         DS = New DataSet
         DS.Clear()
         MakeConnect()
-        SqlDataAdap = New SqlDataAdapter(StrQry, SqlCon)
-        SqlDataAdap.Fill(DS)
+        Try
+            SqlDataAdap = New SqlDataAdapter(StrQry, SqlCon)
+            SqlDataAdap.Fill(DS)
+        Finally
+            DisposeConnect()
+        End Try
         Dim XmlDoc As New XmlDocument
 
         XmlDoc.LoadXml(DS.GetXml)
@@ -403,7 +414,9 @@ Public Class ExportServ
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -558,7 +571,9 @@ Public Class ExportServ
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -588,6 +603,9 @@ Public Class ExportServ
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -958,7 +976,9 @@ Public Class ExportServ
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -1077,7 +1097,9 @@ Public Class ExportServ
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -1224,7 +1246,9 @@ Public Function kBLSave(ByVal xmlDoc As XmlDocument) As String
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -1402,7 +1426,9 @@ Public Function kBLSave(ByVal xmlDoc As XmlDocument) As String
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -1976,7 +2002,9 @@ Public Function kBLSave(ByVal xmlDoc As XmlDocument) As String
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -2156,7 +2184,7 @@ Public Function kBLSave(ByVal xmlDoc As XmlDocument) As String
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 #End Region
@@ -2185,7 +2213,9 @@ Public Function InvRet(ByVal lngInvID As Long) As XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -2214,7 +2244,9 @@ Public Function LCInvoiceRet(ByVal lngLCID As Long) As XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -2243,7 +2275,9 @@ Public Function LCInvoiceRet(ByVal lngLCID As Long) As XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -2272,7 +2306,9 @@ Public Function InvRepRet(ByVal lngInvID As Long) As XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -2301,7 +2337,9 @@ Public Function CourierRep(ByVal lngCourierNo As Long) As XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -2329,7 +2367,9 @@ Public Function CourierRep(ByVal lngCourierNo As Long) As XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
