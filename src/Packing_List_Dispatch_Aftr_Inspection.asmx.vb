@@ -20,11 +20,14 @@ Partial Public Class WovenService
         DS = New DataSet
 
         MakeConnect()
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Try
+            tran = SqlCon.BeginTransaction()
             With cmdInsert
                 .CommandType = CommandType.StoredProcedure
                 .CommandText = "tFabricSpec"
                 .Connection = SqlCon
+                .Transaction = tran
             End With
 
             DS = RetDataSet(xmlDoc)
@@ -53,6 +56,7 @@ Partial Public Class WovenService
                 .CommandType = CommandType.StoredProcedure
                 .CommandText = "tCntCns"
                 .Connection = SqlCon
+                .Transaction = tran
             End With
 
             With DS.Tables("tblCntCns")
@@ -68,8 +72,12 @@ Partial Public Class WovenService
                     Next
                 End If
             End With
+            tran.Commit()
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             Return ex.Message()
+        Finally
+            DisposeConnect()
         End Try
         Return "1"
     End Function
@@ -93,6 +101,8 @@ Partial Public Class WovenService
             Return "1"
         Catch ex As Exception
             Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -123,7 +133,9 @@ Partial Public Class WovenService
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-            MsgBox(ex.Message)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -152,7 +164,8 @@ Partial Public Class WovenService
             SqlCon.Dispose()
             Return xmlDoc
         Catch ex As Exception
-            MsgBox(ex.Message)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -170,12 +183,14 @@ Partial Public Class WovenService
 
 
         MakeConnect()
-
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Try
+            tran = SqlCon.BeginTransaction()
             With cmdInsert
                 .CommandType = CommandType.StoredProcedure
                 .CommandText = "tYarnSpec"
                 .Connection = SqlCon
+                .Transaction = tran
             End With
 
             DS = RetDataSet(xmlDoc)
@@ -206,6 +221,7 @@ Partial Public Class WovenService
                 .CommandType = CommandType.StoredProcedure
                 .CommandText = "tYarnCounts"
                 .Connection = SqlCon
+                .Transaction = tran
             End With
 
             With DS.Tables("tblcounts")
@@ -221,8 +237,12 @@ Partial Public Class WovenService
                     Next
                 End If
             End With
+            tran.Commit()
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             Return ex.Message()
+        Finally
+            DisposeConnect()
         End Try
         Return "1"
     End Function
@@ -246,6 +266,8 @@ Partial Public Class WovenService
             Return "1"
         Catch ex As Exception
             Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -275,7 +297,9 @@ Partial Public Class WovenService
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-            MsgBox(ex.Message)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -404,7 +428,8 @@ Partial Public Class WovenService
 
 
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
