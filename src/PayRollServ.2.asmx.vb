@@ -308,6 +308,7 @@ Partial Public Class PayRollServ
             Sqlcmd = Nothing
             Return PayParRetrieve
         Catch ex As Exception
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Pay Employee Details to Get")> _
@@ -338,6 +339,8 @@ Partial Public Class PayRollServ
             Sqlcmd = Nothing
             Return EmployeeHelp
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
