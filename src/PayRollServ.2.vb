@@ -117,7 +117,8 @@ Partial Public Class PayRollServ
             param = New SQLParameter()
             Com.Connection = SqlCon
         Catch ex As Exception
-            sqlTran.Rollback()
+            If Not sqlTran Is Nothing AndAlso Not sqlTran.Connection Is Nothing Then sqlTran.Rollback()
+            DisposeConnect()
             Return ex.ToString
         End Try
 
@@ -162,6 +163,7 @@ Partial Public Class PayRollServ
 
         Catch ex As Exception
             sqlTran.Rollback()
+            DisposeConnect()
             Return ex.Message
         End Try
 
@@ -237,6 +239,7 @@ Partial Public Class PayRollServ
             Return "Error: " & ex.Message
         End Try
         DisposeConnect()
+        If Parameters Is Nothing OrElse Parameters.Length = 0 OrElse Parameters(0).Value Is Nothing Then Return String.Empty
         Return Parameters(0).Value.ToString
     End Function
 
@@ -288,7 +291,10 @@ Partial Public Class PayRollServ
             sqlTran.Commit()
             PostAttn = True
         Catch sqlEx As SqlException
-
+            If Not sqlTran.Connection Is Nothing Then sqlTran.Rollback()
+            Return False
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
