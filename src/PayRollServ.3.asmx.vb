@@ -31,11 +31,13 @@ Partial Public Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlComm)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim XmlDoc As XmlDocument = New XmlDocument()
             XmlDoc = GetXMLDoc(DS)
             Return (XmlDoc)
         Catch ex As Exception
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -161,11 +163,13 @@ Partial Public Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlComm)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim XmlDoc As XmlDocument = New XmlDocument()
             XmlDoc = GetXMLDoc(DS)
             Return (XmlDoc)
         Catch ex As Exception
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -233,11 +237,13 @@ Partial Public Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlComm)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim XmlDoc As XmlDocument = New XmlDocument()
             XmlDoc = GetXMLDoc(DS)
             Return (XmlDoc)
         Catch ex As Exception
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -262,11 +268,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlComm.Parameters.Add("@EmpId", Val(EmpId))
             SqlDataAdap = New SqlDataAdapter(SqlComm)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim XmlDoc As XmlDocument = New XmlDocument()
             XmlDoc = GetXMLDoc(DS)
             Return (XmlDoc)
         Catch ex As Exception
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
 
     End Function
