@@ -56,7 +56,7 @@ Partial Public Class PayRollServ
                 TAXYrId = sqlparam1.Value
                 Try
                     If Trim(dsTAX.Tables("tblTaxhdr").Rows(0).Item("OpType")) <> "Delete" Then
-                        If dsTAX.Tables("tblTaxSetting").Rows.Count <> 0 Then
+                        If dsTAX.Tables("tblTaxSetting") IsNot Nothing AndAlso dsTAX.Tables("tblTaxSetting").Rows.Count <> 0 Then
                             With dsTAX.Tables("tblTaxSetting")
                                 For k As Integer = 0 To .Rows.Count - 1
                                     sqlcmd = New SqlCommand
@@ -79,7 +79,7 @@ Partial Public Class PayRollServ
                                 Next
                             End With
                         End If
-                        If dsTAX.Tables("tblTaxSettingIns").Rows.Count <> 0 Then
+                        If dsTAX.Tables("tblTaxSettingIns") IsNot Nothing AndAlso dsTAX.Tables("tblTaxSettingIns").Rows.Count <> 0 Then
                             With dsTAX.Tables("tblTaxSettingIns")
                                 For k As Integer = 0 To .Rows.Count - 1
                                     sqlcmd = New SqlCommand
@@ -97,7 +97,8 @@ Partial Public Class PayRollServ
                         End If
                     End If
                 Catch NullExcept As NullReferenceException
-
+                    sqlTran.Rollback()
+                    Return NullExcept.Message
                 End Try
 
             End If
