@@ -139,13 +139,14 @@ Partial Public Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return (XmlDoc)
 
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
