@@ -503,6 +503,9 @@ Partial Public Class PayRollServ
 
                 Catch ex As NullReferenceException
 
+                    Me.sqlTran.Rollback()
+                    Return ex.Message
+
                 End Try
 
 
