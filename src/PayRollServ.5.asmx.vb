@@ -145,6 +145,7 @@ Partial Public Class PayRollServ
             SqlCmdinsert.ExecuteNonQuery()
         Catch ex As Exception
             sqlTran.Rollback()
+            DisposeConnect()
             Return ex.Message
 
         End Try
@@ -184,6 +185,7 @@ Partial Public Class PayRollServ
             End If
         Catch ex As Exception
             sqlTran.Rollback()
+            DisposeConnect()
             Return ex.ToString
 
         End Try
@@ -216,6 +218,7 @@ Partial Public Class PayRollServ
             End If
         Catch ex As Exception
             sqlTran.Rollback()
+            DisposeConnect()
             Return ex.ToString
 
         End Try
@@ -239,7 +242,7 @@ Partial Public Class PayRollServ
                             End With
 
                             With dsAppneXml.Tables("PayEmpAllowDtl").Rows(i)
-                                SqlPrmtr = SqlCmdinsert.Parameters.Add("@EmpId", Val(.Item("EmpId")))
+                                SqlPrmtr = SqlCmdinsert.Parameters.Add("@EmpId", Val(SqlPrmtrEmp.Value))
                                 SqlPrmtr = SqlCmdinsert.Parameters.Add("@PayId", Val(.Item("PayId")))
                                 SqlPrmtr = SqlCmdinsert.Parameters.Add("@Amount", Val(.Item("amount")))
                                 SqlPrmtr = SqlCmdinsert.Parameters.Add("@Slno", Val(.Item("SlNo")))
@@ -252,6 +255,7 @@ Partial Public Class PayRollServ
             End If
         Catch ex As Exception
             sqlTran.Rollback()
+            DisposeConnect()
             Return ex.ToString
 
         Finally
@@ -327,11 +331,13 @@ Partial Public Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -358,10 +364,11 @@ Partial Public Class PayRollServ
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
 
-            DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
