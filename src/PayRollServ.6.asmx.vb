@@ -168,8 +168,9 @@ Partial Class PayRollServ
 
 
         Catch ex As Exception
-            sqlTran.Rollback()
+            If Not sqlTran Is Nothing Then sqlTran.Rollback()
             SPayEmpMonthlyAttdSaveOrEdit = ex.ToString
+            Call DisposeConnect()
             Exit Function
         End Try
         Try
@@ -223,6 +224,7 @@ Partial Class PayRollServ
         Catch ex As Exception
             sqlTran.Rollback()
             SPayEmpMonthlyAttdSaveOrEdit = ex.ToString
+            Call DisposeConnect()
             Exit Function
         End Try
 
@@ -295,11 +297,13 @@ Partial Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -334,9 +338,10 @@ Partial Class PayRollServ
             SqlPrmtr = SqlCmd.Parameters.Add("@StrOTCalc", Trim(strOTCalc))
 
             SqlCmd.ExecuteNonQuery()
-            Call DisposeConnect()
         Catch ex As Exception
             kPayheadProcess = ex.Message
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -365,13 +370,14 @@ Partial Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Pay head Earn")> _
@@ -398,13 +404,14 @@ Partial Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Fixed Pay head Earn")> _
@@ -430,13 +437,14 @@ Partial Class PayRollServ
 
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -460,13 +468,14 @@ Partial Class PayRollServ
             SqlPrmtr = SqlCmd.Parameters.Add("@EmpID", Val(EmpId))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 End Class
