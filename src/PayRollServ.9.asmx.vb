@@ -133,7 +133,7 @@ Partial Public Class PayRollServ
             VPayTDSActualSave = maxid1.ToString
 
         Catch sqlexp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             VPayTDSActualSave = sqlexp.Message
         Finally
             DisposeConnect()
