@@ -55,6 +55,8 @@ Partial Public Class PayRollServ
             Return (XmlDoc)
 
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
 
 
@@ -93,6 +95,7 @@ Partial Public Class PayRollServ
             Return (XmlDoc)
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -130,6 +133,7 @@ Partial Public Class PayRollServ
             Return (XmlDoc)
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -497,7 +501,7 @@ Partial Public Class PayRollServ
             End If
             sqlTran.Commit()
         Catch SqlExp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             ErrorStatus = SqlExp.Message & "~"
         Finally
             sqlTran = Nothing
@@ -543,6 +547,7 @@ Partial Public Class PayRollServ
             Return (XmlDoc)
 
         Catch ex As Exception
+            Call DisposeConnect()
             Dim Dt As New DataTable("Error")
             Try
                 Dt.Columns.Add("Message", System.Type.GetType("System.String"))
@@ -597,6 +602,7 @@ Partial Public Class PayRollServ
             Return (XmlDoc)
 
         Catch ex As Exception
+            Call DisposeConnect()
             Dim Dt As New DataTable("Error")
             Try
                 Dt.Columns.Add("Message", System.Type.GetType("System.String"))
