@@ -24,6 +24,7 @@ Partial Public Class WovenService
             Xmldoc = GetXMLDoc(DS)
             Return Xmldoc
         Catch Ex As Exception
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Process DC OUT Edit")> Public Function PDCOUTEdit(ByVal lngDcNO As Long, ByVal StrType As String) As XmlDocument
@@ -44,12 +45,13 @@ Partial Public Class WovenService
             Param = SqlCom.Parameters.Add("@Type", Trim(StrType))
             SqlDataAdap = New SqlDataAdapter(SqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim Xmldoc As New XmlDocument
             Xmldoc = GetXMLDoc(DS)
             Return Xmldoc
         Catch Ex As Exception
-            MsgBox(Ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Garment Process DC OUT")> Public Function GPDCOUTNew(ByVal lngPONO As Long) As XmlDocument
@@ -69,12 +71,13 @@ Partial Public Class WovenService
             Param = SqlCom.Parameters.Add("@PONO", Val(lngPONO))
             SqlDataAdap = New SqlDataAdapter(SqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim Xmldoc As New XmlDocument
             Xmldoc = GetXMLDoc(DS)
             Return Xmldoc
         Catch Ex As Exception
-            MsgBox(Ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Garment PROCESS DCOUT Save")> Public Function ProdDCOutSave(ByVal xmldoc As XmlDocument) As String
@@ -178,6 +181,7 @@ Partial Public Class WovenService
             Xmldoc = GetXMLDoc(DS)
             Return Xmldoc
         Catch Ex As Exception
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Process DC OUT Edit")> Public Function GPDCOUTEdit(ByVal lngDcNO As Long, ByVal Strtype As Long) As XmlDocument
@@ -198,12 +202,13 @@ Partial Public Class WovenService
             Param = SqlCom.Parameters.Add("@Strtype", Val(Strtype))
             SqlDataAdap = New SqlDataAdapter(SqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim Xmldoc As New XmlDocument
             Xmldoc = GetXMLDoc(DS)
             Return Xmldoc
         Catch Ex As Exception
-            MsgBox(Ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Process DC IN")> Public Function PDCINNew(ByVal lngPONO As Long) As XmlDocument
@@ -223,12 +228,13 @@ Partial Public Class WovenService
             Param = SqlCom.Parameters.Add("@PONO", Val(lngPONO))
             SqlDataAdap = New SqlDataAdapter(SqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim Xmldoc As New XmlDocument
             Xmldoc = GetXMLDoc(DS)
             Return Xmldoc
         Catch Ex As Exception
-            MsgBox(Ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="PROCESS DCIN Save")> Public Function ProcDCInSave(ByVal xmldoc As XmlDocument) As String
@@ -255,7 +261,7 @@ Partial Public Class WovenService
                     ParamOut.Direction = ParameterDirection.InputOutput
                     ParamOut.SqlDbType = SqlDbType.Int
                     Param = SqlCom.Parameters.Add("@Finyear", Val(.Item("Finyear")))
-                    Param = SqlCom.Parameters.Add("@sDCInNo", Val(.Item("sDcInNo")))
+                    Param = SqlCom.Parameters.Add("@sDCInNo", Trim(.Item("sDcInNo")))
                     Param = SqlCom.Parameters.Add("@VendorId", Val(.Item("VendorID")))
                     Param = SqlCom.Parameters.Add("@DcInDt", Trim(.Item("DcInDt")))
                     Param = SqlCom.Parameters.Add("@Remarks", Trim(.Item("Remarks")))
