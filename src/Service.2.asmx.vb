@@ -368,7 +368,7 @@ Public Function VTrimUnitRetSave(ByVal xmlDoc As XmlDocument, ByVal type As Stri
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlCmd.ExecuteNonQuery()
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
 
     End Function
