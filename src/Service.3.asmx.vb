@@ -36,6 +36,7 @@ Partial Public Class WovenService
             DlyProdColorRet = GetXMLDoc(Ds)
         Catch SqlError As SqlException
             Debug.Write(SqlError.Message)
+            Throw
         Finally
             cmd = Nothing
             parm = Nothing
@@ -71,6 +72,7 @@ Partial Public Class WovenService
             DlyProdSizeRet = GetXMLDoc(Ds)
         Catch SqlError As SqlException
             Debug.Write(SqlError.Message)
+            Throw
         Finally
             cmd = Nothing
             parm = Nothing
@@ -358,8 +360,10 @@ Partial Public Class WovenService
             ProdProcessSummary = GetXMLDoc(Ds)
         Catch SqlError As SqlException
             Debug.Write(SqlError.Message)
+            Throw
         Catch ex As Exception
             Debug.Write(ex.Message)
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -385,6 +389,7 @@ Partial Public Class WovenService
             kBomRecNew = GetXMLDoc(Ds)
         Catch SqlError As SqlException
             Debug.Write(SqlError.Message)
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -411,6 +416,7 @@ Partial Public Class WovenService
             kBomRecEdit = GetXMLDoc(Ds)
         Catch SqlError As SqlException
             Debug.Write(SqlError.Message)
+            Throw
         Finally
             DisposeConnect()
         End Try
