@@ -292,7 +292,7 @@ Partial Public Class WovenService
 
         Catch ex As Exception
             Dim myret1(2) As String
-            SqlTran.Rollback()
+            If SqlTran IsNot Nothing Then SqlTran.Rollback()
             myret1(0) = ex.Message
             Return myret1
         Finally
