@@ -26,9 +26,11 @@ Partial Public Class WovenService
         Dim strMsg As String
         Dim intCounter As Integer
         Dim Tbl As DataTable
+        Dim Tr As SqlTransaction = Nothing
 
         Try
             MakeConnect()
+            Tr = SqlCon.BeginTransaction()
 
             Ds = cnvtToDs(XmlDoc)
 
@@ -39,6 +41,7 @@ Partial Public Class WovenService
                     With Cmd
                         .CommandType = CommandType.StoredProcedure
                         .Connection = SqlCon
+                        .Transaction = Tr
                         .CommandText = "rProcessAssignDelete"
                     End With
 
@@ -56,6 +59,7 @@ Partial Public Class WovenService
                     With Cmd
                         .CommandType = CommandType.StoredProcedure
                         .Connection = SqlCon
+                        .Transaction = Tr
                         .CommandText = "rProcessAssignSave"
                     End With
                     Param = Cmd.Parameters.Add("@OrderId", Val(Ds.Tables("Head").Rows(0).Item("OrderId")))
@@ -70,14 +74,17 @@ Partial Public Class WovenService
                 With Cmd
                     .CommandType = CommandType.StoredProcedure
                     .Connection = SqlCon
+                    .Transaction = Tr
                     .CommandText = "rProcessAssignUpdate"
                 End With
                 Param = Cmd.Parameters.Add("@OrderId", Val(Ds.Tables("Head").Rows(0).Item("OrderId")))
                 Param = Cmd.Parameters.Add("@Type", "Y")
                 Cmd.ExecuteNonQuery()
             End With
+            Tr.Commit()
 
         Catch Exp As SqlException
+            If Not Tr Is Nothing Then Tr.Rollback()
             strMsg = Exp.Message
             Return strMsg
         Finally
@@ -113,7 +120,9 @@ Partial Public Class WovenService
             rPurProcessLoad = GetXMLDoc(Ds)
 
         Catch Exp As Exception
-            Exit Function
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -156,6 +165,8 @@ Partial Public Class WovenService
         Catch Exp As Exception
             strMsg = Exp.Message
             Return strMsg
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -186,7 +197,9 @@ Partial Public Class WovenService
             ProcessAssignRet = GetXMLDoc(Ds)
 
         Catch Exp As Exception
-            Exit Function
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -217,7 +230,9 @@ Partial Public Class WovenService
             tProcessAssignRet = GetXMLDoc(Ds)
 
         Catch Exp As Exception
-            Exit Function
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -379,10 +394,10 @@ Partial Public Class WovenService
 
         'For Header table
         Sql.Append("insert into tblCPhdr(TADt,CompanyId,BuyerId,OrderNo,Style,Type,")
-        Sql.Append("Ipono,SampleId,PlanDtBasedOn,PlanDtType,EntryUserId,EntryDt,LstModifyId,")
+        Sql.Append("Ipono,SampleId,PlanDtBasedOn,PlanDtType,PlanBaseDate,EntryUserId,EntryDt,LstModifyId,")
         Sql.Append("LstUpdDt,Closed,Template_Type)")
         Sql.Append("values(@TADt,@CompanyId,@BuyerId,@OrderNo,@Style,@Type,")
-        Sql.Append("@Ipono,@SampleId,@PlanDtBasedOn,@PlanDtType,@EntryUserId,@EntryDt,@LstModifyId,")
+        Sql.Append("@Ipono,@SampleId,@PlanDtBasedOn,@PlanDtType,@PlanBaseDate,@EntryUserId,@EntryDt,@LstModifyId,")
         Sql.Append("@LstUpdDt,@Closed,@Template_Type) ")
         Sql.Append(" select @@Identity ")
 
