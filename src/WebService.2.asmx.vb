@@ -370,6 +370,7 @@ Partial Public Class WovenService
 
             Return XmlDoc
         Catch ex As Exception
+            DisposeConnect()
 
 
         End Try
@@ -406,6 +407,7 @@ Partial Public Class WovenService
 
             Return XmlDoc
         Catch ex As Exception
+            DisposeConnect()
 
 
         End Try
@@ -440,6 +442,7 @@ Partial Public Class WovenService
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
+            DisposeConnect()
 
 
         End Try
@@ -475,6 +478,7 @@ Partial Public Class WovenService
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
+            DisposeConnect()
 
 
         End Try
