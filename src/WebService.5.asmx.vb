@@ -126,7 +126,7 @@ Partial Public Class WovenService
             ObjTrans.Commit()
             CommercialInvoiceSave = intreturn
         Catch ex As Exception
-            ObjTrans.Rollback()
+            If ObjTrans IsNot Nothing Then ObjTrans.Rollback()
             CommercialInvoiceSave = ex.Message
         Finally
             Call DisposeConnect()
@@ -156,7 +156,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -178,7 +179,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -200,7 +202,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:=" Commercial Invoice Detail Print")> _
@@ -221,7 +224,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:=" LCNo Details To Get")> _
@@ -242,7 +246,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 End Class
