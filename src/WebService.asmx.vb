@@ -131,7 +131,7 @@ Partial Public Class WovenService
             ' together or not at all.
             sqlTran.Commit()
         Catch exp As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return exp.Message
         Finally
             objSqlCmdDtl = Nothing
@@ -167,12 +167,12 @@ Partial Public Class WovenService
             objSqlParam = objSqlCmd.Parameters.Add("@Optype", Trim(Optype))
             SqlDataAdap = New SqlClient.SqlDataAdapter(objSqlCmd)
             SqlDataAdap.Fill(DS)
-            ' Fill has already loaded the DataSet, so GetXMLDoc below needs no open connection.
-            DisposeConnect()
             Dim xmlDoc As New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
             Return (xmlDoc)
         Catch exp As Exception
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -376,7 +376,7 @@ Partial Public Class WovenService
 
             sqlTran.Commit()
         Catch exp As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return exp.Message
         Finally
             objSqlCmdDtl = Nothing
@@ -412,11 +412,12 @@ Partial Public Class WovenService
             objSqlParam = objSqlCmd.Parameters.Add("@Optype", Trim(Optype))
             SqlDataAdap = New SqlClient.SqlDataAdapter(objSqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xmlDoc As New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
             Return (xmlDoc)
         Catch exp As Exception
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
