@@ -94,14 +94,15 @@ Partial Public Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(sqlcomm)
             SqlDataAdap.Fill(DS)
-            ' The connection is disposed only on the success path. On failure the exception is
+            ' The connection is disposed in the Finally block on every path. On failure the exception is
             ' swallowed and the caller receives Nothing.
-            DisposeConnect()
             Dim xmlDoc As XmlDocument
             xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -123,12 +124,13 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(sqlcomm)
             SqlDataAdap.Fill(DS)
             ' As in InstRet, a failure is swallowed and Nothing is returned to the caller.
-            DisposeConnect()
             Dim xmlDoc As XmlDocument
             xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -154,12 +156,13 @@ Partial Public Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(sqlcomm)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xmlDoc As XmlDocument
             xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -183,12 +186,13 @@ Partial Public Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(sqlcomm)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xmlDoc As XmlDocument
             xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -206,7 +210,7 @@ Partial Public Class WovenService
             prmCommand = New SqlParameter
 
             ' Runs bDocUpdate with "-" before the delete, the reverse of the "+" call made at the
-            ' end of bEndorsSave. Every exception here is swallowed, so the delete still runs.
+            ' end of bEndorsSave. A failure here, other than a NullReferenceException, stops the delete.
             Try
                 sqlcomm = New SqlCommand
                 prmCommand = New SqlParameter
@@ -219,6 +223,7 @@ Partial Public Class WovenService
                 sqlcomm.ExecuteNonQuery()
             Catch e As NullReferenceException
             Catch ex As Exception
+                Throw
             End Try
 
             sqlcomm = New SqlCommand
@@ -293,7 +298,6 @@ Partial Public Class WovenService
             prmCommand = sqlcomm.Parameters.Add("@DocId", Val(lngDocId))
             SqlDataAdap = New SqlDataAdapter(sqlcomm)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             Dim xmlDoc As XmlDocument
             xmlDoc = New XmlDocument()
@@ -301,6 +305,8 @@ Partial Public Class WovenService
             Return xmlDoc
         Catch ex As Exception
 
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -455,7 +461,7 @@ Partial Public Class WovenService
                 Catch e As NullReferenceException
                 End Try
                 ' Runs bDocUpdate with "+" only after the orders, colours and sizes are written.
-                ' Any failure here is swallowed and the transaction still commits.
+                ' A failure here, other than a NullReferenceException, rolls the transaction back.
                 Try
                     sqlcomm = New SqlCommand
                     prmCommand = New SqlParameter
@@ -468,6 +474,7 @@ Partial Public Class WovenService
                     sqlcomm.ExecuteNonQuery()
                 Catch e As NullReferenceException
                 Catch ex As Exception
+                    Throw
                 End Try
             End If
             sqlTran.Commit()
