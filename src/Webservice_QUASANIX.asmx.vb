@@ -229,7 +229,7 @@ Partial Public Class WovenService
             tr.Commit()
             retVal = Cost_Id
         Catch sqlEx As Exception
-            tr.Rollback()
+            If tr IsNot Nothing Then tr.Rollback()
             retVal = sqlEx.Message
         Finally
             DisposeConnect()
@@ -267,10 +267,11 @@ Partial Public Class WovenService
             Param = sqlCom.Parameters.Add("@Sno", Val(Sno))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -297,10 +298,11 @@ Partial Public Class WovenService
             Param = sqlCom.Parameters.Add("@FabricIssue_id", Val(recId))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -326,10 +328,11 @@ Partial Public Class WovenService
             Param = sqlCom.Parameters.Add("@FabRecId", Val(recId))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
