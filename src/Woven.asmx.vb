@@ -142,12 +142,13 @@ Partial Public Class WovenService
             prmTmp.Value = Val(lngGarmentId)
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch exp As Exception
-
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -280,12 +281,13 @@ Partial Public Class WovenService
             prmTmp.Value = Val(lngFabId)
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch exp As Exception
-
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -369,12 +371,13 @@ Partial Public Class WovenService
             prmTmp.Value = Val(lngYarnId)
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch exp As Exception
-
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -455,12 +458,13 @@ Partial Public Class WovenService
             prmTmp.Value = Val(lngUserid)
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch exp As Exception
-
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 #End Region
