@@ -147,6 +147,7 @@ Partial Public Class WovenService
             '-----Code End for Validation on  Delete 2009/06/03 --------------
             Return GetXMLDoc(DsWorkOrd)
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -213,6 +214,7 @@ Partial Public Class WovenService
             Return DtOrderSize
         Catch ex As SqlException
             Dim strropcall As String = ex.Message()
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Deletion of Work Order")> _
@@ -242,6 +244,9 @@ Partial Public Class WovenService
 
             sqlTran.Commit()
         Catch ex As SqlException
+            sqlTran.Rollback()
+            Return ex.Message()
+        Catch ex As Exception
             sqlTran.Rollback()
             Return ex.Message()
         Finally
@@ -389,11 +394,13 @@ Partial Public Class WovenService
             pParam = WoProdRet.Parameters.Add("@WONO", Val(lngWONO))
             SqlDataAdap = New SqlClient.SqlDataAdapter(WoProdRet)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XMLDs As New XmlDocument
             XMLDs = GetXMLDoc(DS)
             Return XMLDs
         Catch ex As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
