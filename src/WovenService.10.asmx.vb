@@ -274,7 +274,7 @@ Partial Public Class WovenService
 
         If xdoc.DocumentElement.HasChildNodes Then
             For Each xNode In xdoc.DocumentElement.ChildNodes
-                If xNODE_Link <> xNode.Name Then
+                If Not dsXML.Tables.Contains(xNode.Name) Then
 
                     xNODE_Link = xNode.Name
                     dtTable = New DataTable(xNODE_Link)
@@ -289,9 +289,11 @@ Partial Public Class WovenService
                     dtTable.Rows.Add(drRow)
                     dsXML.Tables.Add(dtTable)
                 Else
+                    dtTable = dsXML.Tables(xNode.Name)
                     drRow = dtTable.NewRow
                     For I = 0 To xNode.ChildNodes.Count - 1
                         CNode = xNode.ChildNodes.Item(I)
+                        If Not dtTable.Columns.Contains(CNode.Name) Then dtTable.Columns.Add(CNode.Name)
                         drRow.Item(CNode.Name) = Trim(xNode.ChildNodes.Item(I).InnerText)
                     Next
                     dtTable.Rows.Add(drRow)
@@ -312,6 +314,7 @@ Partial Public Class WovenService
         MakeConnect()
         SqlDataAdap = New SqlDataAdapter(StrQry, SqlCon)
         SqlDataAdap.Fill(DS)
+        DisposeConnect()
         If DS.Tables(0).Rows.Count <> 0 Then
             Return True
         Else
@@ -370,6 +373,7 @@ Partial Public Class WovenService
 
             cmdQuery.ExecuteNonQuery()
             sqlTran.Commit()
+            strchk = "Saved"
         Catch ex As Exception
             sqlTran.Rollback()
             strchk = ex.Message
@@ -411,6 +415,7 @@ Partial Public Class WovenService
                 dtTable.Rows.Add(xRow)
                 tmp_Ds.Tables.Add(dtTable)
                 xmlDoc.LoadXml(tmp_Ds.GetXml)
+                If SqlCon IsNot Nothing Then SqlCon.Close()
                 Return xmlDoc
             Catch ex2 As Exception
             End Try
@@ -516,6 +521,8 @@ Partial Public Class WovenService
             XMLdoc = GetXMLDoc(dsFabric)
         Catch Exsql As SqlException
             Debug.Write(Exsql.Message)
+        Finally
+            DisposeConnect()
         End Try
         Return XMLdoc
     End Function
@@ -541,6 +548,8 @@ Partial Public Class WovenService
             xmldoc = GetXMLDoc(dsWork)
         Catch Exsql As SqlException
             Debug.Write(Exsql.Message)
+        Finally
+            DisposeConnect()
         End Try
         Return xmldoc
     End Function
@@ -573,6 +582,8 @@ Partial Public Class WovenService
             xmldoc = GetXMLDoc(dsTrim)
         Catch ExSql As SqlException
             Debug.Write(ExSql.Message)
+        Finally
+            DisposeConnect()
         End Try
         Return xmldoc
     End Function
