@@ -153,12 +153,12 @@ Partial Public Class WovenService
             tBuyerOrderSave = IPONO
         Catch SqlExp As SqlException
 
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             tBuyerOrderSave = SqlExp.Message & "~"
 
         Catch Exp As Exception
 
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             tBuyerOrderSave = Exp.Message & "~"
 
         Finally
@@ -191,6 +191,8 @@ Partial Public Class WovenService
             Return oDs
         Catch Exp As Exception
             Throw Exp
+        Finally
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -251,8 +253,11 @@ Partial Public Class WovenService
             sqlTran.Commit()
 
         Catch Exp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             returnMessage = Exp.Message
+        Finally
+            Call DisposeConnect()
+            sqlTran = Nothing
         End Try
         Return returnMessage
     End Function
