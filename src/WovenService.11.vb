@@ -85,9 +85,10 @@ Partial Public Class WovenService
                 SqlCom.Parameters.Add("@FabCostingApprovalRequired", Trim(.Item("FabCostingApprovalRequired")))
             End With
             SqlCom.ExecuteNonQuery()
-            DisposeConnect()
         Catch Excep As Exception
             Msg = Excep.Message
+        Finally
+            DisposeConnect()
         End Try
         Return Msg
     End Function
@@ -161,12 +162,14 @@ Partial Public Class WovenService
         ' This runs outside the Try, so a connection failure reaches the caller as an exception
         ' rather than as "Error".
         MakeConnect()
+        sqlTran = SqlCon.BeginTransaction()
         Try
             If DSet.Tables.Count <> 0 Then
                 SqlCom = New SqlCommand
                 SqlParam = New SqlParameter
                 With SqlCom
                     .Connection = SqlCon
+                    .Transaction = sqlTran
                     .CommandText = "sInsertTrimGeneralIssuehdr"
                     .CommandType = CommandType.StoredProcedure
                 End With
@@ -204,6 +207,7 @@ Partial Public Class WovenService
                         SqlParam = New SqlParameter
                         With SqlCom
                             .Connection = SqlCon
+                            .Transaction = sqlTran
                             .CommandText = "sUpdateTrimIssueDtl"
                             .CommandType = CommandType.StoredProcedure
                         End With
@@ -219,6 +223,7 @@ Partial Public Class WovenService
                             ' All existing lines of the issue are removed here. The loop below
                             ' then re-adds the full set from the XML.
                             .CommandText = "sDelTrimIssueDtl"
+                            .Transaction = sqlTran
                             .CommandType = CommandType.StoredProcedure
                         End With
                         SqlCom.Parameters.Add("@IssueNo", lngIssueNo)
@@ -236,6 +241,7 @@ Partial Public Class WovenService
                             SqlParam = New SqlParameter
                             SqlCom.Connection = SqlCon
                             SqlCom.CommandText = "sInsertTrimIssueDtl"
+                            SqlCom.Transaction = sqlTran
                             SqlCom.CommandType = CommandType.StoredProcedure
                             ' Every line takes the header's issue number, generated or existing,
                             ' and never the number in its own row.
@@ -258,11 +264,11 @@ Partial Public Class WovenService
                         End With
                     Next
                 End If
-            End If
             SqlCom = New SqlCommand
             SqlParam = New SqlParameter
             With SqlCom
                 .Connection = SqlCon
+                .Transaction = sqlTran
                 .CommandText = "sUpdateTrimIssueDtl"
                 .CommandType = CommandType.StoredProcedure
             End With
@@ -276,16 +282,22 @@ Partial Public Class WovenService
             ' RefNo and RefType are read again from the header row, so both calls for an edit use
             ' the same reference.
             Call TrimGenIssUpd(lngIssueNo, 1, Val(DSet.Tables("tblTrimIssueHdr").Rows(0).Item("RefNo")), Trim(DSet.Tables("tblTrimIssueHdr").Rows(0).Item("RefType")))
+            End If
+            sqlTran.Commit()
             Msg = lngIssueNo.ToString
         Catch SqlException As SqlException
+            sqlTran.Rollback()
             Msg = "Error"
+        Finally
+            sqlTran = Nothing
+            DisposeConnect()
         End Try
 
         Return Msg
     End Function
     ''' <summary>
-    ''' Exceptions are caught here and not passed back, so the calling save always carries on to its
-    ''' next step. Nothing is ever returned.
+    ''' Exceptions are passed back to the calling save, which then stops instead of carrying on to
+    ''' its next step. Nothing is ever returned.
     ''' </summary>
     Private Function TrimGenIssUpd(ByVal lngIssueNo As Long, ByVal IntType As Short, ByVal lngRefNo As Long, ByVal strRefType As String) As String
         Dim SqlCom As New SqlCommand
@@ -310,7 +322,7 @@ Partial Public Class WovenService
             SqlCom = Nothing
             SqlParam = Nothing
         Catch Excep As Exception
-            MsgBox(Excep.ToString)
+            Throw
         End Try
     End Function
 
@@ -348,7 +360,8 @@ Partial Public Class WovenService
             FabRecPrint = GetXMLDoc(DS)
             Return FabRecPrint
         Catch Excep As Exception
-            MsgBox(Excep.ToString)
+            Debug.Write(Excep.Message)
+            DisposeConnect()
         End Try
     End Function
 
@@ -380,7 +393,8 @@ Partial Public Class WovenService
             MultiPOFabGenRecPrint = GetXMLDoc(DS)
             Return MultiPOFabGenRecPrint
         Catch Excep As Exception
-            MsgBox(Excep.ToString)
+            Debug.Write(Excep.Message)
+            DisposeConnect()
         End Try
     End Function
 #End Region
