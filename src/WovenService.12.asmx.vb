@@ -186,7 +186,7 @@ Partial Public Class WovenService
                 Dim rBuyerOrderOrderIdDeletSQlParam As SqlParameter
                 rBuyerOrderOrderIdDeletSQlParam = New SqlParameter
                 rBuyerOrderOrderIdDeletSQlcmd = New SqlCommand
-                If (BuyerOrder.Tables("DeleteOrderId").HasErrors = False) Then
+                If BuyerOrder.Tables.Contains("DeleteOrderId") AndAlso (BuyerOrder.Tables("DeleteOrderId").HasErrors = False) Then
                     rBuyerOrderOrderIdDeletSQlcmd.Connection = SqlCon
                     rBuyerOrderOrderIdDeletSQlcmd.CommandText = "rBuyerOrderOrderIdDel"
                     rBuyerOrderOrderIdDeletSQlcmd.CommandType = CommandType.StoredProcedure
@@ -375,12 +375,12 @@ Partial Public Class WovenService
 
 
         Catch ex As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
 
             RetStr = ex.Message & "~"
 
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
 
             RetStr = ex.Message & "~"
 
