@@ -55,20 +55,20 @@ Partial Public Class WovenService
         Next
 
         StrSql.Remove(0, StrSql.Length)
-        StrSql.Append(" if exists(select * from sysobjects where name = 'temptblCPuserdtl') ")
-        StrSql.Append(" drop table temptblCPuserdtl ")
-        StrSql.Append(" select D.TANo,D.TrackId,UserId,TaskGroup into temptblCPuserdtl from tblCPdtl as D,tblCPuserdtl as U where D.TAno = U.TAno and D.TrackID = U.TrackId and D.TAno = @TAno and TaskGroup = 'C' ")
+        StrSql.Append(" if object_id('tempdb..#temptblCPuserdtl') is not null ")
+        StrSql.Append(" drop table #temptblCPuserdtl ")
+        StrSql.Append(" select D.TANo,D.TrackId,UserId,TaskGroup into #temptblCPuserdtl from tblCPdtl as D,tblCPuserdtl as U where D.TAno = U.TAno and D.TrackID = U.TrackId and D.TAno = @TAno and TaskGroup = 'C' ")
         StrSql.Append(" delete tblcpuserdtl from tblCPdtl as D,tblCPuserdtl as U where D.TAno = U.TAno and D.TrackID = U.TrackId and D.TAno = @TAno and TaskGroup = 'C' ")
 
 
         StrSql.Append(" insert into tblCPuserdtl(TANo,TrackID,ColorID,UserID,ActualDt) ")
         If CBool(CriticalPathS.Tables("Header").Rows(0).Item("OrderTypeIsBulk")) = True Then
             StrSql.Append(" select H.TAno,D.TrackID,C.ColorID,U.UserID,D.First_PlannedDt ")
-            StrSql.Append(" from temptblCpuserdtl as U,tblCPhdr as H,tblCPdtl as D,ViewColorStylewise as C ")
+            StrSql.Append(" from #temptblCpuserdtl as U,tblCPhdr as H,tblCPdtl as D,ViewColorStylewise as C ")
             StrSql.Append(" where U.TAno = H.TAno  and U.TrackID = D.TrackID And H.TAno = D.TAno And H.IPOno = C.IPOno ")
         Else
             StrSql.Append(" select H.TAno,D.TrackID,0 as ColorID,U.UserID,D.First_PlannedDt ")
-            StrSql.Append(" from temptblCpuserdtl as U,tblCPhdr as H,tblCPdtl as D ")
+            StrSql.Append(" from #temptblCpuserdtl as U,tblCPhdr as H,tblCPdtl as D ")
             StrSql.Append(" where U.TAno = H.TAno  and U.TrackID = D.TrackID And H.TAno = D.TAno ")
         End If
 
@@ -175,6 +175,7 @@ Partial Public Class WovenService
 
         Catch Exp As Exception
             sqlTransaction.Rollback()
+            Throw
         Finally
             sqlCon.Close()
         End Try
@@ -219,6 +220,7 @@ Partial Public Class WovenService
             sqlTransaction.Commit()
         Catch Exp As Exception
             sqlTransaction.Rollback()
+            Throw
         Finally
             sqlCon.Close()
         End Try
@@ -247,6 +249,7 @@ Partial Public Class WovenService
             da.Fill(Ds)
             Return Ds
         Catch ex As Exception
+            Throw
         Finally
             ES.Close()
         End Try
@@ -272,6 +275,7 @@ Partial Public Class WovenService
             Da.Fill(Ds)
             Return Ds
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -321,7 +325,7 @@ Partial Public Class WovenService
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
-            If Ds.Tables.Count <> 0 And Ds.Tables(0).Rows.Count > 0 Then
+            If Ds.Tables.Count <> 0 AndAlso Ds.Tables(0).Rows.Count > 0 Then
                 With Ds.Tables(0).Rows(0)
                     Sqlcmd = New SqlClient.SqlCommand
                     Sqlpa = New SqlClient.SqlParameter
@@ -378,7 +382,7 @@ Partial Public Class WovenService
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
-            If Ds.Tables.Count <> 0 And Ds.Tables(0).Rows.Count > 0 Then
+            If Ds.Tables.Count <> 0 AndAlso Ds.Tables(0).Rows.Count > 0 Then
                 With Ds.Tables(0).Rows(0)
                     Sqlcmd = New SqlClient.SqlCommand
                     Sqlpa = New SqlClient.SqlParameter

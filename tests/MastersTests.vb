@@ -447,8 +447,7 @@ Public Class MastersTests
         Assert.Equal(before, Calls("rSeasonSave"))
         Assert.Equal("No Records Found", Site.Call(WS, "bBuyerPortFolioSave", Site.Doc("XmlDoc"), Site.Arg("lngBuyid", 1)).Value)
         Dim departments = Calls("SPSaveDepartmentMst")
-        ' its check of the rows reads table 0 even when there is none: the error comes back as text
-        Assert.Equal("Cannot find table 0.", Site.Call(WS, "SaveDepartment", Site.Doc("XmlDoc")).Value)
+        Assert.Equal("0", Site.Call(WS, "SaveDepartment", Site.Doc("XmlDoc")).Value)
         Assert.Equal(departments, Calls("SPSaveDepartmentMst"))
     End Sub
 

@@ -158,7 +158,8 @@ Public Class Database
         R("\bisnull\s*\(", "ifnull("), ' isnull(a, b)
         R("\bgetdate\s*\(\s*\)", "datetime('now', 'localtime')"), ' getdate()
         R("\bdbo\.", ""), ' the owner prefix dbo.
-        R("\bif\s+exists\s*\(\s*select\s+\*\s+from\s+sysobjects\s+where\s+name\s*=\s*'(\w+)'\s*\)\s*drop\s+table\s+(\w+)", "drop table if exists $2;"), ' if exists(select * from sysobjects where name = 'T') drop table T
+        R("\bif\s+object_id\s*\(\s*'tempdb\.\.#(\w+)'\s*\)\s+is\s+not\s+null\s+drop\s+table\s+#(\w+)", "drop table if exists $2;"), ' if object_id('tempdb..#T') is not null drop table #T
+        R("(?<=\b(?:into|from)\s+)#(\w+)", "$1"), ' a temporary table #T (into #T, from #T) is a plain table T here
         R("\bselect\s+((?:(?!\b(?:from|into)\b).)+?)\s+into\s+(\w+)\s+from\b", "; create table $2 as select $1 from"), ' select ... into T from ...
         R("\bdelete\s+(?!from\b)(\w+)\s+from\s+((?:(?!\bwhere\b).)*?\b\1\s+(?:as\s+)?(?!where\b)(\w+)(?:(?!\bwhere\b).)*?)\s+where\s+(.+?)(?=\s+(?:insert|update|delete|drop|create)\b|\s*;|\s*$)", "; delete from $1 where rowid in (select $3.rowid from $2 where $4);"), ' delete T from ... T as A ... where ... (T aliased)
         R("\bdelete\s+(?!from\b)(\w+)\s+from\s+((?:(?!\bwhere\b).)*?)\s+where\s+(.+?)(?=\s+(?:insert|update|delete|drop|create)\b|\s*;|\s*$)", "; delete from $1 where rowid in (select $1.rowid from $2 where $3);"), ' delete T from ... T ... where ...
