@@ -315,7 +315,6 @@ Partial Public Class WovenService
             sqlparam = sqlCmd.Parameters.Add("@Type", Trim(strType))
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDOC As Xml.XmlDocument = New Xml.XmlDocument
             xmlDOC = GetXMLDoc(DS)
@@ -323,7 +322,9 @@ Partial Public Class WovenService
             Return xmlDOC
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -352,7 +353,6 @@ Partial Public Class WovenService
             sqlparam = sqlCmd.Parameters.Add("@BillNO", Val(lngBillNo))
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDOC As Xml.XmlDocument = New Xml.XmlDocument
             xmlDOC = GetXMLDoc(DS)
@@ -360,7 +360,9 @@ Partial Public Class WovenService
             Return xmlDOC
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            Call DisposeConnect()
         End Try
     End Function
 
