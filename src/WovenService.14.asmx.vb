@@ -62,10 +62,10 @@ Partial Public Class WovenService
             End If
             Return desgId
         Catch data_ex As System.Data.SqlClient.SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return data_ex.Message
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return ex.Message
         Finally
             ' Clearing the field stops a later use on this instance from reaching a transaction
@@ -93,9 +93,11 @@ Partial Public Class WovenService
         MakeConnect()
         Try
             If ds.Tables.Count > 0 Then
+                sqlTran = SqlCon.BeginTransaction
                 SqlComm = New SqlClient.SqlCommand
                 With SqlComm
                     .Connection = SqlCon
+                    .Transaction = sqlTran
                     ' The plan id comes from the first row only, so every row is expected to
                     ' belong to that plan. Val turns the id into numeric text before it is joined
                     ' into the statement.
@@ -120,6 +122,7 @@ Partial Public Class WovenService
                     SqlParam = New SqlClient.SqlParameter
                     With SqlComm
                         .Connection = SqlCon
+                        .Transaction = sqlTran
                         .CommandText = "VTargetSave"
                         .CommandType = CommandType.StoredProcedure
                     End With
@@ -128,12 +131,13 @@ Partial Public Class WovenService
                     SqlParam = SqlComm.Parameters.Add("@pnldt", Trim(eachrow.Item("plandt")))
                     SqlComm.ExecuteNonQuery()
                 Next
+                sqlTran.Commit()
             End If
         Catch data_ex As System.Data.SqlClient.SqlException
-
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return data_ex.Message
         Finally
-
+            sqlTran = Nothing
             DisposeConnect()
         End Try
         Return "Moved"
