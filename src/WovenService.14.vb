@@ -54,7 +54,7 @@ Partial Public Class WovenService
                 sqlPar = sqlCmd.Parameters.Add("@Type", Trim(.Item("Type")))
                 sqlPar = sqlCmd.Parameters.Add("@Department", Trim(.Item("Department")))
                 sqlPar = sqlCmd.Parameters.Add("@SDcOutNo", Val(.Item("SDcOutNo")))
-                sqlPar = sqlCmd.Parameters.Add("@CnclRmark", Val(.Item("CnclRmark")))
+                sqlPar = sqlCmd.Parameters.Add("@CnclRmark", Trim(.Item("CnclRmark")))
                 sqlCmd.ExecuteNonQuery()
                 lngDcOutNo = sqlParOut.Value
             End With
@@ -311,6 +311,7 @@ Partial Public Class WovenService
             sqlCmd.ExecuteNonQuery()
         Catch ex As SqlException
             RegenFabricBOM = ex.Message
+            Throw
         End Try
     End Function
 
@@ -499,7 +500,7 @@ Partial Public Class WovenService
             If DsAss.Tables(0).Rows.Count = 0 Then Exit Try
             dblQty = Val(DsAss.Tables(0).Rows(0).Item("ExactQty"))
         Catch e As Exception
-            MsgBox(e.ToString)
+            Throw
         End Try
 
         GetAssQty = dblQty
