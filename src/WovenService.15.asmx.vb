@@ -120,7 +120,7 @@ Partial Public Class WovenService
         Catch sqlexp As SqlException
             ' Only a SqlException is caught here. Other exceptions pass to the caller after
             ' Finally closes the connection.
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing AndAlso sqlTran.Connection IsNot Nothing Then sqlTran.Rollback()
             VOrderCancellationSave = sqlexp.Message
         Finally
             DisposeConnect()
@@ -131,7 +131,7 @@ Partial Public Class WovenService
     End Function
     ''' <summary>
     ''' Needs SqlCon already open and sqlTran set by the caller. It opens no connection of its own,
-    ''' and it catches its own exceptions.
+    ''' and it passes its exceptions on to the caller.
     ''' </summary>
     Public Function VOrderCancellationUpdate(ByVal cancelid As Long, ByVal type As Integer) As XmlDocument
         Dim sqlCmd As SqlClient.SqlCommand
@@ -154,7 +154,7 @@ Partial Public Class WovenService
             sqlCmd.ExecuteNonQuery()
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
     End Function
 
@@ -189,6 +189,7 @@ Partial Public Class WovenService
         Catch sqlexp As SqlException
             Debug.Write(sqlexp.Message)
         Finally
+            DisposeConnect()
         End Try
     End Function
     ''' <summary>
@@ -217,6 +218,7 @@ Partial Public Class WovenService
         Catch sqlexp As SqlException
             Debug.Write(sqlexp.Message)
         Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="To Get Color, Sizes, Process Assigned For OrderId")> Public Function ToGetColorSizeProcess(ByVal StrSendText As String) As XmlDocument
@@ -252,6 +254,7 @@ Partial Public Class WovenService
         Catch sqlexp As SqlException
             Debug.Write(sqlexp.Message)
         Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -280,6 +283,7 @@ Partial Public Class WovenService
         Catch sqlexp As SqlException
             Debug.Write(sqlexp.Message)
         Finally
+            DisposeConnect()
         End Try
 
     End Function
