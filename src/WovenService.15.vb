@@ -123,7 +123,7 @@ Partial Public Class WovenService
             LCEntrySave = lngLcEntryNo
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             LCEntrySave = ex.Message
         Finally
             DisposeConnect()
@@ -158,7 +158,8 @@ Partial Public Class WovenService
             cwmDs = DS
             Return cwmDs
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -245,7 +246,8 @@ Partial Public Class WovenService
             cwmDs = DS
             Return cwmDs
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 End Class
