@@ -248,7 +248,8 @@ Partial Public Class WovenService
             Return (xmlDoc)
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Call DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -332,11 +333,10 @@ Partial Public Class WovenService
                 End If
                 drBudgetHdr = Nothing
 
-                ' Each detail table has its own empty Catch. A missing table or a failing row
-                ' stops only that table's loop. Later rows of that table are skipped, but the
-                ' other tables still run and the transaction still commits.
+                ' Each detail table has its own Catch. A missing table is skipped, but a failing
+                ' row raises to the outer Catch, which rolls the whole budget back.
                 Try
-                    If DsBudget.Tables("tblBFabricDtl").Rows.Count <> 0 Then
+                    If DsBudget.Tables("tblBFabricDtl") IsNot Nothing AndAlso DsBudget.Tables("tblBFabricDtl").Rows.Count <> 0 Then
                         Dim drBudFabHdr As DataTable
                         drBudFabHdr = DsBudget.Tables("tblBFabricDtl")
                         For IntCol = 0 To drBudFabHdr.Rows.Count - 1
@@ -361,10 +361,11 @@ Partial Public Class WovenService
                         drBudFabHdr = Nothing
                     End If
                 Catch Sqlex As Exception
+                    Throw
                 End Try
 
                 Try
-                    If DsBudget.Tables("tblBTrimDtl").Rows.Count <> 0 Then
+                    If DsBudget.Tables("tblBTrimDtl") IsNot Nothing AndAlso DsBudget.Tables("tblBTrimDtl").Rows.Count <> 0 Then
                         Dim drBudFabHdr As DataTable
                         drBudFabHdr = DsBudget.Tables("tblBTrimDtl")
                         For IntCol = 0 To drBudFabHdr.Rows.Count - 1
@@ -389,10 +390,11 @@ Partial Public Class WovenService
                         drBudFabHdr = Nothing
                     End If
                 Catch Sqlexp As Exception
+                    Throw
                 End Try
 
                 Try
-                    If DsBudget.Tables("tblBProcDtl").Rows.Count <> 0 Then
+                    If DsBudget.Tables("tblBProcDtl") IsNot Nothing AndAlso DsBudget.Tables("tblBProcDtl").Rows.Count <> 0 Then
                         Dim drBudFabHdr As DataTable
                         drBudFabHdr = DsBudget.Tables("tblBProcDtl")
                         For IntCol = 0 To drBudFabHdr.Rows.Count - 1
@@ -415,6 +417,7 @@ Partial Public Class WovenService
                         drBudFabHdr = Nothing
                     End If
                 Catch sqlTen As Exception
+                    Throw
                 End Try
             End If
 
@@ -424,7 +427,7 @@ Partial Public Class WovenService
             Return (lngBud)
 
         Catch SqlExp As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return (SqlExp.Message)
         Finally
             ' The connection is released on both the success and failure paths.
@@ -465,7 +468,8 @@ Partial Public Class WovenService
             Return (xmlDoc)
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Call DisposeConnect()
+            Throw
         End Try
 
     End Function
