@@ -25,6 +25,7 @@ Partial Public Class WovenService
             SqlDataAdap.Fill(DS)
             Return DS
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -50,6 +51,7 @@ Partial Public Class WovenService
             SqlDataAdap.Fill(DS)
             Return DS
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -93,6 +95,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
     '+++++++++++++++++++++++++++SaveHistory++++++++++++++++++++++++
@@ -169,7 +173,7 @@ Partial Public Class WovenService
                     lngLCMasterId = Val(dtrowJobOrderHeader("LcMasterId"))
                 End If
                 Try
-                    If DS.Tables("TblLCMasterAmendmentDetail").Rows(0).Item("Optype") <> "Delete" Then
+                    If DS.Tables("TblLCMasterAmendmentDetail") IsNot Nothing Then
                         If DS.Tables("TblLCMasterAmendmentDetail").Rows.Count <> 0 Then
 
 
@@ -204,7 +208,7 @@ Partial Public Class WovenService
             strMsg = lngLCMasterId
             Return strMsg
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             strMsg = ex.Message
             Return strMsg
         Finally
@@ -236,6 +240,7 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlClient.SqlDataAdapter(SqlComm)
             SqlComm.ExecuteNonQuery()
             sqlTran.Commit()
+            Return ""
         Catch ex As SqlException
             sqlTran.Rollback()
             Return ex.Message
