@@ -120,13 +120,13 @@ Partial Public Class WovenService
         Catch SqlExc As SqlException
             'ROLLBACK OF TRANSACTION
 
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             TransValue = SqlExc.Message & "~"
 
         Catch ex As Exception
             'ROLLBACK OF TRANSACTION
 
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             TransValue = ex.Message & "~"
 
 
@@ -231,13 +231,13 @@ Partial Public Class WovenService
         Catch SqlExc As SqlException
             'ROLLBACK OF TRANSACTION
 
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             TransValue = SqlExc.Message & "~"
 
         Catch ex As Exception
             'ROLLBACK OF TRANSACTION
 
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             TransValue = ex.Message & "~"
 
 
