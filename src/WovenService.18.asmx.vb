@@ -146,12 +146,13 @@ Partial Public Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(sqlComm)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             RptXmlDoc = New XmlDocument()
             RptXmlDoc = GetXMLDoc(DS)
             ProcessEdit = RptXmlDoc
         Catch objException As Exception
-            MsgBox(objException.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -180,13 +181,14 @@ Partial Public Class WovenService
             sqlParm = sqlComm.Parameters.Add("@WoNo", Val(lngWoNo))
             SqlDataAdap = New SqlDataAdapter(sqlComm)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             RptXmlDoc = New XmlDocument()
             RptXmlDoc = GetXMLDoc(DS)
             GarProcessNew = RptXmlDoc
         Catch objException As Exception
-            MsgBox(objException.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -285,7 +287,7 @@ Partial Public Class WovenService
             End If
 
             GarProcessPOSave = lngPONO
-            If Trim(tblPO.Tables("tblPoHdr").Rows(0).Item("OpType")) <> "Delete" Then
+            If tblPO.Tables.Count <> 0 AndAlso Trim(tblPO.Tables("tblPoHdr").Rows(0).Item("OpType")) <> "Delete" Then
                 sqlcmd = New SqlCommand
                 sqlpara = New SqlParameter
                 sqlcmd.Connection = SqlCon
@@ -333,12 +335,13 @@ Partial Public Class WovenService
             sqlParm = sqlComm.Parameters.Add("@PoNo", Val(lngPoNo))
             SqlDataAdap = New SqlDataAdapter(sqlComm)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             RptXmlDoc = New XmlDocument()
             RptXmlDoc = GetXMLDoc(DS)
             GarProcessEdit = RptXmlDoc
         Catch objException As Exception
-            MsgBox(objException.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
