@@ -177,14 +177,15 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
 
-            DisposeConnect()
             Dim doc As New XmlDocument
             doc = New XmlDocument
             doc = GetXMLDoc(DS)
             Return doc
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -222,14 +223,15 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
 
-            DisposeConnect()
             Dim doc As New XmlDocument
             doc = New XmlDocument
             doc = GetXMLDoc(DS)
             Return doc
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
