@@ -191,7 +191,7 @@ Partial Public Class WovenService
             sqlCom.ExecuteNonQuery()
             sqlTran.Commit()
         Catch SqlExc As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return SqlExc.Message
         Finally
             sqlpara = Nothing
