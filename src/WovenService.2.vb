@@ -43,6 +43,7 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -185,6 +186,7 @@ Partial Public Class WovenService
     Public Function BuyerCmntRet(ByVal IntCommentNo As Integer) As XmlDocument
         Dim ds As New DataSet("BuyerRet")
         Call MakeConnect()
+        Try
         Dim sql As String
         sql = " Select B.Buyer,B.BuyerId,G.Garment,G.GarmentId,S.Season,S.SeasonId " _
         & "From tblBuyerMst B,tblGarmentMst G,tblSeasonMst S ,tblCommentHdr H " _
@@ -199,7 +201,9 @@ Partial Public Class WovenService
         SqlDataAdap = New SqlDataAdapter(sql, SqlCon)
         SqlDataAdap.Fill(ds, "Details")
 
-        Call DisposeConnect()
+        Finally
+            Call DisposeConnect()
+        End Try
         Dim XmlDoc As New XmlDocument
         XmlDoc.LoadXml(ds.GetXml)
         Return XmlDoc
@@ -224,8 +228,8 @@ Partial Public Class WovenService
         Call MakeConnect()
         Try
             ' An empty table writes nothing. A missing Measurement table raises
-            ' NullReferenceException, which is caught below. SQL errors are not caught and reach
-            ' the caller.
+            ' NullReferenceException, which is caught below and returned as the message. SQL errors
+            ' are not caught and reach the caller.
             If DSMeasurement.Tables("Measurement").Rows.Count = 0 Then
             Else
                 ' For an edit, the keys from the first row are sent with OpType "Delete" before
@@ -271,6 +275,9 @@ Partial Public Class WovenService
                 End With
             End If
         Catch NullVal As NullReferenceException
+            MeasurementSave = NullVal.Message
+        Finally
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -324,6 +331,7 @@ Partial Public Class WovenService
             Return xmlDoc
 
         Catch oExcept As Exception
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -409,6 +417,7 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -496,7 +505,7 @@ Partial Public Class WovenService
             End If
 
         Catch excep As Exception
-            SqlTrans.Rollback()
+            If SqlTrans IsNot Nothing Then SqlTrans.Rollback()
             strAdded = excep.Message
         Finally
             Cmd = Nothing

@@ -567,7 +567,7 @@ Public Class ProductionTests
     Public Sub Posted_documents_without_the_expected_table_save_nothing()
         Assert.Equal("Records Not Found", Call_("RegenerateBOM", ("XmlDoc", "<Root />")).Value)
         Dim measures = Site.CallsOf("kMeasurementSave").Count
-        Assert.Equal("", Call_("MeasurementSave", Site.Doc("xmlDoc", Site.Row("tblOther", "OrderID", 1)), Site.Arg("GetFilePathName", "")).Value)
+        Assert.Equal("Object reference not set to an instance of an object", Call_("MeasurementSave", Site.Doc("xmlDoc", Site.Row("tblOther", "OrderID", 1)), Site.Arg("GetFilePathName", "")).Value)
         Assert.Equal(measures, Site.CallsOf("kMeasurementSave").Count)
         Dim defaults = Site.CallsOf("kDefaultSave").Count
         Assert.Equal("", Call_("DefaultSave", Site.Doc("xmlDoc", Site.Row("tblOther", "ItemID", 1)), Site.Arg("GetFilePathName", "")).Value)
