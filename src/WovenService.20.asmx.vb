@@ -66,15 +66,18 @@ Partial Public Class WovenService
             Sqlpara = Sqlcom.Parameters.Add("@DcINNO", Val(lngDcNO))
 
             SqlDataAdap = New SqlDataAdapter(Sqlcom)
-            SqlDataAdap.Fill(DS)
-            DisposeConnect()
+            Try
+                SqlDataAdap.Fill(DS)
+            Finally
+                DisposeConnect()
+            End Try
             xmldoc = New XmlDocument()
             xmldoc = GetXMLDoc(DS)
 
             Return xmldoc
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
 
     End Function
@@ -101,15 +104,18 @@ Partial Public Class WovenService
             Sqlpara = Sqlcom.Parameters.Add("@PONO", Val(lngPONO))
 
             SqlDataAdap = New SqlDataAdapter(Sqlcom)
-            SqlDataAdap.Fill(DS)
-            DisposeConnect()
+            Try
+                SqlDataAdap.Fill(DS)
+            Finally
+                DisposeConnect()
+            End Try
 
             xmldoc = New XmlDocument()
             xmldoc = GetXMLDoc(DS)
 
             Return xmldoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
 
 
@@ -141,7 +147,7 @@ Partial Public Class WovenService
                 SqlparaDcNo = Sqlcom.Parameters.Add("@DcInNo", Val(dr("DcInNo")))
                 SqlparaDcNo.Direction = ParameterDirection.InputOutput
                 SqlparaDcNo.SqlDbType = SqlDbType.Int
-                Sqlpara = Sqlcom.Parameters.Add("@sDCInNo", Val(dr("sDcInNo")))
+                Sqlpara = Sqlcom.Parameters.Add("@sDCInNo", Trim(dr("sDcInNo")))
                 Sqlpara = Sqlcom.Parameters.Add("@Finyear", Val(dr("Finyear")))
                 Sqlpara = Sqlcom.Parameters.Add("@VendorId", Val(dr("VendorID")))
                 Sqlpara = Sqlcom.Parameters.Add("@DcInDt", Trim(dr("DcInDt")))
@@ -249,6 +255,7 @@ Partial Public Class WovenService
 
             Return xmldoc
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -278,15 +285,18 @@ Partial Public Class WovenService
             Sqlpara = Sqlcom.Parameters.Add("@DcINNO", Val(lngDcNO))
             Sqlpara = Sqlcom.Parameters.Add("@strType", Val(strType))
             SqlDataAdap = New SqlDataAdapter(Sqlcom)
-            SqlDataAdap.Fill(DS)
-            DisposeConnect()
+            Try
+                SqlDataAdap.Fill(DS)
+            Finally
+                DisposeConnect()
+            End Try
             xmldoc = New XmlDocument()
             xmldoc = GetXMLDoc(DS)
 
             Return xmldoc
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
 
     End Function
@@ -314,15 +324,18 @@ Partial Public Class WovenService
             Sqlpara = Sqlcom.Parameters.Add("@Type", Trim(RecType))
             Sqlpara = Sqlcom.Parameters.Add("@WithAllow", Val(WithAllow))
             SqlDataAdap = New SqlDataAdapter(Sqlcom)
-            SqlDataAdap.Fill(DS)
-            DisposeConnect()
+            Try
+                SqlDataAdap.Fill(DS)
+            Finally
+                DisposeConnect()
+            End Try
 
             xmldoc = New XmlDocument()
             xmldoc = GetXMLDoc(DS)
 
             Return xmldoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
 
     End Function
