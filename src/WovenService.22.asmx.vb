@@ -28,13 +28,14 @@ Partial Public Class WovenService
             sqlParam = sqlCmd.Parameters.Add("@Type", Trim(QcType))
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             MultiFabQcEdit = New XmlDocument
             MultiFabQcEdit = GetXMLDoc(DS)
 
             Return MultiFabQcEdit
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -59,13 +60,14 @@ Partial Public Class WovenService
             sqlParam = sqlCmd.Parameters.Add("@Type", Trim(QcType))
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             FabGenQcPrint = New XmlDocument
             FabGenQcPrint = GetXMLDoc(DS)
 
             Return FabGenQcPrint
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -90,13 +92,14 @@ Partial Public Class WovenService
             sqlParam = sqlCmd.Parameters.Add("@Type", Trim(QcType))
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             FabGenQcPrintTakka = New XmlDocument
             FabGenQcPrintTakka = GetXMLDoc(DS)
 
             Return FabGenQcPrintTakka
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -120,13 +123,14 @@ Partial Public Class WovenService
             sqlParam = sqlCmd.Parameters.Add("@QcNO", Val(lngQcNo))
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             FabRegQcPrintTakka = New XmlDocument
             FabRegQcPrintTakka = GetXMLDoc(DS)
 
             Return FabRegQcPrintTakka
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -152,13 +156,14 @@ Partial Public Class WovenService
             sqlParam = sqlCmd.Parameters.Add("@Type", Trim(RecType))
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             BillPassNew = New XmlDocument
             BillPassNew = GetXMLDoc(DS)
 
             Return BillPassNew
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -184,13 +189,14 @@ Partial Public Class WovenService
             sqlParam = sqlCmd.Parameters.Add("@Type", Trim(RecType))
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             TrimBillPassNew = New XmlDocument
             TrimBillPassNew = GetXMLDoc(DS)
 
             Return TrimBillPassNew
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
