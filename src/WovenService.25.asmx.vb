@@ -27,6 +27,7 @@ Partial Class WovenService
 
 
         MakeConnect()
+        Dim tran As SqlTransaction = SqlCon.BeginTransaction()
         'Save Header Part
         Try
             If ds1.Tables.Count <> 0 Then
@@ -35,6 +36,7 @@ Partial Class WovenService
                 With cmd
                     .Connection = SqlCon
                     .CommandText = "SSaveDcInhdr"
+                    .Transaction = tran
                     .CommandType = CommandType.StoredProcedure
                 End With
                 With ds1.Tables("tblDcInHdr").Rows(0)
@@ -85,6 +87,7 @@ Partial Class WovenService
                         With cmd
                             .Connection = SqlCon
                             .CommandText = "SUpdateDcIndtl"
+                            .Transaction = tran
                             .CommandType = CommandType.StoredProcedure
                         End With
 
@@ -100,6 +103,7 @@ Partial Class WovenService
                         With cmd
                             .Connection = SqlCon
                             .CommandText = "sDcDelInDtl"
+                            .Transaction = tran
                             .CommandType = CommandType.StoredProcedure
 
                         End With
@@ -117,6 +121,7 @@ Partial Class WovenService
                             p1 = New SqlParameter
                             cmd.Connection = SqlCon
                             cmd.CommandText = "SSaveDcindtl"
+                            cmd.Transaction = tran
                             cmd.CommandType = CommandType.StoredProcedure
 
 
@@ -146,14 +151,19 @@ Partial Class WovenService
             End With
 
             With ds1.Tables("tblDcInHdr").Rows(0)
+                cmd.Transaction = tran
                 cmd.Parameters.Add("@DcInNo", ReturnValue)
                 cmd.Parameters.Add("@Type", 2)
                 cmd.ExecuteNonQuery()
 
             End With
+            tran.Commit()
             Return UpdValue.ToString
         Catch SqlExcep As SqlException
+            If tran.Connection IsNot Nothing Then tran.Rollback()
             Return "Error"
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -365,12 +375,13 @@ Partial Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New Xml.XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -398,12 +409,13 @@ Partial Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New Xml.XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -429,12 +441,13 @@ Partial Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New Xml.XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Fabric Return Edit")> Public Function FabReturnEdit(ByVal lngRetNo As Integer, ByVal type As String) As Xml.XmlDocument
@@ -459,12 +472,13 @@ Partial Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New Xml.XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -490,12 +504,13 @@ Partial Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New Xml.XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
