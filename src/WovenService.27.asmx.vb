@@ -45,7 +45,7 @@ Partial Public Class WovenService
 
 		Catch ex As Exception
 
-			MsgBox(ex.ToString)
+			Throw
 
 		End Try
 
@@ -77,7 +77,7 @@ Partial Public Class WovenService
 
 		Catch ex As Exception
 
-			MsgBox(ex.ToString)
+			Throw
 
 		End Try
 
@@ -149,6 +149,7 @@ Partial Public Class WovenService
 			Return FabIssueNew
 
 		Catch ex As Exception
+			DisposeConnect()
 		End Try
 
 	End Function
@@ -183,6 +184,7 @@ Partial Public Class WovenService
 			Return GreyIssueNew
 
 		Catch ex As Exception
+			DisposeConnect()
 		End Try
 
 	End Function
@@ -433,6 +435,7 @@ Partial Public Class WovenService
 
             Return IssUpdDtl
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
@@ -465,11 +468,12 @@ Partial Public Class WovenService
 
             Return GreyIssUpdDtl
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
     ''' <summary>
-    ''' Returns the stored issue for editing as XML; an error is shown with MsgBox and the function
+    ''' Returns the stored issue for editing as XML; on an error the function
     ''' returns Nothing.
     ''' </summary>
     <WebMethod(Description:="Fabric Issue Edit")> _
@@ -499,7 +503,8 @@ Partial Public Class WovenService
 
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Return Nothing
         End Try
 
     End Function
@@ -530,7 +535,8 @@ Partial Public Class WovenService
 
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Return Nothing
         End Try
 
     End Function
