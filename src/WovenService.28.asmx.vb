@@ -82,7 +82,8 @@ Public Function StockCheck(ByVal lngIssNo As Long, ByVal lngWONo As Long, ByVal 
             Return xmldoc
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -111,7 +112,8 @@ Public Function IPOQTY(ByVal lngorderID As Integer, ByVal lngFabId As Integer) A
             xmldoc = GetXMLDoc(DS)
             Return xmldoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -144,7 +146,8 @@ Public Function IPOQTY(ByVal lngorderID As Integer, ByVal lngFabId As Integer) A
             xmldoc = GetXMLDoc(DS)
             Return xmldoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -174,7 +177,8 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
             xmldoc = GetXMLDoc(DS)
             Return xmldoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -208,6 +212,8 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
 
         Catch SqlExec As SqlException
             Debug.Write(SqlExec.Message)
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -236,6 +242,8 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
 
         Catch SqlExec As SqlException
             Debug.Write(SqlExec.Message)
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -263,6 +271,8 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
 
         Catch SqlExec As SqlException
             Debug.Write(SqlExec.Message)
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -312,6 +322,8 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
             xmldoc = GetXMLDoc(DS)
             Return xmldoc
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -337,7 +349,8 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
             xmldoc = GetXMLDoc(DS)
             Return xmldoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -353,6 +366,7 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
         Dim dsDefault As New DataSet("tblDefDtl")
         dsDefault = RetDataSet(xmlDoc)
         MakeConnect()
+        sqlTran = SqlCon.BeginTransaction
         Dim intCnt As Integer
         Try
             Try
@@ -369,6 +383,7 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
                             SqlSParam = SqlCmd.Parameters.Add("@Type", Trim(.Rows(intCnt).Item("Type")))
                             SqlSParam = SqlCmd.Parameters.Add("@GarmentType", Trim(.Rows(intCnt).Item("GarmentType")))
                             SqlSParam = SqlCmd.Parameters.Add("@OpType", Trim("Delete"))
+                            SqlCmd.Transaction = sqlTran
                             SqlCmd.ExecuteNonQuery()
                         Next
                     End With
@@ -389,6 +404,7 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
                             SqlSParam = SqlCmd.Parameters.Add("@Type", Trim(.Rows(intCnt).Item("Type")))
                             SqlSParam = SqlCmd.Parameters.Add("@GarmentType", Trim(.Rows(intCnt).Item("GarmentType")))
                             SqlSParam = SqlCmd.Parameters.Add("@OpType", Trim("Save"))
+                            SqlCmd.Transaction = sqlTran
                             SqlCmd.ExecuteNonQuery()
                         Next
                     End With
@@ -396,8 +412,11 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
             Catch ex As NullReferenceException
 
             End Try
+            sqlTran.Commit()
             DisposeConnect()
         Catch SqlExec As SqlException
+            sqlTran.Rollback()
+            DisposeConnect()
             strErrMsg = SqlExec.Message & "~"
         End Try
         Return strErrMsg
@@ -428,7 +447,8 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
             xmldoc = GetXMLDoc(DS)
             Return xmldoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -484,7 +504,8 @@ Public Function BomRawMat(ByVal lngWONO As Integer, ByVal con As String) As XmlD
             xmldoc = GetXMLDoc(DS)
             Return xmldoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
