@@ -230,6 +230,7 @@ Public Function FabCLoseSave(ByVal xmlDoc As XmlDocument) As String
             DisposeConnect()
         Catch SqlExcep As SqlException
             mStr = SqlExcep.Message & "~"
+            DisposeConnect()
         End Try
         Return (mStr)
 
@@ -262,6 +263,8 @@ Public Function FabCLoseSave(ByVal xmlDoc As XmlDocument) As String
             Return xmlDoc
         Catch ex As Exception
             Throw ex
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -303,6 +306,7 @@ Public Function FabCLoseSave(ByVal xmlDoc As XmlDocument) As String
             End With
             DisposeConnect()
         Catch SqlExcep As SqlException
+            DisposeConnect()
             Return (SqlExcep.Message)
         End Try
     End Function
@@ -340,6 +344,8 @@ Public Function FabCLoseSave(ByVal xmlDoc As XmlDocument) As String
             End With
         Catch ex As Exception
             Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
         Return "1"
     End Function
@@ -362,6 +368,8 @@ Public Function FabCLoseSave(ByVal xmlDoc As XmlDocument) As String
             strReturnValue = cmd.ExecuteNonQuery()
         Catch ex As Exception
             strReturnValue = ex.Message
+        Finally
+            DisposeConnect()
         End Try
         Return strReturnValue
     End Function
@@ -395,7 +403,8 @@ Public Function FabCLoseSave(ByVal xmlDoc As XmlDocument) As String
             xmlDoc = GetXMLDoc(DS)
             Return (xmlDoc)
         Catch e As Exception
-
+            DisposeConnect()
+            Throw
         End Try
         Return xmlDoc
     End Function
