@@ -81,7 +81,7 @@ Partial Public Class WovenService
                 End With
             End If
 
-            If DT1.Tables(1).ToString = "tblBankAssignDtl" Then
+            If DT1.Tables.Count > 1 AndAlso DT1.Tables(1).ToString = "tblBankAssignDtl" Then
                 For k As Integer = 0 To DT1.Tables("tblBankAssignDtl").Rows.Count - 1
                     Cmd = New SqlCommand
                     Param = New SqlParameter
@@ -125,7 +125,7 @@ Partial Public Class WovenService
                 Next
             End If
 
-            If DT1.Tables(1).ToString = "tblcountryDtl" Then
+            If DT1.Tables.Count > 1 AndAlso DT1.Tables(1).ToString = "tblcountryDtl" Then
                 For j As Integer = 0 To DT1.Tables("tblcountryDtl").Rows.Count - 1
                     Cmd = New SqlCommand
                     Param = New SqlParameter
@@ -178,11 +178,12 @@ Partial Public Class WovenService
             Param = Cmd.Parameters.Add("@BuyerId", Val(lngBuyerId))
             SqlDataAdap = New SqlDataAdapter(Cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New System.Xml.XmlDocument
             XmlDoc = GetXMLDoc(DS)
             rBuyerDet = XmlDoc
         Catch
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
