@@ -52,6 +52,7 @@ Partial Public Class WovenService
 
             Catch errs
                 If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
+                Return (errs.Message)
             End Try
         Finally
             DisposeConnect()
@@ -191,7 +192,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return LoginRet
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -215,7 +217,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepCompanyMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -239,7 +242,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepBuyerMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -265,7 +269,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepGenMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -293,7 +298,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepGarmentMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -317,7 +323,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepSeasonMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -344,7 +351,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepCommonMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -368,7 +376,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepComponentMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -394,7 +403,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepContentMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -518,7 +528,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepTrimMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -567,7 +578,8 @@ Partial Public Class WovenService
             oXml = GetXMLDoc(DS)
             Return oXml
         Catch ex As Exception
-            Return RepBuyerLogMst
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
