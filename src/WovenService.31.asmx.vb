@@ -36,15 +36,15 @@ Partial Public Class WovenService
          param = Cmd.Parameters.Add("@RetNO", Val(lngRetNo))
          SqlDataAdap = New SqlDataAdapter(Cmd)
          SqlDataAdap.Fill(DS)
-         DisposeConnect()
 
          TrimRetPrint = New XmlDocument
          TrimRetPrint = GetXMLDoc(DS)
          Return TrimRetPrint
 
       Catch ex As Exception
-         Dim msg1 As Long
-         msg1 = MsgBox(ex.ToString)
+         Throw
+      Finally
+         DisposeConnect()
       End Try
    End Function
 
@@ -66,15 +66,15 @@ Partial Public Class WovenService
             param = Cmd.Parameters.Add("@IssueNO", Val(lngIssNo))
             SqlDataAdap = New SqlDataAdapter(Cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             TrimIssPrint = New XmlDocument
             TrimIssPrint = GetXMLDoc(DS)
             Return TrimIssPrint
 
         Catch ex As Exception
-            Dim msg1 As Long
-            msg1 = MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
    End Function
 
@@ -99,13 +99,13 @@ Partial Public Class WovenService
             End With
             SqlDataAdap = New SqlDataAdapter(Cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             RepCustom = New XmlDocument
             RepCustom = GetXMLDoc(DS)
             Return RepCustom
         Catch ex As Exception
-            Dim msg1 As Long
-            msg1 = MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -119,12 +119,14 @@ Partial Public Class WovenService
         DS = RetDataSet(XmlDoc)
         MakeConnect()
         Try
+            sqlTran = SqlCon.BeginTransaction()
             For i = 0 To DS.Tables("FabFldSave").Rows.Count - 1
                 With DS.Tables("FabFLdSave").Rows(i)
                     Cmd = New SqlCommand
                     param = New SqlParameter
                     Cmd.Connection = SqlCon
                     Cmd.CommandText = "KFabRepCustomSave"
+                    Cmd.Transaction = sqlTran
                     Cmd.CommandType = CommandType.StoredProcedure
                     Cmd.Parameters.Add("@ID", Val(.Item("ID")))
                     Cmd.Parameters.Add("@FabType", Trim(.Item("FabType")))
@@ -145,6 +147,7 @@ Partial Public Class WovenService
                     param = New SqlParameter
                     Cmd.Connection = SqlCon
                     Cmd.CommandText = "KTrimRepCustomSave"
+                    Cmd.Transaction = sqlTran
                     Cmd.CommandType = CommandType.StoredProcedure
                     Cmd.Parameters.Add("@ID", Val(.Item("ID")))
                     Cmd.Parameters.Add("@OrderNo", Trim(.Item("OrderNo")))
@@ -160,10 +163,13 @@ Partial Public Class WovenService
                     Cmd.ExecuteNonQuery()
                 End With
             Next
-            DisposeConnect()
+            sqlTran.Commit()
 
         Catch ex As SqlException
+            sqlTran.Rollback()
             RepCustomSave = ex.ToString
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -192,15 +198,15 @@ Partial Public Class WovenService
             param = Cmd.Parameters.Add("@strCond", Trim(strcond))
             SqlDataAdap = New SqlDataAdapter(Cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             FabricRequestIPO = New XmlDocument
             FabricRequestIPO = GetXMLDoc(DS)
             Return FabricRequestIPO
 
         Catch ex As Exception
-            Dim msg1 As Long
-            msg1 = MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
 
@@ -227,15 +233,15 @@ Partial Public Class WovenService
             param = Cmd.Parameters.Add("@strCond", Trim(strcond))
             SqlDataAdap = New SqlDataAdapter(Cmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             TrimRequestIPO = New XmlDocument
             TrimRequestIPO = GetXMLDoc(DS)
             Return TrimRequestIPO
 
         Catch ex As Exception
-            Dim msg1 As Long
-            msg1 = MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
