@@ -36,6 +36,7 @@ Partial Public Class WovenService
             kBomISsNew = GetXMLDoc(ds)
         Catch eSql As SqlException
             Debug.Write(eSql.Message)
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -62,6 +63,7 @@ Partial Public Class WovenService
             kBomIssEdit = GetXMLDoc(ds)
         Catch eSql As SqlException
             Debug.Write(eSql.Message)
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -219,6 +221,7 @@ Partial Public Class WovenService
             Cmd.ExecuteNonQuery()
         Catch eSql
             BOMFabTrimUpdate = eSql.Message
+            Throw
         Finally
             MstParam = Nothing
             Cmd = Nothing
@@ -230,6 +233,7 @@ Partial Public Class WovenService
         Dim Cmd As SqlCommand
         Dim MstParam As SqlParameter = New SqlParameter
         MakeConnect()
+        sqlTran = SqlCon.BeginTransaction
         Try
             Cmd = New SqlCommand
             MstParam = New SqlParameter
@@ -237,14 +241,18 @@ Partial Public Class WovenService
                 .Connection = SqlCon
                 .CommandText = "KBomRecDel"
                 .CommandType = CommandType.StoredProcedure
+                .Transaction = sqlTran
             End With
             BOMFabTrimUpdate(Val(lngRecNo), Val(StrType), 0)
             MstParam = Cmd.Parameters.Add("@BomRecNo", Val(lngRecNo))
             SqlDataAdap = New SqlDataAdapter(Cmd)
             Cmd.ExecuteNonQuery()
+            sqlTran.Commit()
         Catch eSql As SqlException
+            sqlTran.Rollback()
             KBomRecDel = eSql.Message
         Finally
+            sqlTran = Nothing
             DisposeConnect()
         End Try
     End Function
@@ -293,9 +301,9 @@ Partial Public Class WovenService
                 Case 1, 3
                     Cmd.CommandText = "rBOMIssueDelete"
                 Case 2, 4
-                    Cmd.CommandText = "rBOMRecDelete"
-                Case 5, 6
                     Cmd.CommandText = "rBOMRetDelete"
+                Case 5, 6
+                    Cmd.CommandText = "rBOMRecDelete"
             End Select
             Cmd.CommandType = CommandType.StoredProcedure
             Cmd.Transaction = sqlTran
@@ -340,6 +348,7 @@ Partial Public Class WovenService
             BomPrint = GetXMLDoc(ds)
         Catch eSql As SqlException
             Debug.Write(eSql.Message)
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -366,6 +375,8 @@ Partial Public Class WovenService
             Return (GetXMLDoc(ds))
         Catch e As Exception
             Throw e
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
