@@ -15,14 +15,17 @@ Partial Public Class WovenService
     <WebMethod(Description:="Save User Rights")> _
   Public Function sSaveUserRights(ByVal xmlDOC As System.Xml.XmlDocument)
         Dim DataSet As New DataSet
+        Dim SqlTran As SqlTransaction = Nothing
         Try
             MakeConnect()
+            SqlTran = SqlCon.BeginTransaction()
             DataSet = RetDataSet(xmlDOC)
             Dim SqlCom As New SqlCommand
             Dim SqlParam As New SqlParameter
 
             SqlCom.Connection = SqlCon
             SqlCom.CommandText = "sDeleteUserRights"
+            SqlCom.Transaction = SqlTran
             SqlCom.CommandType = CommandType.StoredProcedure
 
             With (DataSet.Tables(0).Rows(0))
@@ -41,6 +44,7 @@ Partial Public Class WovenService
 
                     SqlCom.Connection = SqlCon
                     SqlCom.CommandText = "sSaveUserRights"
+                    SqlCom.Transaction = SqlTran
                     SqlCom.CommandType = CommandType.StoredProcedure
 
                     With (.Rows.Item(lCount))
@@ -64,8 +68,11 @@ Partial Public Class WovenService
                 Next
             End With
 
+            SqlTran.Commit()
             DisposeConnect()
         Catch e As Exception
+            If SqlTran IsNot Nothing AndAlso SqlTran.Connection IsNot Nothing Then SqlTran.Rollback()
+            DisposeConnect()
             Return e.Message
         End Try
     End Function
@@ -92,6 +99,7 @@ Partial Public Class WovenService
             DisposeConnect()
             Return e.Message
         End Try
+        DisposeConnect()
         Return ""
     End Function
 
@@ -116,6 +124,8 @@ Public Function GetTaskAssignMent() As XmlDocument
             Xmldoc = GetXMLDoc(DataSet)
         Catch ex As Exception
             Throw (ex)
+        Finally
+            DisposeConnect()
         End Try
         Return Xmldoc
     End Function
@@ -147,6 +157,7 @@ Public Function GetTaskAssignMent() As XmlDocument
             SqlCom.Parameters.Add("@Mode", Mode)
             SqlCom.Connection = SqlCon
             SqlCom.ExecuteNonQuery()
+            DisposeConnect()
             Return pTA.Value.ToString
         Catch ex As Exception
             DisposeConnect()
@@ -300,6 +311,7 @@ Public Function GetTaskAssignMent() As XmlDocument
 
             Return Xmldoc
         Catch exp As Exception
+            DisposeConnect()
             Dim dtt As DataTable
             Dim drr As DataRow
             dtt = New DataTable("Error")
@@ -351,6 +363,7 @@ Public Function GetTaskAssignMent() As XmlDocument
             Parameters = Nothing
 
         Catch exp As Exception
+            DisposeConnect()
             Dim dtt As DataTable
             Dim drr As DataRow
             dtt = New DataTable("Error")
@@ -401,6 +414,7 @@ Public Function GetTaskAssignMent() As XmlDocument
             Return Xmldoc
 
         Catch exp As Exception
+            DisposeConnect()
             Dim dtt As DataTable
             Dim drr As DataRow
             dtt = New DataTable("Error")
