@@ -36,10 +36,11 @@ Partial Public Class WovenService
 
             Return XmlDoc
         Catch SqlEx As SqlException
-            MsgBox(SqlEx.ToString, , "General Fabric Issue Retrive")
+            Throw
         Finally
             Sqlprm = Nothing
             sqlCm = Nothing
+            DisposeConnect()
         End Try
     End Function
 
@@ -207,6 +208,7 @@ Partial Public Class WovenService
         Dim drIssueHdr As DataRow
         Dim dtIssueDtl As DataTable
         Dim lngIssueNo As Long
+        Dim strErr As String
         Dim intCnt As Long
         Dim dsTrimIssue As New DataSet("tblTrimIssue")
         dsTrimIssue = RetDataSet(xmlDoc)
@@ -242,7 +244,11 @@ Partial Public Class WovenService
             Sqlprm.SqlDbType = SqlDbType.Int
             If Trim(drIssueHdr("OpType")) <> "New" Then
                 lngIssueNo = Val(drIssueHdr("IssueNo"))
-                TrimIssueUpdate(Val(lngIssueNo), 0)
+                strErr = TrimIssueUpdate(Val(lngIssueNo), 0)
+                If strErr <> "" Then
+                    sqlTran.Rollback()
+                    Return strErr
+                End If
             End If
             sqlCm.ExecuteNonQuery()
             If Trim(drIssueHdr("OpType")) = "New" Then
@@ -283,7 +289,11 @@ Partial Public Class WovenService
             Next
             dtIssueDtl = Nothing
 
-            TrimIssueUpdate(Val(lngIssueNo), 1)
+            strErr = TrimIssueUpdate(Val(lngIssueNo), 1)
+            If strErr <> "" Then
+                sqlTran.Rollback()
+                Return strErr
+            End If
             TrimRegSave = lngIssueNo
             sqlTran.Commit()
         Catch sqlex As SqlException
@@ -336,7 +346,11 @@ Partial Public Class WovenService
         MakeConnect()
         sqlTran = SqlCon.BeginTransaction
         Try
-            TrimIssueUpdate(lngIssNo, 0)
+            Dim strErr As String = TrimIssueUpdate(lngIssNo, 0)
+            If strErr <> "" Then
+                sqlTran.Rollback()
+                Return strErr
+            End If
 
             sqlCm = New SqlCommand()
             Sqlprm = New SqlParameter()
@@ -387,7 +401,8 @@ Partial Public Class WovenService
             Return xmlDoc
 
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -417,7 +432,8 @@ Partial Public Class WovenService
             Return xmlDoc
 
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
