@@ -35,6 +35,7 @@ Partial Public Class WovenService
             OrderSheet = GetXMLDoc(DTS)
         Catch SqlExcep As SqlException
             Debug.Write(SqlExcep.Message)
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -60,6 +61,7 @@ Partial Public Class WovenService
             OrderSheetCntry = GetXMLDoc(DTS)
         Catch SqlExcep As SqlException
             Debug.Write(SqlExcep.Message)
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -88,7 +90,8 @@ Partial Public Class WovenService
             GetAllTaxDet = GetXMLDoc(DS)
             Return GetAllTaxDet
         Catch Ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -117,7 +120,8 @@ Partial Public Class WovenService
             PoTaxFabricRet = GetXMLDoc(DS)
             Return PoTaxFabricRet
         Catch Ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -146,7 +150,8 @@ Partial Public Class WovenService
             PoTaxProcessRet = GetXMLDoc(DS)
             Return PoTaxProcessRet
         Catch Ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -218,14 +223,15 @@ Partial Public Class WovenService
                         SqlParameter = SqlCommand.Parameters.Add("@OrderId", Val(.Item("OrderId")))
                         SqlCommand.ExecuteNonQuery()
                     Catch Ex As Exception
-                        MsgBox(Ex.ToString)
+                        Throw
                     End Try
                 End With
             Next intCnt
             DisposeConnect()
             Return OrderSlnoInsert
         Catch Ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -391,11 +397,11 @@ Public Function ColorTranfer(ByVal orderid As Integer, ByVal oldcol As String, B
 
             VTimeAndStudySave = lngTimeStudyID
         Catch SqlEx As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             VTimeAndStudySave = SqlEx.Message & "~"
 
         Catch Ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             VTimeAndStudySave = Ex.Message & "~"
 
         Finally
@@ -429,6 +435,7 @@ Public Function ColorTranfer(ByVal orderid As Integer, ByVal oldcol As String, B
             TimeStudyRet_Rpt = GetXMLDoc(DS)
             Return TimeStudyRet_Rpt
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try
