@@ -14,8 +14,7 @@ Partial Public Class WovenService
 
     ''' <summary>
     ''' Read methods share one shape: open, run one stored procedure, fill a new DataSet, return it
-    ''' as XML. Any exception in the Try is swallowed, so the caller gets Nothing instead of an
-    ''' error.
+    ''' as XML. Any exception in the Try is passed on to the caller as an error.
     ''' </summary>
     <WebMethod(Description:="Hourwise to Get")> _
    Public Function TimeStudyRet(ByVal lngtimestudyid As Long) As XmlDocument
@@ -51,9 +50,9 @@ Partial Public Class WovenService
 
             Return Xmldoc
         Catch Ex As Exception
-
+            Throw
         Finally
-            ' Runs on both the return path and the swallowed-error path, so the connection is
+            ' Runs on both the return path and the error path, so the connection is
             ' released either way.
             DisposeConnect()
         End Try
@@ -90,7 +89,7 @@ Partial Public Class WovenService
 
             Return Xmldoc
         Catch Ex As Exception
-
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -140,7 +139,7 @@ Partial Public Class WovenService
 
             Return Xmldoc
         Catch Ex As Exception
-
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -181,7 +180,7 @@ Public Function OptrDtlRet(ByVal lngUnitid As Long, ByVal lngOperationid As Inte
 
             Return Xmldoc
         Catch Ex As Exception
-
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -220,7 +219,7 @@ Public Function OptrDtlRet(ByVal lngUnitid As Long, ByVal lngOperationid As Inte
 
             Return Xmldoc
         Catch Ex As Exception
-
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -269,7 +268,7 @@ Public Function OptrDtlRet(ByVal lngUnitid As Long, ByVal lngOperationid As Inte
 
             Return Xmldoc
         Catch Ex As Exception
-
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -320,7 +319,7 @@ Public Function OptrDtlRet(ByVal lngUnitid As Long, ByVal lngOperationid As Inte
 
             Return Xmldoc
         Catch Ex As Exception
-
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -364,7 +363,7 @@ Public Function OptrDtlRet(ByVal lngUnitid As Long, ByVal lngOperationid As Inte
 
             Return Xmldoc
         Catch Ex As Exception
-
+            Throw
         Finally
             DisposeConnect()
         End Try
