@@ -15,17 +15,17 @@ Public Class ApprovalHandlerPreCosting
         Label2.Text = "hello world"
         SqlCons = New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("ConnectionString"))
         SqlCons.Open()
-
+        Try
         Dim TrasactionId As String
         Dim UserDate As String
         Dim UserId As String
 
-        If Request.QueryString("TrasactionId").ToString <> "" Then
+        If Request.QueryString("TrasactionId") <> "" Then
             TrasactionId = Request.QueryString("TrasactionId").ToString
-            If Request.QueryString("UserId").ToString <> "" Then
+            If Request.QueryString("UserId") <> "" Then
                 UserId = Request.QueryString("UserId").ToString
             End If
-            If Request.QueryString("UserDate").ToString <> "" Then
+            If Request.QueryString("UserDate") <> "" Then
                 UserDate = Request.QueryString("UserDate").ToString
             End If
 
@@ -33,6 +33,9 @@ Public Class ApprovalHandlerPreCosting
             Getupdatestatuss(CInt(Convert.ToInt64(TrasactionId)), CInt(Convert.ToInt64(UserId)), Convert.ToString(UserDate))
 
         End If
+        Finally
+            DisposeConnects()
+        End Try
 
     End Sub
 
