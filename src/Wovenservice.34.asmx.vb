@@ -293,6 +293,7 @@ Partial Public Class WovenService
         Dim PrmSqlParameter As New SqlClient.SqlParameter
         Dim StrSqlCommand As SqlClient.SqlCommand
         Dim lngIssueNo As Long
+        Dim strErr As String
         Dim ds As New DataSet("tblTrimIssue")
         ds = RetDataSet(XmlDoc)
         MakeConnect()
@@ -330,7 +331,11 @@ Partial Public Class WovenService
             ' It is updated with type 1 again after the lines are saved.
             If Trim(drHdr("OpType")) <> "New" Then
                 lngIssueNo = Val(drHdr("IssueNo"))
-                TrimGreyIssueUpdate(Val(drHdr("PONO")), 0, Val(lngIssueNo))
+                strErr = TrimGreyIssueUpdate(Val(drHdr("PONO")), 0, Val(lngIssueNo))
+                If strErr <> "" Then
+                    sqlTran.Rollback()
+                    Return strErr
+                End If
             End If
 
             StrSqlCommand.ExecuteNonQuery()
@@ -373,7 +378,11 @@ Partial Public Class WovenService
             ' A deleted issue gets no type 1 call, so only the type 0 update made earlier for it
             ' remains.
             If Trim(ds.Tables("tblTrimIssHdr").Rows(0)("OpType")) <> "Delete" Then
-                TrimGreyIssueUpdate(Val(ds.Tables("tblTrimIssHdr").Rows(0)("PONO")), 1, Val(lngIssueNo))
+                strErr = TrimGreyIssueUpdate(Val(ds.Tables("tblTrimIssHdr").Rows(0)("PONO")), 1, Val(lngIssueNo))
+                If strErr <> "" Then
+                    sqlTran.Rollback()
+                    Return strErr
+                End If
             End If
             TrimGreyIssueSave = lngIssueNo
             sqlTran.Commit()
