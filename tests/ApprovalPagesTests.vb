@@ -3,7 +3,7 @@
 Public Class ApprovalPagesTests
     ''' <summary>Opens a page with a session cookie, following its redirect; gives the last URL and its text.</summary>
     Private Shared Function Open(page As String, transactionId As String, userId As Integer, userDate As String) As (Url As String, Text As String)
-        Dim request = CType(WebRequest.Create(Site.Url & page & "?TrasactionId=" & transactionId & "&UserId=" & userId & "&UserDate=" & userDate), HttpWebRequest)
+        Dim request = CType(WebRequest.Create(Site.Url & page & "?TrasactionId=" & transactionId & "&UserId=" & userId & If(userDate Is Nothing, "", "&UserDate=" & userDate)), HttpWebRequest)
         request.CookieContainer = New CookieContainer()
         request.Timeout = 300000
         Using response = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
@@ -44,6 +44,10 @@ Public Class ApprovalPagesTests
         Assert.Equal({"Y", "12", "2026-12-14"}, {CStr(row(0)), CStr(row(1)), CStr(row(2))})
         Assert.Equal("/MailMessage.aspx", page.Url)
         Assert.Contains("Factroy costing Approved Successfully", page.Text)
+        ' a link without the user's date approves too
+        Site.Query("INSERT INTO tblFactoryCostHdr (CostNo, Approved) VALUES (603, 'N')")
+        Assert.Equal("/MailMessage.aspx", Open("ApprovalHandlerFactoryCosting.aspx", "603", 12, Nothing).Url)
+        Assert.Equal("Y", CStr(Site.Query("SELECT Approved FROM tblFactoryCostHdr WHERE CostNo = 603").Rows(0)(0)))
     End Sub
 
     <Fact>

@@ -307,7 +307,10 @@ Public Class FabricStoresTests
         Assert.Equal("1", Woven("tFabricSpec", Site.Doc("xmlDoc",
             Site.Row("tblFabSpec", "OrderId", 77, "ProcessId", 2, "SpNo", 1, "InsertedId", 1, "Cons", 1.4, "FabId", 55, "Color", "Navy", "Position", "body",
                      "Width", 58, "Estimate", 721, "VendorId", 31, "QtyPcs", 500, "Remarks", "main", "OpType", "New"),
+            Site.Row("tblCntCns", "OrderId", 77, "InsertedId", 1, "Asize", "S", "Qty", 200),
             Site.Row("tblCntCns", "OrderId", 77, "InsertedId", 1, "Asize", "M", "Color", "Navy", "Qty", 250))).Value)
+        ' a later row may carry an element that an earlier one left out (a null in the client's DataSet)
+        Assert.Equal({"S", Nothing}, {Site.LastCalls("tCntCns", 2)(0)("@ASize"), Site.LastCalls("tCntCns", 2)(0)("@Color")})
         Assert.Equal({"77", "2", "Navy", "body"}, {Site.LastCall("tFabricSpec")("@OrderId"), Site.LastCall("tFabricSpec")("@ProcessId"), Site.LastCall("tFabricSpec")("@Color"), Site.LastCall("tFabricSpec")("@Position")})
         Assert.Equal({"M", "250"}, {Site.LastCall("tCntCns")("@ASize"), Site.LastCall("tCntCns")("@Qty")})
         AssertSentAndEchoed(Woven("tFabricSpecRet", A("OrderId", 77), A("ProcessId", 2)), "tFabricSpecRet", "@OrderId", "77", "@ProcessId", "2")

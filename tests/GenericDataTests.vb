@@ -32,7 +32,7 @@ Public Class GenericDataTests
 
     <Fact>
     Public Sub ExecuteQueryNew_runs_its_sql_in_a_committed_transaction()
-        Site.Call("WovenService", "ExecuteQueryNew", Site.Arg("StrQry", "CREATE TABLE Season9 (Name TEXT); INSERT INTO Season9 VALUES ('Monsoon')"))
+        Assert.Equal("True", Site.Call("WovenService", "ExecuteQueryNew", Site.Arg("StrQry", "CREATE TABLE Season9 (Name TEXT); INSERT INTO Season9 VALUES ('Monsoon')")).Value)
         Assert.Equal("Monsoon", CStr(Site.Query("SELECT Name FROM Season9").Rows(0)(0)))
     End Sub
 

@@ -208,6 +208,7 @@ Public Class MastersTests
         Assert.Equal("6", Last("RSaveBankAssign")("@BankId"))
         Assert.Equal(newId, Last("RSaveCountryAssgin")("@BuyerId"))
         Assert.Equal("18", Last("RSaveCountryAssgin")("@CountryId"))
+        Assert.Equal("", Site.Call(WS, "rBuyerSave", Site.Doc("xmlDoc", buyer)).Value)
 
         Assert.Equal("7", Site.Values(Site.Call(WS, "rBuyerDet", Site.Arg("lngBuyerId", 7)), "BuyerId").Single())
         Assert.Equal("7", Last("rBuyerDet")("@BuyerId"))

@@ -115,6 +115,9 @@ Public Class MerchandisingTests
                     "xmlDoc1=@tblOrderCountryDtl: CountryID=6 Dest=Hamburg Rate=4 nQty=100 OrderSLNO ConSLNO DelDt=2026-05-01 OpType=New Remarks=-"},
                     "tSaveBuyerOrderMaster @StyleNo=SN-8 @TranType=BO | tSaveBuyerOrderDetail @OrderNo=PO-8 @ModelNo=M8 | KOrderCountry @CountryID=6 @Dest=Hamburg | kBuyInstSave @Inst=Fold" &
                     " | bOrderProcMstSave @ProdProcessId=4 | bOrderDocAttachDtlSave @DocName=spec.pdf", "tSaveBuyerOrderDetail @IPONO"},
+                {"tBuyerOrderSaveV2", {"xmlDoc=@" & BuyerHdrV2.Replace("IPONO=0", "IPONO=88").Replace("OpType=New", "OpType=Edit") & " | " & BuyerDtlV2,
+                    "xmlDoc1=@tblOrderCountryDtl: CountryID=6 Dest=Hamburg Rate=4 nQty=100 OrderSLNO ConSLNO DelDt=2026-05-01 OpType=New Remarks=-"},
+                    "tSaveBuyerOrderMaster @IPONO=88 @StyleNo=SN-8", "tSaveBuyerOrderDetail @IPONO"},
                 {"CAssortDel", {"lngIpono=7", "lngOrderid=62", "lngOrderSlno=1", "lngConSlno=2"}, "bCAssortDelete @Ipono=7 @OrderId=62 @OrderSlno=1 @ConSlno=2", ""},
                 {"bCAssortRet", {"lngOrderid=62", "LngOrderSlno=1", "lngConSlno=2", "Optype=C"}, "bCAssortRetrieve @Orderid=62 @OrderSlno=1 @ConSlno=2 @Optype=C", "echo"},
                 {"bCAssortmentInsert", {"XmlDoc=@tblAssortHdr: Optype=New Orderid=62 Ipono=7 OrderSlno ConSlno=2 Color=Blue ColorSlNo Qty=5 OrderQty=50 Allow AssortType=R Rate=2 CancelQty HoldQty=0 ShipQty=4 ColorId=6" &
@@ -141,9 +144,9 @@ Public Class MerchandisingTests
                 {"bFactoryPreCostingSave", {"CosttDS=%tblPreCostHdr: " & PreCostHdr & " Approved=N FinFactoryPrice=4 Ref_CostNo=0 | tblPreCostFabricDtl: " & PreCostFabric, "FromCosting=0"},
                     "bFactoryCostingHdrSave @Style=ST-20 @FromCosting=0 @FinFactoryPrice=4 | bFactoryCostFabricDtlSave @FabId=17 @GroupList=G1", "bFactoryCostFabricDtlSave @CostNo"},
                 {"GarmentCostRet", {"lngwono=3", "lngunitid=1", "lineid=2"}, "vGetGarmentCost @wono=3 @unitid=1 @lineid=2", "echo"},
-                {"GeneralDcEntrySave", {"xmlDoc=@tblDcHdr: DcOutNo=0 OpType=New DcOutDt=2026-03-05 Remarks=r VendorId=12 CompanyId Ret=Y IsProcess=0 ProcDesc=0 Type=G Department=Stores SDcOutNo=0 CnclRmark=0" &
+                {"GeneralDcEntrySave", {"xmlDoc=@tblDcHdr: DcOutNo=0 OpType=New DcOutDt=2026-03-05 Remarks=r VendorId=12 CompanyId Ret=Y IsProcess=0 ProcDesc=0 Type=G Department=Stores SDcOutNo=0 CnclRmark=late" &
                     " | tblDcDtl: OutSNo ItemType=T ItemDesc=Thread nQty=40 Unit=Cone"},
-                    "GeneralDcEntryHdrTbl @VendorId=12 @Department=Stores @OpType=New | GeneralDcEntryDtlTbl @ItemDesc=Thread @nQty=40", ""},
+                    "GeneralDcEntryHdrTbl @VendorId=12 @Department=Stores @OpType=New @CnclRmark=late | GeneralDcEntryDtlTbl @ItemDesc=Thread @nQty=40", ""},
                 {"SaveGlobalBudget", {"XmlDoc=@tblBudgetHdr: BudgetId=0 BudgetDate=2026-01-01 CompanyId Year=2026 CreatedBy=3 CreatedOn=2026-01-01 ModifiedBy=3 ModifiedOn=2026-01-01 OpType=New" &
                     " | tblBudgetDtl: BudgetDtlId=0 Jan=1 Feb=2 Mar Apr May Jun Jul Aug Sep Oct Nov Dec Total=12 BuyerId=2 MerchandiserId=5 SalesCountryId=6"},
                     "spSaveGlobalBudget @Year=2026 @Optype=New | spSaveGlobalBudgetDtl @Feb=2 @MerchandiserId=5 @Optype=New", "spSaveGlobalBudgetDtl @BudgetId"},
@@ -256,7 +259,7 @@ Public Class MerchandisingTests
     Public Sub Critical_path_of_a_bulk_order_is_inserted_updated_and_deleted()
         Sql("INSERT INTO tblOrderHdr (IpoNo, TAStatus) VALUES (701, 'N'); INSERT INTO ViewColorStylewise (IPOno, ColorID) VALUES (701, 11); INSERT INTO ViewColorStylewise (IPOno, ColorID) VALUES (701, 12)")
         Dim taNo = CInt(CallW("InsertCriticalPath", Site.DataSetArg("CriticalPathS", CriticalPath(0, True, 701, 0, "ST-70", True))).Value)
-        Assert.Equal("ST-70/B/S/B", String.Join("/", Sql("SELECT Style, Type, PlanDtBasedOn, PlanDtType FROM tblCPhdr WHERE TANo = @p0", taNo).Rows(0).ItemArray))
+        Assert.Equal("ST-70/B/S/B/2026-04-30 00:00:00", String.Join("/", Sql("SELECT Style, Type, PlanDtBasedOn, PlanDtType, PlanBaseDate FROM tblCPhdr WHERE TANo = @p0", taNo).Rows(0).ItemArray))
         Assert.Equal({"1/5/2026-03-06 00:00:00/C", "2/4/2026-03-10 00:00:00/D"},
                      Sql("SELECT TrackId, LeadDays, First_PlannedDt, TaskGroup FROM tblCPdtl WHERE TANo = @p0 ORDER BY TrackId", taNo).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("/", r.ItemArray)))
         ' A colour-wise task gets one user row per colour of the order; the others keep theirs.

@@ -256,10 +256,10 @@ Public Class OtherStoresTests
     <Fact>
     Public Sub ProcDCInSave_numbers_a_process_dc_in_and_updates_the_order_balance()
         Dim no = Save("ProcDCInSave", "xmldoc",
-            R("tblDcHdr", "Finyear sDcInNo VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit CType", "DcInNo", 0, "OpType", "New", "Remarks", "proc in 631"),
+            R("tblDcHdr", "Finyear VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit CType", "DcInNo", 0, "OpType", "New", "Remarks", "proc in 631", "sDcInNo", "DC/631"),
             R("tblDcDtl", "DcInSLNO SDcOutNo PoNo POSlNo SpNo ITemID ExcessQty ShrinkQty RetQty Unit OpType", "DcQty", 632),
             R("tblProcInTakkaDtl", "DcInSlNo TotalTakka TotalQty TakkaSno OpType", "Shade", "B633"))
-        Assert.Equal("proc in 631", Site.LastCall("kPDCInhdrsave")("@Remarks"))
+        Assert.Equal({"proc in 631", "DC/631"}, {Site.LastCall("kPDCInhdrsave")("@Remarks"), Site.LastCall("kPDCInhdrsave")("@sDCInNo")})
         Assert.Equal({no, "632"}, {Site.LastCall("kPDCInDtlSave")("@DcInNo"), Site.LastCall("kPDCInDtlSave")("@DcQty")})
         Assert.Equal({no, "B633"}, {Site.LastCall("kFabDCINTakaSave")("@DcInNo"), Site.LastCall("kFabDCINTakaSave")("@Shade")})
         Assert.Equal({no, "1"}, {Site.LastCall("kPDCInUpdate")("@DcInNO"), Site.LastCall("kPDCInUpdate")("@IntType")})
@@ -280,9 +280,9 @@ Public Class OtherStoresTests
     <Fact>
     Public Sub ProdDCInSave_numbers_a_garment_process_dc_in_and_updates_the_balance()
         Dim no = Save("ProdDCInSave", "xmldoc",
-            R("tblDcHdr", "sDcInNo Finyear VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit cType", "DcInNo", 0, "OpType", "New", "Remarks", "garment in 651"),
+            R("tblDcHdr", "Finyear VendorID DcInDt CompanyId UserID ProcessID Type CurrUnit cType", "DcInNo", 0, "OpType", "New", "Remarks", "garment in 651", "sDcInNo", "DC/651"),
             R("tblDcDtl", "DcInSLNO SDcOutNo PoNo SlNo RetQty Unit OpType", "DcQty", 652))
-        Assert.Equal("garment in 651", Site.LastCall("kGPDCInhdrsave")("@Remarks"))
+        Assert.Equal({"garment in 651", "DC/651"}, {Site.LastCall("kGPDCInhdrsave")("@Remarks"), Site.LastCall("kGPDCInhdrsave")("@sDCInNo")})
         Assert.Equal({no, "652"}, {Site.LastCall("kGPDCInDtlSave")("@DcInNo"), Site.LastCall("kGPDCInDtlSave")("@DcQty")})
         Assert.Equal({no, "1"}, {Site.LastCall("kGPDCInUpdate")("@DcInNO"), Site.LastCall("kGPDCInUpdate")("@IntType")})
     End Sub

@@ -299,6 +299,7 @@ Public Class PayrollTests
         Sent("APayEmpLeaveDtlSaveorEdit @EmpId=" & empId)
         Sent("APayEmpPayDtlSaveOrEdit @EmpId=" & empId)
         Sent("HPayEmpAllowDtlSaveOrEdit @Amount=300")
+        Sent("HPayEmpAllowDtlSaveOrEdit @EmpId=" & empId)
         Dim found = [Call]("SPayEmployeeRetriveorDelete", Args({"lngEmpID", empId, "OPType", "Retrieve", "OprGoV", "N"}))
         Assert.Equal(empId, found.Descendants("EmpId").Single().Value)
         Sent("APayEmployeeRetriveorDelete @OpType=Retrieve")

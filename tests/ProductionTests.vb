@@ -340,6 +340,11 @@ Public Class ProductionTests
         Assert.Equal("", Call_("BOMTransactionDelete", Site.Doc("XmlDoc", Site.Row("tblBOMIssueHdr", "BOMIssNo", 675, "Type", 3))).Value)
         AssertSent("rBOMTrimIssueUpdate", "@SplNo=675|@Type=0")
         AssertSent("rBOMIssueDelete", "@SplNo=675")
+        ' a return (2, 4) and a receipt (5, 6) go to their own delete procedures
+        Call_("BOMTransactionDelete", Site.Doc("XmlDoc", Site.Row("tblBOMIssueHdr", "BOMIssNo", 676, "Type", 2)))
+        AssertSent("rBOMRetDelete", "@SplNo=676")
+        Call_("BOMTransactionDelete", Site.Doc("XmlDoc", Site.Row("tblBOMIssueHdr", "BOMIssNo", 677, "Type", 5)))
+        AssertSent("rBOMRecDelete", "@SplNo=677")
     End Sub
 
     <Fact>
