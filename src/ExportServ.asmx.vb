@@ -99,7 +99,6 @@ Public Class ExportServ
             SqlDataAdap = New SqlDataAdapter(Cmd)
 
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             FillDatasetFromProcedure = New XmlDocument
 
             FillDatasetFromProcedure = GetXMLDoc(DS)
@@ -267,7 +266,6 @@ Public Class ExportServ
             PR = SqlCmd.Parameters.Add("@BillNo", Val(lngBillNo))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
@@ -409,7 +407,6 @@ Public Class ExportServ
             PR = SqlCmd.Parameters.Add("@StrCond", Trim(StrCond))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -566,7 +563,6 @@ Public Class ExportServ
             PR = SqlCmd.Parameters.Add("@AnnNo", Val(lngAnnno))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -598,7 +594,6 @@ Public Class ExportServ
             PR = SqlCmd.Parameters.Add("@BuyerID", Val(lngBuyerId))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -971,7 +966,6 @@ Public Class ExportServ
             PR = SqlCmd.Parameters.Add("@BcLNO", Val(lngBClno))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -1092,7 +1086,6 @@ Public Class ExportServ
             PR = SqlCmd.Parameters.Add("@BillNo", Val(lngBillNo))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -1241,7 +1234,6 @@ Public Function kBLSave(ByVal xmlDoc As XmlDocument) As String
             PR = SqlCmd.Parameters.Add("@BLNO", Val(lngBillno))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -1421,7 +1413,6 @@ Public Function kBLSave(ByVal xmlDoc As XmlDocument) As String
             PR = SqlCmd.Parameters.Add("@InvID", Val(lngInvID))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -1996,7 +1987,6 @@ Public Function kBLSave(ByVal xmlDoc As XmlDocument) As String
             PR = SqlCmd.Parameters.Add("@Type", Trim(Type))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
 
             XmlDoc = GetXMLDoc(DS)
@@ -2208,7 +2198,6 @@ Public Function InvRet(ByVal lngInvID As Long) As XmlDocument
             PR = SqlCmd.Parameters.Add("@InvID", Val(lngInvID))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -2239,7 +2228,6 @@ Public Function LCInvoiceRet(ByVal lngLCID As Long) As XmlDocument
             PR = SqlCmd.Parameters.Add("@LCID", Val(lngLCID))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -2270,7 +2258,6 @@ Public Function LCInvoiceRet(ByVal lngLCID As Long) As XmlDocument
             PR = SqlCmd.Parameters.Add("@DocID", Val(lngDocID))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -2301,7 +2288,6 @@ Public Function InvRepRet(ByVal lngInvID As Long) As XmlDocument
             PR = SqlCmd.Parameters.Add("@InvID", Val(lngInvID))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -2332,7 +2318,6 @@ Public Function CourierRep(ByVal lngCourierNo As Long) As XmlDocument
             PR = SqlCmd.Parameters.Add("@CourierNo", Val(lngCourierNo))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
@@ -2362,7 +2347,6 @@ Public Function CourierRep(ByVal lngCourierNo As Long) As XmlDocument
             PR = SqlCmd.Parameters.Add("@PackNo", Val(lngPackNo))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
