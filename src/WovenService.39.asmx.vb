@@ -33,6 +33,7 @@ Partial Public Class WovenService
             objXMLDoc = GetXMLDoc(DS)
             Return objXMLDoc
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -62,6 +63,7 @@ Partial Public Class WovenService
             objXMLDoc = GetXMLDoc(DS)
             Return objXMLDoc
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -89,6 +91,7 @@ Partial Public Class WovenService
             objXMLDoc = GetXMLDoc(DS)
             Return objXMLDoc
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -113,12 +116,13 @@ Partial Public Class WovenService
             objParam = SqlCmd.Parameters.Add("@strCond", Trim(strcond))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim objXMLDoc As New XmlDocument()
             objXMLDoc = GetXMLDoc(DS)
             Return objXMLDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Update Close")> _
@@ -140,12 +144,13 @@ Partial Public Class WovenService
             objParam = SqlCmd.Parameters.Add("@IntType", Val(intType))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim objXMLDoc As New XmlDocument()
             objXMLDoc = GetXMLDoc(DS)
             Return objXMLDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Trim Process Retrieve")> _
@@ -166,12 +171,13 @@ Partial Public Class WovenService
             objParam = SqlCmd.Parameters.Add("@PONO", Val(lngPONO))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim objXMLDoc As New XmlDocument()
             objXMLDoc = GetXMLDoc(DS)
             Return objXMLDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     <WebMethod(Description:="Trim Process Retrieve")> _
@@ -192,12 +198,13 @@ Partial Public Class WovenService
             objParam = SqlCmd.Parameters.Add("@PONO", Val(lngPONO))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim objXMLDoc As New XmlDocument()
             objXMLDoc = GetXMLDoc(DS)
             Return objXMLDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 End Class
