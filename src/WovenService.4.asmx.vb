@@ -16,12 +16,13 @@ Partial Public Class WovenService
         DSxml = cnvtToDs(XmlDoc)
         MakeConnect()
         Try
-            If DSxml.Tables.Count = 0 Then bBuyerPortFolioSave = "No Records Found" : Exit Function
+            If DSxml.Tables.Count = 0 Then bBuyerPortFolioSave = "No Records Found" : DisposeConnect() : Exit Function
             For tblCount = 0 To DSxml.Tables.Count - 1
                 strTable = strTable & DSxml.Tables(tblCount).ToString & ","
             Next
             Dim sqlCmd As SqlCommand
             Dim sqlParam As SqlParameter
+            sqlTran = SqlCon.BeginTransaction
             Try
                 sqlCmd = New SqlCommand
                 sqlParam = New SqlParameter
@@ -30,8 +31,13 @@ Partial Public Class WovenService
                 sqlCmd.CommandText = "bBuyerPortFolioRet"
                 sqlParam = sqlCmd.Parameters.Add("@BuyerId", lngBuyid)
                 sqlParam = sqlCmd.Parameters.Add("@Type", "D")
+                sqlCmd.Transaction = sqlTran
                 sqlCmd.ExecuteNonQuery()
             Catch ex As Exception
+                sqlTran.Rollback()
+                DisposeConnect()
+                bBuyerPortFolioSave = ex.Message.ToString
+                Exit Function
             End Try
 
             Try
@@ -43,6 +49,7 @@ Partial Public Class WovenService
                         sqlCmd.Connection = SqlCon
                         sqlCmd.CommandType = CommandType.StoredProcedure
                         sqlCmd.CommandText = "bBuyerContactDtlSave"
+                        sqlCmd.Transaction = sqlTran
                         Dim dw As DataRow
                         dw = DSxml.Tables("tblBuyerContactDtl").Rows(i)
                         sqlParam = sqlCmd.Parameters.Add("@BuyerId", Val(dw("BuyerId")))
@@ -60,6 +67,8 @@ Partial Public Class WovenService
             Catch ex1 As System.NullReferenceException
             Catch ex2 As Exception
                 bBuyerPortFolioSave = ex2.Message.ToString
+                sqlTran.Rollback()
+                DisposeConnect()
                 Exit Function
             End Try
 
@@ -72,6 +81,7 @@ Partial Public Class WovenService
                         sqlCmd.Connection = SqlCon
                         sqlCmd.CommandType = CommandType.StoredProcedure
                         sqlCmd.CommandText = "bBuyerNomVendor"
+                        sqlCmd.Transaction = sqlTran
 
                         sqlParam = New SqlParameter
                         Dim dw As DataRow
@@ -87,6 +97,8 @@ Partial Public Class WovenService
             Catch ex1 As System.NullReferenceException
             Catch ex2 As Exception
                 bBuyerPortFolioSave = ex2.Message.ToString
+                sqlTran.Rollback()
+                DisposeConnect()
                 Exit Function
             End Try
 
@@ -99,6 +111,7 @@ Partial Public Class WovenService
                         sqlCmd.Connection = SqlCon
                         sqlCmd.CommandType = CommandType.StoredProcedure
                         sqlCmd.CommandText = "bBuyerAppIns"
+                        sqlCmd.Transaction = sqlTran
 
                         Dim dw As DataRow
                         dw = DSxml.Tables("tblBuyerCheckDtl").Rows(k)
@@ -117,6 +130,8 @@ Partial Public Class WovenService
             Catch ex1 As System.NullReferenceException
             Catch ex2 As Exception
                 bBuyerPortFolioSave = ex2.Message.ToString
+                sqlTran.Rollback()
+                DisposeConnect()
                 Exit Function
             End Try
 
@@ -127,6 +142,7 @@ Partial Public Class WovenService
                     sqlCmd.Connection = SqlCon
                     sqlCmd.CommandType = CommandType.StoredProcedure
                     sqlCmd.CommandText = "bBuyerLabTest"
+                    sqlCmd.Transaction = sqlTran
                     Dim dw As DataRow
                     dw = DSxml.Tables("tblBuyerLab").Rows(0)
                     sqlParam = sqlCmd.Parameters.Add("@BuyerId", Val(dw("BuyerId")))
@@ -148,6 +164,8 @@ Partial Public Class WovenService
             Catch ex1 As System.NullReferenceException
             Catch ex2 As Exception
                 bBuyerPortFolioSave = ex2.Message.ToString
+                sqlTran.Rollback()
+                DisposeConnect()
                 Exit Function
             End Try
 
@@ -159,9 +177,15 @@ Partial Public Class WovenService
                 sqlCmd.CommandText = "bBuyerPortFolioRet"
                 sqlParam = sqlCmd.Parameters.Add("@BuyerId", lngBuyid)
                 sqlParam = sqlCmd.Parameters.Add("@Type", "U")
+                sqlCmd.Transaction = sqlTran
                 sqlCmd.ExecuteNonQuery()
             Catch ex As Exception
+                sqlTran.Rollback()
+                DisposeConnect()
+                bBuyerPortFolioSave = ex.Message.ToString
+                Exit Function
             End Try
+            sqlTran.Commit()
             DisposeConnect()
         Catch ex As Exception
             DisposeConnect()
@@ -216,6 +240,7 @@ Partial Public Class WovenService
             XmlDoc = GetXMLDoc(DS)
             bBuyerPortFolioReterive = XmlDoc
         Catch ex As Exception
+            DisposeConnect()
 
         End Try
     End Function
@@ -238,6 +263,7 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(sqlCmd)
             sqlCmd.ExecuteNonQuery()
         Catch ex As SqlException
+            DisposeConnect()
             Return ex.Message
         End Try
         DisposeConnect()
