@@ -138,6 +138,7 @@ Partial Public Class WovenService
             SqlCmnd.ExecuteNonQuery()
             Return True
         Catch ex As SqlException
+            Throw
         End Try
     End Function
 
@@ -158,7 +159,6 @@ Partial Public Class WovenService
             SqlparaD = SqlCmnd.Parameters.Add("@ShipNo", Val(lngShipNo))
             SqlDataAdap = New SqlDataAdapter(SqlCmnd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
@@ -166,8 +166,9 @@ Partial Public Class WovenService
             Return xmlDoc
 
         Catch ex As Exception
+            Throw
         Finally
-
+            Call DisposeConnect()
         End Try
 
     End Function
@@ -353,6 +354,7 @@ Partial Public Class WovenService
             SqlCmnd.ExecuteNonQuery()
             Return True
         Catch ex As SqlException
+            Throw
         End Try
     End Function
 
@@ -378,7 +380,6 @@ Partial Public Class WovenService
             SqlparaD = SqlCmnd.Parameters.Add("@OrderID", Val(lngOrderID))
             SqlDataAdap = New SqlDataAdapter(SqlCmnd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
@@ -386,8 +387,9 @@ Partial Public Class WovenService
             Return xmlDoc
 
         Catch ex As Exception
+            Throw
         Finally
-
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -408,7 +410,6 @@ Partial Public Class WovenService
             SqlparaD = SqlCmnd.Parameters.Add("@WONO", Val(lngWONO))
             SqlDataAdap = New SqlDataAdapter(SqlCmnd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
@@ -416,8 +417,9 @@ Partial Public Class WovenService
             Return xmlDoc
 
         Catch ex As Exception
+            Throw
         Finally
-
+            Call DisposeConnect()
         End Try
     End Function
 
@@ -438,7 +440,6 @@ Partial Public Class WovenService
             SqlparaD = SqlCmnd.Parameters.Add("@OrderID", Val(lngOrderID))
             SqlDataAdap = New SqlDataAdapter(SqlCmnd)
             SqlDataAdap.Fill(DS)
-            Call DisposeConnect()
 
             Dim xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
@@ -446,8 +447,9 @@ Partial Public Class WovenService
             Return xmlDoc
 
         Catch ex As Exception
+            Throw
         Finally
-
+            Call DisposeConnect()
         End Try
     End Function
 
