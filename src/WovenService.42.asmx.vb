@@ -67,6 +67,8 @@ Partial Public Class WovenService
                         dt = Nothing
                     End If
                 Catch exp As NullReferenceException
+                    sqlTran.Rollback()
+                    Return exp.Message
                 End Try
             End If
 
@@ -132,6 +134,8 @@ Partial Public Class WovenService
             Return DS
 
         Catch exp As Exception
+            DisposeConnect()
+            Throw
 
         End Try
 
@@ -252,6 +256,7 @@ Partial Public Class WovenService
             Exit Function
 
         Catch exp As Exception
+            Throw
 
         Finally
             sqlTran = Nothing
@@ -342,10 +347,10 @@ Partial Public Class WovenService
                         sqlPar = sqlCmd.Parameters.Add("@Mar", Val(dt.Rows(c)("Mar")))
                         sqlPar = sqlCmd.Parameters.Add("@Apr", Val(dt.Rows(c)("Apr")))
                         sqlPar = sqlCmd.Parameters.Add("@May", Val(dt.Rows(c)("May")))
-                        sqlPar = sqlCmd.Parameters.Add("@Jun", Trim(dt.Rows(c)("Jun")))
+                        sqlPar = sqlCmd.Parameters.Add("@Jun", Val(dt.Rows(c)("Jun")))
                         sqlPar = sqlCmd.Parameters.Add("@Jul", Val(dt.Rows(c)("Jul")))
-                        sqlPar = sqlCmd.Parameters.Add("@Aug", Trim(dt.Rows(c)("Aug")))
-                        sqlPar = sqlCmd.Parameters.Add("@Sep", Trim(dt.Rows(c)("Sep")))
+                        sqlPar = sqlCmd.Parameters.Add("@Aug", Val(dt.Rows(c)("Aug")))
+                        sqlPar = sqlCmd.Parameters.Add("@Sep", Val(dt.Rows(c)("Sep")))
                         sqlPar = sqlCmd.Parameters.Add("@Oct", Val(dt.Rows(c)("Oct")))
                         sqlPar = sqlCmd.Parameters.Add("@Nov", Val(dt.Rows(c)("Nov")))
                         sqlPar = sqlCmd.Parameters.Add("@Dec", Val(dt.Rows(c)("Dec")))
@@ -367,11 +372,11 @@ Partial Public Class WovenService
 
             result = BudgetId
         Catch exp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             '' if error, then rollback the transaction
             result = exp.Message
         Catch exp As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             result = exp.Message
         Finally
             sqlTran = Nothing
@@ -412,6 +417,7 @@ Partial Public Class WovenService
             Exit Function
 
         Catch exp As Exception
+            Throw
 
         Finally
             sqlTran = Nothing
@@ -455,6 +461,7 @@ Partial Public Class WovenService
             Exit Function
 
         Catch exp As Exception
+            Throw
 
         Finally
             sqlTran = Nothing
@@ -507,6 +514,8 @@ Partial Public Class WovenService
             Return DS
 
         Catch exp As Exception
+            DisposeConnect()
+            Throw
 
         End Try
         '' functional code ends
@@ -582,10 +591,12 @@ Partial Public Class WovenService
 
             '' functional code ends
         Catch exp As Exception
-            sTran.Rollback()
+            If sTran IsNot Nothing Then sTran.Rollback()
             result = exp.Message
             '' if error, then rollback the transaction
 
+        Finally
+            Call DisposeConnect()
         End Try
         Return (result)
 
