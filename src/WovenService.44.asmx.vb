@@ -43,7 +43,8 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -138,7 +139,8 @@ Public Function PreCostingPrinting(ByVal lngCostNo As Long, ByVal lngAmendNo As 
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -172,7 +174,8 @@ Public Function FactoryCostPrinting(ByVal lngCostNo As Long, ByVal lngAmendNo As
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -206,7 +209,8 @@ Public Function QuasanixFactoryCostPrinting(ByVal lngCostNo As Long, ByVal lngAm
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -228,6 +232,7 @@ Public Function QuasanixFactoryCostPrinting(ByVal lngCostNo As Long, ByVal lngAm
             DisposeConnect()
             Return objDs
         Catch ex As Exception
+            DisposeConnect()
             Return Nothing
         End Try
     End Function
@@ -257,7 +262,8 @@ Public Function OrderSheetPrinting(ByVal LngIpono As Long) As XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -284,6 +290,8 @@ Public Function OrderSheetPrinting(ByVal LngIpono As Long) As XmlDocument
             DisposeConnect()
             Return DS
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -365,7 +373,8 @@ Public Function OrderSheetPrinting(ByVal LngIpono As Long) As XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -395,6 +404,9 @@ Public Function OrderSheetPrinting(ByVal LngIpono As Long) As XmlDocument
             xmlDoc = GetXMLDoc(dsDetails)
         Catch sqlExp As SqlException
             Debug.Write(sqlExp.Message)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
         Return xmlDoc
     End Function
@@ -535,7 +547,8 @@ Public Function TrimReqPrinting(ByVal LngIpono As Long) As XmlDocument
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
