@@ -144,7 +144,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             LCRequestSave = CStr(LcRequestIdNo)
         Catch sqlEx As Exception
-            sqlTran.Rollback()
+            If Not sqlTran Is Nothing Then sqlTran.Rollback()
             LCRequestSave = sqlEx.Message
         Finally
             Call DisposeConnect()
@@ -178,6 +178,8 @@ Partial Public Class WovenService
             Call DisposeConnect()
             Return DS
         Catch sqlex As Exception
+            Call DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -208,6 +210,8 @@ Partial Public Class WovenService
             Call DisposeConnect()
             Return DS
         Catch sqlex As Exception
+            Call DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -235,6 +239,8 @@ Partial Public Class WovenService
             Call DisposeConnect()
             Return DS
         Catch sqlex As Exception
+            Call DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -264,6 +270,8 @@ Partial Public Class WovenService
             Call DisposeConnect()
             Return DS
         Catch sqlex As Exception
+            Call DisposeConnect()
+            Throw
         End Try
     End Function
     '************************************
