@@ -42,6 +42,8 @@ Partial Public Class WovenService
             Dim sqlQuery As String = cmd.CommandText
             Dim qry As Long
             qry = 1
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -75,6 +77,8 @@ Partial Public Class WovenService
             Dim sqlQuery As String = cmd.CommandText
             Dim qry As Long
             qry = 1
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -105,6 +109,8 @@ Partial Public Class WovenService
 
         Catch ex As Exception
             Throw ex
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -195,6 +201,8 @@ Partial Public Class WovenService
             Dim sqlQuery As String = cmd.CommandText
             Dim qry As Long
             qry = 1
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -430,7 +438,7 @@ Public Function Connection_Informations() As String()
             MakeConnect()
             Return SqlCon.ConnectionString.Split(";")
         Catch ex As Exception
-
+            Throw
         Finally
             DisposeConnect()
         End Try
