@@ -113,10 +113,10 @@ Partial Public Class WovenService
             sqlTran.Commit()
             retStr = FBID
         Catch ex As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             retStr = ex.Message & "~"
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             retStr = ex.Message & "~"
         Finally
             sqlTran = Nothing
@@ -212,10 +212,10 @@ Partial Public Class WovenService
             sqlTran.Commit()
             retStr = PaymentID
         Catch ex As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             retStr = ex.Message & "~"
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             retStr = ex.Message & "~"
         Finally
             sqlTran = Nothing
