@@ -188,12 +188,14 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
 
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XMlDoc As New XmlDocument
             XMlDoc = GetXMLDoc(DS)
             Return XMlDoc
 
         Catch ex As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -280,13 +282,14 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(strsql, SqlCon)
 
             SqlDataAdap.Fill(DS, "tblBuyerDtl")
-            DisposeConnect()
             Dim XMlDoc As New XmlDocument
             XMlDoc = GetXMLDoc(DS)
             Return XMlDoc
 
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -309,6 +312,7 @@ Partial Public Class WovenService
 
         MakeConnect()
         Try
+            sqlTran = SqlCon.BeginTransaction
             SqlCmd = New SqlCommand
             SqlPar = New SqlParameter
 
@@ -316,6 +320,7 @@ Partial Public Class WovenService
                 .Connection = SqlCon
                 .CommandText = "kTermsAndCond"
                 .CommandType = CommandType.StoredProcedure
+                .Transaction = sqlTran
 
             End With
             '**DELETING Details
@@ -338,6 +343,7 @@ Partial Public Class WovenService
                                 .Connection = SqlCon
                                 .CommandText = "kTermsAndCond"
                                 .CommandType = CommandType.StoredProcedure
+                                .Transaction = sqlTran
 
                             End With
                             SqlPar = SqlCmd.Parameters.Add("@Description", Trim(.Rows(k).Item("Description")))
@@ -354,9 +360,13 @@ Partial Public Class WovenService
             Catch ex As NullReferenceException
 
             End Try
-            DisposeConnect()
+            sqlTran.Commit()
         Catch sqlExp As SqlException
+            sqlTran.Rollback()
             Return sqlExp.Message & "~"
+        Finally
+            sqlTran = Nothing
+            DisposeConnect()
         End Try
     End Function
 
@@ -384,12 +394,14 @@ Partial Public Class WovenService
             SqlPar = SqlCmd.Parameters.Add("@IndType", Trim(Type))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XMlDoc As New XmlDocument
             XMlDoc = GetXMLDoc(DS)
             Return XMlDoc
 
         Catch ex As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
