@@ -101,8 +101,8 @@ Partial Public Class WovenService
                 sqlParam = sqlCom.Parameters.Add("@EntryId", Trim(dr("EntryId")))
                 sqlParam = sqlCom.Parameters.Add("@OpType", Trim(dr("OpType")))
                 ' For anything other than an exact "New", rFabPurDtlUpdate runs with Type 0 before
-                ' the header procedure. UpdDtl swallows its own errors, so a failure there does
-                ' not roll back the save.
+                ' the header procedure. UpdDtl passes its errors on, so a SQL failure there rolls
+                ' back the save.
                 If Not Trim(dr("OpType")) = "New" Then
                     dblOrderID = Val(dr("PONo"))
                     UpdDtl(dblOrderID, 0)
@@ -228,22 +228,23 @@ Partial Public Class WovenService
             sqlParam = sqlCom.Parameters.Add("@PONO", Val(lngPONo))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            ' The connection is released once Fill has read everything. The XML is built from the
+            ' The connection is released in the Finally clause. The XML is built from the
             ' in-memory dataset.
-            DisposeConnect()
 
             xmlDoc = New Xml.XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch Ex As Exception
 
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
 
     ''' <summary>
     ''' Depends on the connection and transaction opened by kFabPurSave. Every exception is
-    ''' swallowed, and the function always returns Nothing.
+    ''' passed on to the caller, and the function returns Nothing.
     ''' </summary>
     <WebMethod(Description:="Get")> _
     Public Function UpdDtl(ByVal lngPONO As Integer, ByVal Type As Integer) As Xml.XmlDocument
@@ -265,6 +266,7 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             sqlCom.ExecuteNonQuery()
         Catch Ex As Exception
+            Throw
         End Try
     End Function
 
@@ -289,13 +291,14 @@ Partial Public Class WovenService
             sqlParam = sqlCom.Parameters.Add("@PONO", Val(lngPoNo))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             xmlDoc = New Xml.XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch Ex As Exception
 
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -321,13 +324,14 @@ Partial Public Class WovenService
             sqlParam = sqlCom.Parameters.Add("@Type", Trim(Type))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             xmlDoc = New Xml.XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch Ex As Exception
 
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -352,13 +356,14 @@ Partial Public Class WovenService
             sqlParam = sqlCom.Parameters.Add("@OrderID", Val(lngOrderID))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             xmlDoc = New Xml.XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch Ex As Exception
 
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -385,13 +390,14 @@ Partial Public Class WovenService
             sqlParam = sqlCom.Parameters.Add("@Type", Trim(Type))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             xmlDoc = New Xml.XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch Ex As Exception
 
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -419,13 +425,14 @@ Partial Public Class WovenService
             sqlParam = sqlCom.Parameters.Add("@lngType", Val(lngType))
             SqlDataAdap = New SqlDataAdapter(sqlCom)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
 
             xmlDoc = New Xml.XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
