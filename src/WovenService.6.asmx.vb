@@ -215,11 +215,13 @@ Partial Public Class WovenService
             SqlPara = SqlCmd.Parameters.Add("@PatternNO", Val(lngPatNo))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xml As New XmlDocument
             xml = GetXMLDoc(DS)
             Return xml
         Catch ex As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     '###########################################
