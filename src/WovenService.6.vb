@@ -167,6 +167,8 @@ Partial Public Class WovenService
             RecXml = GetXMLDoc(DS)
             Return RecXml
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
     Public Function RecUpdDtl(ByVal lngGRNO As Long, ByVal Type As Integer, ByVal lngPONO As Long, ByVal recType As Integer) As XmlDocument
@@ -199,6 +201,7 @@ Partial Public Class WovenService
             RecXml = GetXMLDoc(DS)
             Return RecXml
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -226,7 +229,8 @@ Partial Public Class WovenService
             ServicesXml = GetXMLDoc(DS)
             Return ServicesXml
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -254,7 +258,8 @@ Partial Public Class WovenService
             ServicesXml = GetXMLDoc(DS)
             Return ServicesXml
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -282,7 +287,8 @@ Partial Public Class WovenService
             ServicesXml = GetXMLDoc(DS)
             Return ServicesXml
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -313,7 +319,8 @@ Partial Public Class WovenService
             ServicesXml = GetXMLDoc(DS)
             Return ServicesXml
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
