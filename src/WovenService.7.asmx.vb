@@ -136,7 +136,7 @@ Partial Public Class WovenService
         Catch ex As SqlClient.SqlException
             ' Only SqlException rolls back here. The caller knows the save failed by the trailing
             ' "~" on the message, because a good save returns a bare id.
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             kSampleCutSlipSave = ex.Message & "~"
         Finally
             ' The Finally block runs on success and on failure. It clears the shared sqlTran so
@@ -241,7 +241,7 @@ Partial Public Class WovenService
             End If
             sqlTran.Commit()
         Catch ex As SqlClient.SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             kSampleDispatchSave = ex.Message & "~"
         Finally
             SqlParam = Nothing
@@ -339,6 +339,7 @@ Partial Public Class WovenService
             Return SampleRet
 
         Catch ex As Exception
+            Call DisposeConnect()
           
         End Try
     End Function
