@@ -185,6 +185,7 @@ Partial    Public Class WovenService
             TrimRecUpdDtl = GetXMLDoc(DS)
             Return TrimRecUpdDtl
         Catch objException As Exception
+            Throw
         End Try
     End Function
 
@@ -221,7 +222,8 @@ Partial    Public Class WovenService
             TrimRecEdit = GetXMLDoc(DS)
             Return TrimRecEdit
         Catch objException As Exception
-            MsgBox(objException.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Trim Edit Retrieve")> _
@@ -255,7 +257,8 @@ Partial    Public Class WovenService
             MultiTrimRecEdit = GetXMLDoc(DS)
             Return MultiTrimRecEdit
         Catch objException As Exception
-            MsgBox(objException.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -266,12 +269,13 @@ Partial    Public Class WovenService
         Dim prmtr As SqlParameter = New SqlParameter()
 
         MakeConnect()
-        ' The balance update with flag 0 runs before kTrimRecDel, while the receipt rows still
-        ' exist.
-        TrimRecUpdDtl(lngRecNo, 0, lngPONo, Type)
+        sqlTran = SqlCon.BeginTransaction()
         Dim intCnt As Integer
 
         Try
+            ' The balance update with flag 0 runs before kTrimRecDel, while the receipt rows still
+            ' exist.
+            TrimRecUpdDtl(lngRecNo, 0, lngPONo, Type)
 
             cmd = New SqlCommand
             prmtr = New SqlParameter
@@ -279,15 +283,19 @@ Partial    Public Class WovenService
                 .Connection = SqlCon
                 .CommandText = "kTrimRecDel"
                 .CommandType = CommandType.StoredProcedure
+                .Transaction = sqlTran
 
             End With
             prmtr = cmd.Parameters.Add("@RecNo", Val(lngRecNo))
             SqlDataAdap = New SqlDataAdapter(cmd)
             cmd.ExecuteNonQuery()
+            sqlTran.Commit()
 
         Catch sqlException As SqlException
+            sqlTran.Rollback()
             DeleteReceipt = sqlException.Message
         Finally
+            sqlTran = Nothing
             DisposeConnect()
         End Try
     End Function
@@ -325,7 +333,8 @@ Partial    Public Class WovenService
             TrimQcNew = GetXMLDoc(DS)
             Return TrimQcNew
         Catch objException As Exception
-            MsgBox(objException.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Trim New QCPass")> _
@@ -359,7 +368,8 @@ Partial    Public Class WovenService
             MultiTrimQcNew = GetXMLDoc(DS)
             Return MultiTrimQcNew
         Catch objException As Exception
-            MsgBox(objException.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
