@@ -14,12 +14,15 @@ Partial Public Class WovenService
         Dim lngCostNo As Long
         Dim strReturn As String
         Dim Param As SqlParameter
+        Dim Tran As SqlTransaction = Nothing
         Try
+            Tran = SqlCon.BeginTransaction()
             SqlCmd = New SqlCommand
             Param = New SqlParameter
             With SqlCmd
                 .Connection = SqlCon
                 .CommandText = "rKnitCostHdr"
+                .Transaction = Tran
                 .CommandType = CommandType.StoredProcedure
             End With
             Param = SqlCmd.Parameters.Add("@CompanyId", Val(Dset.Tables("tblKnitCostHdr").Rows(0).Item("CompanyId")))
@@ -73,6 +76,7 @@ Partial Public Class WovenService
             With SqlCmd
                 .Connection = SqlCon
                 .CommandText = "rCostFabricDtl"
+                .Transaction = Tran
                 .CommandType = CommandType.StoredProcedure
             End With
             For I = 0 To Dset.Tables("tblKnitFabricDtl").Rows.Count - 1
@@ -111,6 +115,7 @@ Partial Public Class WovenService
             With SqlCmd
                 .Connection = SqlCon
                 .CommandText = "rCostTrimDtl"
+                .Transaction = Tran
                 .CommandType = CommandType.StoredProcedure
             End With
             For I = 0 To Dset.Tables("tblKnitTrimDtl").Rows.Count - 1
@@ -131,6 +136,7 @@ Partial Public Class WovenService
             With SqlCmd
                 .Connection = SqlCon
                 .CommandText = "rCostProcessDtl"
+                .Transaction = Tran
                 .CommandType = CommandType.StoredProcedure
             End With
             For I = 0 To Dset.Tables("tblKnitProcessDtl").Rows.Count - 1
@@ -143,8 +149,10 @@ Partial Public Class WovenService
                 SqlCmd.ExecuteNonQuery()
                 SqlCmd.Parameters.Clear()
             Next
+            Tran.Commit()
             strReturn = lngCostNo
         Catch sqlExp As SqlException
+            If Not Tran Is Nothing Then Tran.Rollback()
             strReturn = sqlExp.Message & "~"
         Finally
             Param = Nothing
@@ -171,11 +179,13 @@ Partial Public Class WovenService
             Param = SqlCmd.Parameters.Add("@CostNo", Val(lngCostno))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim XmlDoc As New System.Xml.XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch sqlExp As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -193,9 +203,10 @@ Partial Public Class WovenService
             End With
             Param = SqlCmd.Parameters.Add("@CostNo", lngCostNo)
             SqlCmd.ExecuteNonQuery()
-            SqlCon.Close()
         Catch sqlExp As SqlException
             strResult = sqlExp.Message
+        Finally
+            If Not SqlCon Is Nothing Then SqlCon.Close()
         End Try
         Return strResult
     End Function
