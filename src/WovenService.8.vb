@@ -128,8 +128,8 @@ Partial Public Class WovenService
     ''' <summary>
     ''' Runs on the caller's SqlCon and sqlTran fields, so it must be called after MakeConnect and,
     ''' inside a save, after BeginTransaction. RetType 1 selects kMultiTrimRetUpdate and any other
-    ''' value selects kTrimRetUpdate. Exceptions are caught here, so they never reach the caller's
-    ''' rollback, and the function returns Nothing.
+    ''' value selects kTrimRetUpdate. Exceptions are passed on to the caller's rollback, and the
+    ''' function returns Nothing.
     ''' </summary>
     Public Function TrimRetUpdDtl(ByVal lngRetNO As Long, ByVal Type As Integer, ByVal lngRecNO As Long, ByVal RetType As Integer) As XmlDocument
         Dim Cmd As SqlClient.SqlCommand
@@ -158,13 +158,14 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlClient.SqlDataAdapter(Cmd)
             Cmd.ExecuteNonQuery()
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Trim Return Delete")> Public Function TrimDeleteReturn(ByVal lngRetNo As Long, ByVal lngRecNo As Long, ByVal Type As String)
         Dim Cmd As SqlClient.SqlCommand
         Dim Param As New SqlClient.SqlParameter
         MakeConnect()
+        sqlTran = SqlCon.BeginTransaction()
         Try
             Try
                 Cmd = New SqlClient.SqlCommand
@@ -173,6 +174,7 @@ Partial Public Class WovenService
                     .Connection = SqlCon
                     .CommandText = "kTrimReturnDel"
                     .CommandType = CommandType.StoredProcedure
+                    .Transaction = sqlTran
 
                 End With
                 Param = Cmd.Parameters.Add("@RetNo", Val(lngRetNo))
@@ -182,11 +184,14 @@ Partial Public Class WovenService
                 ' the multi procedure.
                 TrimRetUpdDtl(lngRetNo, 0, lngRecNo, Type)
                 Cmd.ExecuteNonQuery()
+                sqlTran.Commit()
 
             Catch ex As SqlClient.SqlException
+                sqlTran.Rollback()
                 TrimDeleteReturn = ex.Message
             End Try
         Finally
+            sqlTran = Nothing
             DisposeConnect()
         End Try
     End Function
@@ -219,7 +224,8 @@ Partial Public Class WovenService
             FabQcNew = GetXMLDoc(DS)
             Return FabQcNew
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Fabric New Retrieve")> Public Function MultiFabQcNew(ByVal lngRecNo As Long, ByVal RecType As String) As XmlDocument
@@ -246,7 +252,8 @@ Partial Public Class WovenService
             MultiFabQcNew = GetXMLDoc(DS)
             Return MultiFabQcNew
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -400,8 +407,8 @@ Partial Public Class WovenService
 
     ''' <summary>
     ''' The selector is the opposite of TrimRetUpdDtl: QcType 0 selects kFabQcUpdate and any other
-    ''' value selects kMultiFabQcUpdate. Exceptions are swallowed and Nothing is returned, so a
-    ''' failed status update never stops kFabQcSave from committing. The result also replaces the
+    ''' value selects kMultiFabQcUpdate. Exceptions are passed on to the caller, so a failed
+    ''' status update stops kFabQcSave from committing. The result also replaces the
     ''' shared DS field.
     ''' </summary>
     Public Function QcUpdDtl(ByVal lngQcNO As Long, ByVal Type As Integer, ByVal lngRecNO As Long, ByVal QcType As Integer) As XmlDocument
@@ -434,6 +441,7 @@ Partial Public Class WovenService
             QcUpdDtl = GetXMLDoc(DS)
             Return QcUpdDtl
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -461,7 +469,8 @@ Partial Public Class WovenService
             FabQcEdit = GetXMLDoc(DS)
             Return FabQcEdit
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
