@@ -14,12 +14,15 @@ Partial Public Class WovenService
         MakeConnect()
         Dim SqlParam As SqlParameter
         Dim lngCommNo As Long
+        Dim SqlTrans As SqlTransaction = Nothing
         Try
+            SqlTrans = SqlCon.BeginTransaction()
             cmd = New SqlCommand
             SqlParam = New SqlParameter
             With cmd
                 .Connection = SqlCon
                 .CommandText = "rCommercialHdrSave"
+                .Transaction = SqlTrans
                 .CommandType = CommandType.StoredProcedure
             End With
 
@@ -83,6 +86,7 @@ Partial Public Class WovenService
             With cmd
                 .Connection = SqlCon
                 .CommandText = "rCommercialYarnDtlSave"
+                .Transaction = SqlTrans
                 .CommandType = CommandType.StoredProcedure
             End With
             For i = 0 To dsCost.Tables("tblCommYarnDtl").Rows.Count - 1
@@ -123,6 +127,7 @@ Partial Public Class WovenService
             With cmd
                 .Connection = SqlCon
                 .CommandText = "rCommercialProdDtlSave"
+                .Transaction = SqlTrans
                 .CommandType = CommandType.StoredProcedure
             End With
             For i = 0 To dsCost.Tables("tblCommProdCostDtl").Rows.Count - 1
@@ -140,6 +145,7 @@ Partial Public Class WovenService
             With cmd
                 .Connection = SqlCon
                 .CommandText = "rCommercialProcDtlSave"
+                .Transaction = SqlTrans
                 .CommandType = CommandType.StoredProcedure
             End With
             For i = 0 To dsCost.Tables("tblCommProcessDtl").Rows.Count - 1
@@ -151,8 +157,10 @@ Partial Public Class WovenService
                 cmd.ExecuteNonQuery()
                 cmd.Parameters.Clear()
             Next
+            SqlTrans.Commit()
             CommercialCostSave = lngCommNo
         Catch SqlExp As SqlException
+            If SqlTrans IsNot Nothing Then SqlTrans.Rollback()
             CommercialCostSave = SqlExp.Message & Chr(126)
         Finally
             SqlParam = Nothing
@@ -179,11 +187,13 @@ Partial Public Class WovenService
             SqlParam = SqlCmd.Parameters.Add("@CommNo", Val(lngCommNo))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             XmlDoc = New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             CommercialCostRet = XmlDoc
         Catch Exp As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -200,9 +210,10 @@ Partial Public Class WovenService
             End With
             SqlParam = cmd.Parameters.Add("@CommNo", lngCommNo)
             cmd.ExecuteNonQuery()
-            SqlCon.Close()
         Catch SqlExp As SqlException
             CommercialCostDelete = SqlExp.Message
+        Finally
+            SqlCon.Close()
         End Try
     End Function
 
@@ -210,6 +221,7 @@ Partial Public Class WovenService
     Public Function Purchase_Delete(ByVal lngPoNo As Integer) As Boolean
         MakeConnect()
         Dim intRet As Integer
+        Try
         SqlCmd = New SqlCommand
         Dim SqlParam As New SqlParameter
         With SqlCmd
@@ -219,7 +231,9 @@ Partial Public Class WovenService
             SqlParam = .Parameters.Add("@PoNo", lngPoNo)
         End With
         intRet = SqlCmd.ExecuteNonQuery
-        DisposeConnect()
+        Finally
+            DisposeConnect()
+        End Try
         If intRet = 0 Then Return False
         Return True
     End Function
@@ -231,6 +245,7 @@ Partial Public Class WovenService
         Dim Docset As DataSet = New DataSet
         Docset.ReadXml("C:\Target Transaction Files\COMFile.xml")
         MakeConnect()
+        Try
         If strOptype = "New" Then
             lngMaxNo = GetSalesMaxNo()
         Else
@@ -274,8 +289,10 @@ Partial Public Class WovenService
                 cmd.ExecuteNonQuery()
             Next
             tblSales = Nothing
-            DisposeConnect()
         End If
+        Finally
+            DisposeConnect()
+        End Try
         Return True
     End Function
 End Class
