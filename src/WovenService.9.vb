@@ -134,6 +134,7 @@ Partial Public Class WovenService
             End If
             DisposeConnect()
         Catch ex As SqlException
+            DisposeConnect()
             kOthPurSave = ex.Message & "~"
         End Try
 
@@ -163,6 +164,7 @@ Partial Public Class WovenService
             x1 = GetXMLDoc(DS)
             OthPurRet = x1
         Catch ex As Exception
+            DisposeConnect()
 
         End Try
     End Function
@@ -191,6 +193,7 @@ Partial Public Class WovenService
             x1 = GetXMLDoc(DS)
             OthRetNew = x1
         Catch ex As Exception
+            DisposeConnect()
 
         End Try
     End Function
@@ -219,6 +222,7 @@ Partial Public Class WovenService
             x1 = GetXMLDoc(DS)
             OthRetEdit = x1
         Catch ex As Exception
+            DisposeConnect()
 
         End Try
     End Function
@@ -311,6 +315,7 @@ Partial Public Class WovenService
             End If
             DisposeConnect()
         Catch ex As SqlException
+            DisposeConnect()
             kOthRecSave1 = ex.Message & "~"
         End Try
 
