@@ -92,6 +92,8 @@ Partial Public Class WovenService
             Return XmlDoc
 
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -115,6 +117,7 @@ Partial Public Class WovenService
 
             TaCmd.Connection = SqlCon
             TaCmd.ExecuteNonQuery()
+            DisposeConnect()
         Catch ex As Exception
             DisposeConnect()
             Return ex.Message
