@@ -50,7 +50,7 @@ Public Function rFabSpecDel(ByVal lngOrderid As Long) As String
             arPara = New SqlParameter
             With sqlComm
                 .Connection = SqlCon
-                .CommandText = "rTrimSpecDel"
+                .CommandText = "rFabSpecDel"
                 .CommandType = CommandType.StoredProcedure
                 .Transaction = sqlTran
             End With
@@ -89,7 +89,7 @@ Public Function rFabSpecDel(ByVal lngOrderid As Long) As String
                 Return True
             End If
         Catch ex As SqlException
-            bTrimSpecUpdDel = ex.Message
+            Return False
         Finally
             sqlComm = Nothing : arPara = Nothing
             DisposeConnect()

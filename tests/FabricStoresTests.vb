@@ -324,9 +324,8 @@ Public Class FabricStoresTests
         AssertSentAndEchoed(Woven("bFabSpecRet", A("lngIpono", 702)), "bFabricSpecRet", "@Ipono", "702")
         Assert.Equal("1", Woven("tFabSpecDelete", A("OrderId", 78), A("ProcessId", 3)).Value)
         Assert.Equal({"78", "3"}, {Site.LastCall("tFabricSpecDelete")("@OrderId"), Site.LastCall("tFabricSpecDelete")("@ProcessId")})
-        ' rFabSpecDel calls the trim-spec procedure (left as the code has it; see the area's report).
         Assert.Equal("", Woven("rFabSpecDel", A("lngOrderid", 78)).Value)
-        Assert.Equal("78", Site.LastCall("rTrimSpecDel")("@Orderid"))
+        Assert.Equal("78", Site.LastCall("rFabSpecDel")("@Orderid"))
     End Sub
 
     Private Shared Function UnitReturnDoc(type As String, refType As String) As (String, String)
