@@ -69,7 +69,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -109,7 +110,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -142,7 +144,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -178,7 +181,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -211,7 +215,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -245,7 +250,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -281,7 +287,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -315,7 +322,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -350,7 +358,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -383,7 +392,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -416,7 +426,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -449,7 +460,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -483,7 +495,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -516,7 +529,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -549,7 +563,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -582,7 +597,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -615,7 +631,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -648,7 +665,8 @@ Partial Public Class WovenService
             objXmlDoc = GetXMLDoc(DS)
             Return objXmlDoc
         Catch exp As Exception
-            MsgBox(exp.ToString)
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
