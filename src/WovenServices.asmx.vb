@@ -75,7 +75,7 @@ Partial Public Class WovenService
             End If
             sqlTran.Commit()
         Catch SqlExp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             rCompanySave = SqlExp.Message
         Finally
             Prm = Nothing
@@ -109,6 +109,8 @@ Partial Public Class WovenService
             Xmldoc = GetXMLDoc(DS)
             Return Xmldoc
         Catch Exp As Exception
+            Call DisposeConnect()
+            Throw
 
         End Try
     End Function
@@ -135,7 +137,7 @@ Partial Public Class WovenService
             SqlCmd.ExecuteNonQuery()
             sqlTran.Commit()
         Catch SqlExp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             rCompanyMstDelete = SqlExp.Message
         Finally
             SqlCmd = Nothing
@@ -264,7 +266,7 @@ Partial Public Class WovenService
 
             sqlTran.Commit()
         Catch SqlExp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             rGenMstSave = SqlExp.Message
         Finally
             sqlTran = Nothing
@@ -298,6 +300,8 @@ Partial Public Class WovenService
             Xmldoc = GetXMLDoc(DS)
             Return Xmldoc
         Catch SqlExp As SqlException
+            Call DisposeConnect()
+            Throw
 
         End Try
     End Function
@@ -323,7 +327,7 @@ Partial Public Class WovenService
             SqlCmd.ExecuteNonQuery()
             sqlTran.Commit()
         Catch SqlExp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             rGeneralMstDelete = SqlExp.Message
         Finally
             Prm = Nothing
@@ -369,7 +373,7 @@ Partial Public Class WovenService
             End If
             sqlTran.Commit()
         Catch SqlExp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             rCountrySave = SqlExp.Message
         Finally
             Prm = Nothing
