@@ -285,7 +285,7 @@ Partial Public Class WovenService
                     sqlComm.ExecuteNonQuery()
                     AltertId = ParamAlertId.Value
                 End With
-                If ds.Tables("tblalertmsgDtl").Rows.Count <> 0 Then
+                If ds.Tables.Contains("tblalertmsgDtl") AndAlso ds.Tables("tblalertmsgDtl").Rows.Count <> 0 Then
                     With ds.Tables("tblalertmsgDtl")
                         For cnt As Integer = 0 To .Rows.Count - 1
                             sqlComm = New SqlCommand
@@ -325,7 +325,7 @@ Partial Public Class WovenService
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
-            If ds.Tables("tblSizeMst").Rows.Count <> 0 Then
+            If ds.Tables.Contains("tblSizeMst") AndAlso ds.Tables("tblSizeMst").Rows.Count <> 0 Then
                 With ds.Tables("tblSizeMst")
                     For cnt = 0 To .Rows.Count - 1
                         sqlComm = New SqlCommand
