@@ -490,6 +490,7 @@ Partial Public Class PayRollServ
             CheckForDeletion = False
 
         Catch ex As Exception
+            CheckForDeletion = True
         Finally
             DisposeConnect()
         End Try

@@ -392,7 +392,7 @@ Public Class PayrollTests
         Assert.Equal({"false", "false"}, {check("Leave", 9201), check("Company", 9301)})
         [Call]("SPayEmployeeSaveOrEdit", D("xmlDoc", Employee.Replace("CompanyId=9;", "CompanyId=9301;").Replace("LeaveId=2;", "LeaveId=9201;")))
         Assert.Equal({"true", "true", "false"}, {check("Leave", 9201), check("Company", 9301), check("Leave", 9202)})
-        Assert.Equal("false", check("Grade", 9201)) ' a table code it doesn't know: nothing to check
+        Assert.Equal("true", check("Grade", 9201)) ' a table code it doesn't know: the check can't run, so it answers in use
     End Sub
 
     <Fact>
