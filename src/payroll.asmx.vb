@@ -32,11 +32,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlCmd.Parameters.Add("@Type", Trim(Type))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xd As New XmlDocument
             xd = GetXMLDoc(DS)
             kLeaveProcess = xd
         Catch SQLExcpt As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -58,11 +60,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlCmd.Parameters.Add("@EmpID", Val(EmpId))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xd As New XmlDocument
             xd = GetXMLDoc(DS)
             LeaveProcess = xd
         Catch SQLExcpt As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -125,8 +129,6 @@ Partial Public Class PayRollServ
                     SqlCmd.Parameters.Clear()
                 Next
             End With
-            sqlTran.Commit()
-            sqlTran = SqlCon.BeginTransaction
             With SqlCmd
                 .Connection = SqlCon
                 .CommandType = CommandType.StoredProcedure
@@ -174,11 +176,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlCmd.Parameters.Add("@Id", Val(Id))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xd As New XmlDocument
             xd = GetXMLDoc(DS)
             GetTable = xd
         Catch SQLExcpt As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -250,11 +254,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlCmd.Parameters.Add("@ReportId", Val(ReportId))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xd As New XmlDocument
             xd = GetXMLDoc(DS)
             ReportDetailsRet = xd
         Catch SQLExcpt As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -310,11 +316,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlCmd.Parameters.Add("@Type", Trim(Type))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xd As New XmlDocument
             xd = GetXMLDoc(DS)
             PaySlipRet = xd
         Catch SQLExcpt As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -338,11 +346,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlCmd.Parameters.Add("@StrFields", Trim(StrFields))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xd As New XmlDocument
             xd = GetXMLDoc(DS)
             PaySlipRetDesign = xd
         Catch SQLExcpt As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -365,11 +375,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlCmd.Parameters.Add("@Type", Trim(Type))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xd As New XmlDocument
             xd = GetXMLDoc(DS)
             PayPFRegRet = xd
         Catch SQLExcpt As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
@@ -391,11 +403,13 @@ Partial Public Class PayRollServ
             SqlParam = SqlCmd.Parameters.Add("@Type", Trim(Type))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
-            DisposeConnect()
             Dim xd As New XmlDocument
             xd = GetXMLDoc(DS)
             PayESIRegRet = xd
         Catch SQLExcpt As Exception
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
 
