@@ -39,6 +39,8 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc 'Returning a well-formed XML document
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -68,6 +70,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -99,7 +103,8 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc 'Returning a well-formed XML document
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -151,7 +156,8 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc 'Returning a well-formed XML document
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -185,6 +191,8 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc 'Returning a well-formed XML document
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -213,6 +221,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -240,6 +250,8 @@ Partial Public Class WovenService
 
             DisposeConnect()
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -341,7 +353,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             Return lngCostNo
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return ex.Message
         Finally
             Call DisposeConnect()
@@ -379,7 +391,8 @@ Partial Public Class WovenService
             Call Disposeconnect()
             Return DS
         Catch e As Exception
-
+            Call Disposeconnect()
+            Throw
         End Try
     End Function
 #End Region
