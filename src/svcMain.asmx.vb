@@ -186,6 +186,7 @@ Partial Public Class WovenService
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Trim Receipt Save")> _
@@ -320,6 +321,7 @@ Partial Public Class WovenService
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
+            Throw
         End Try
     End Function
     ''' <summary>
