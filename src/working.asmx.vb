@@ -111,7 +111,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             Return lngProformaId
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return ex.Message
         Finally
             DisposeConnect()
@@ -156,7 +156,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -191,7 +192,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
 
 
@@ -228,7 +230,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
 
 
@@ -335,7 +338,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             Return lngInspectionId
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return ex.Message
         Finally
             DisposeConnect()
@@ -378,7 +381,8 @@ Partial Public Class WovenService
             DisposeConnect()
             Return DS
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -528,7 +532,8 @@ Partial Public Class WovenService
             Return XmlDoc
 
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
 
     End Function
@@ -566,7 +571,9 @@ Partial Public Class WovenService
             sqlcmd = Nothing
             SqlPar = Nothing
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
