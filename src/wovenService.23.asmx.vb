@@ -209,12 +209,13 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(SqlComm)
             SqlDataAdap.Fill(DS)
 
-            DisposeConnect()
             Dim XmlDoc As New XmlDocument
             XmlDoc = GetXMLDoc(DS)
             Return XmlDoc
         Catch ex As Exception
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
     End Function
     '<-----------------------------------------------END GenPurRet()---------------------------------------->
