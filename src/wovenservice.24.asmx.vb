@@ -88,11 +88,12 @@ Partial Public Class WovenService
                 If Trim(DsFabOthGr.Tables("tblOthRecHdr").Rows(0)("OpType")) <> "Delete" Then OthRecUpdDtl(lngGrNo, 1, Val(DsFabOthGr.Tables("tblOthRecHdr").Rows(0)("PONO")))
                 strRet = CStr(lngGrNo)
             End If
-            DisposeConnect()
         Catch myerror As SqlException
 
             strRet = myerror.Message + "~"
 
+        Finally
+            DisposeConnect()
         End Try
         Return strRet
     End Function
@@ -123,7 +124,7 @@ Partial Public Class WovenService
 
             Return xmlDoc
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
@@ -149,14 +150,14 @@ Partial Public Class WovenService
 
             SqlDataAdap.Fill(DS)
 
-            DisposeConnect()
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
 
         Catch ex As Exception
-
-
+            Throw
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -171,6 +172,7 @@ Partial Public Class WovenService
         Dim SqlCmd As SqlCommand
         Dim SqlPrmt As New SqlParameter
         Dim i As Integer
+        Dim trn As SqlTransaction = Nothing
 
 
         Dim dsDcOut As New DataSet
@@ -178,6 +180,7 @@ Partial Public Class WovenService
 
         MakeConnect()
         Try
+            trn = SqlCon.BeginTransaction()
 
 
             If dsDcOut.Tables.Count <> 0 Then
@@ -188,6 +191,7 @@ Partial Public Class WovenService
                 With SqlCmd
                     .Connection = SqlCon
                     .CommandText = "rDcOutHdrSave"
+                    .Transaction = trn
                     .CommandType = CommandType.StoredProcedure
                 End With
 
@@ -230,12 +234,14 @@ Partial Public Class WovenService
                         sldcoutno = CLng(SqlPrmtsdcNo.Value)
                     Else
                         lngOutNo = Val(.Item("DcOutNo"))
+                        sldcoutno = Val(.Item("SDcoutNo"))
 
                         SqlCmd = New SqlCommand
                         SqlPrmt = New SqlParameter
                         With SqlCmd
                             .Connection = SqlCon
                             .CommandText = "rDcOutDtlDel"
+                            .Transaction = trn
                             .CommandType = CommandType.StoredProcedure
                         End With
 
@@ -253,6 +259,7 @@ Partial Public Class WovenService
                             With SqlCmd
                                 .Connection = SqlCon
                                 .CommandText = "rDcOutDtlSave"
+                                .Transaction = trn
                                 .CommandType = CommandType.StoredProcedure
                             End With
 
@@ -276,11 +283,15 @@ Partial Public Class WovenService
                 End If
             End If
 
+            trn.Commit()
             strret = CStr(sldcoutno)
 
 
         Catch myerror As SqlException
+            If trn IsNot Nothing AndAlso trn.Connection IsNot Nothing Then trn.Rollback()
             strret = "Error"
+        Finally
+            DisposeConnect()
         End Try
         Return strret
 

@@ -554,7 +554,7 @@ Public Class OtherStoresTests
 
     <Fact>
     Public Sub Dc_out_edit_replaces_the_rows_of_the_posted_challan()
-        Assert.Equal("0", Save("SaveDcOut", "XmlDoc",
+        Assert.Equal("9", Save("SaveDcOut", "XmlDoc",
             R("tblDcOutHdr", DcOutHdr, "DcOutNo", 841, "SDcoutNo", 9, "OpType", "Edit", "Remarks", "recounted"),
             R("tblDcOutDtl", "OutSno ItemType nQty Unit RetQty Rate insno", "ItemDesc", "Needles 842")))
         Assert.Equal("841", Site.LastCall("rDcOutDtlDel")("@DcOutNo"))
