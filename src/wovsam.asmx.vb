@@ -91,15 +91,16 @@ Partial Public Class WovenService
             SqlDataAdap.Fill(DS, "tblImporter")
             
 
-            ' All queries have finished by this point, so the connection can close before the XML
-            ' is built from DS.
-            DisposeConnect()
+            ' All queries have finished by this point; the connection is closed in the Finally
+            ' block once the XML is built from DS.
             Dim xmlDoc As New XmlDocument 
             xmlDoc = GetXMLDoc(DS)
             ' Any failure above ends in the empty Catch, so the caller gets Nothing instead of a
             ' document.
             SampleTranRet = xmlDoc
         Catch ex As Exception
+        Finally
+            DisposeConnect()
 
         End Try
 
@@ -130,10 +131,11 @@ Partial Public Class WovenService
          ' named Table, Table1 and so on.
          SqlDataAdap.Fill(DS)
 
-         DisposeConnect()
          ' On failure the Catch leaves the result as Nothing.
          SamplingPhotoRetrive = DS
      Catch ex As Exception
+     Finally
+         DisposeConnect()
 
      End Try
 
