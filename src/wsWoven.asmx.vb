@@ -180,7 +180,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             lngReturnVlaue = lngEnqNo
         Catch ex As System.Data.SqlClient.SqlException   ' For SQL errors
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             lngReturnVlaue = ex.Message & "~"
             Exit Try
         Finally
