@@ -409,7 +409,9 @@ Partial Public Class WovenService
             SqlCom = Nothing
             SqlPara = Nothing
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
