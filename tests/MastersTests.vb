@@ -269,6 +269,11 @@ Public Class MastersTests
         Assert.Equal("V9", Last("bBuyerNomVendor")("@VendorId"))
         Assert.Equal("SGS", Last("bBuyerAppIns")("@ThirdPerson"))
         Assert.Equal("140", Last("bBuyerLabTest")("@GSM"))
+        ' a contact without a fax is refused, and clearing the old portfolio is undone with it
+        before = Calls("bBuyerPortFolioRet")
+        Assert.Contains("Fax", Site.Call(WS, "bBuyerPortFolioSave", Site.Doc("XmlDoc", Site.Row("tblBuyerContactDtl", "BuyerId", 62, "ContactName", "Bo", "Department", "QA",
+            "Phone", "p", "Mobile", "m", "MailId", "bo@b.example", "Slno", 1)), Site.Arg("lngBuyid", 62)).Value)
+        Assert.Equal(before, Calls("bBuyerPortFolioRet"))
 
         Dim read = Site.Call(WS, "bBuyerPortFolioReterive", Site.Arg("lngBuyerId", 61))
         For Each t In {("tblBuyerContactDtl", "C"), ("tblBuyerNomDtl", "N"), ("tblBuyerApp", "A"), ("tblBuyerIns", "I"), ("tblBuyerLab", "L")}

@@ -87,6 +87,7 @@ Public Class MerchandisingTests
                 {"GetTA", {"TrackIdCond=1", "TrackCond=T", "StrCond=C", "StrTempType=B", "Company=3"}, "bTimeandAction @TrackIdCond=1 @TrackCond=T @TempType=B @CompanyId=3", "echo"},
                 {"KAlertMessageSend", {"xmlDoc=@tblalertmsg: AlertMsg=Stock_low Alertpriority=2 AlertCrby=9 AlertSubj=Fabric AlertLifeTime=3 PAlertId=0 | tblalertmsgDtl: UserId=14"},
                     "kAlertHdrSave @AlMsg=Stock_low @AlPriority=2 @AlCrBy=9 @AlSubj=Fabric | kAlertDtlsave @UserId=14", "kAlertDtlsave @AltertId"},
+                {"KAlertMessageSend", {"xmlDoc=@tblalertmsg: AlertMsg=No_users Alertpriority=1 AlertCrby=9 AlertSubj=Note AlertLifeTime=1 PAlertId=0"}, "kAlertHdrSave @AlMsg=No_users", "#"},
                 {"TATemplateSave", {"Data=<TA><Day>5</Day></TA>", "StrDays=15", "StrMode=New"}, "vSaveTATemplates @HeaderDoc=<TA><Day>5</Day></TA> @TADays=15 @Mode=New", ""},
                 {"TATemplateRet", {"StrDays=15"}, "vGetTATemplate @TADays=15", "echo"},
                 {"ChartMsgInsert", {"xmlDoc=@tblalertmsg: UserId=21 FromUserId=9 Msg=hello"}, "ProcChatInsert @UserId=21 @FromUserId=9 @Msg=hello", ""},
@@ -148,8 +149,8 @@ Public Class MerchandisingTests
                     " | tblDcDtl: OutSNo ItemType=T ItemDesc=Thread nQty=40 Unit=Cone"},
                     "GeneralDcEntryHdrTbl @VendorId=12 @Department=Stores @OpType=New @CnclRmark=late | GeneralDcEntryDtlTbl @ItemDesc=Thread @nQty=40", ""},
                 {"SaveGlobalBudget", {"XmlDoc=@tblBudgetHdr: BudgetId=0 BudgetDate=2026-01-01 CompanyId Year=2026 CreatedBy=3 CreatedOn=2026-01-01 ModifiedBy=3 ModifiedOn=2026-01-01 OpType=New" &
-                    " | tblBudgetDtl: BudgetDtlId=0 Jan=1 Feb=2 Mar Apr May Jun Jul Aug Sep Oct Nov Dec Total=12 BuyerId=2 MerchandiserId=5 SalesCountryId=6"},
-                    "spSaveGlobalBudget @Year=2026 @Optype=New | spSaveGlobalBudgetDtl @Feb=2 @MerchandiserId=5 @Optype=New", "spSaveGlobalBudgetDtl @BudgetId"},
+                    " | tblBudgetDtl: BudgetDtlId=0 Jan=1 Feb=2 Mar Apr May Jun= Jul Aug Sep Oct Nov Dec Total=12 BuyerId=2 MerchandiserId=5 SalesCountryId=6"},
+                    "spSaveGlobalBudget @Year=2026 @Optype=New | spSaveGlobalBudgetDtl @Feb=2 @Jun=0 @MerchandiserId=5 @Optype=New", "spSaveGlobalBudgetDtl @BudgetId"},
                 {"KnitCostRet", {"lngCostno=5"}, "rKnitCostRetrieve @CostNo=5", "echo"},
                 {"SaveKnitCosting", {"XmlDoc=@tblKnitCostHdr: " & KnitHdr & " | tblKnitFabricDtl: " & KnitFabric & " | tblKnitTrimDtl: TrimId=9 SlNo Qty=2 Cons Rate Amount | tblKnitProcessDtl: Process=Dye Amount=3 InsertId ProcessId=5"},
                     "rKnitCostHdr @Style=K-1 @OpType=New | rCostFabricDtl @Component=Body @GSM=180 | rCostTrimDtl @TrimId=9 | rCostProcessDtl @ProcessText=Dye @SlNo=0", "rCostFabricDtl @CostNo"},
