@@ -97,7 +97,6 @@ Partial Public Class WovenService
             Param = sqlcmd.Parameters.Add("@OrderId", OrderId)
             Param = sqlcmd.Parameters.Add("@ProcessId", ProcessId)
             sqlcmd.ExecuteNonQuery()
-            SqlCon.Close()
             Return "1"
         Catch ex As Exception
             Return ex.Message
@@ -262,7 +261,6 @@ Partial Public Class WovenService
             param = cmd.Parameters.Add("@OrderId", ORderId)
             param = cmd.Parameters.Add("@ProcessId", ProcessId)
             cmd.ExecuteNonQuery()
-            SqlCon.Close()
             Return "1"
         Catch ex As Exception
             Return ex.Message
