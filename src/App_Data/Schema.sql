@@ -52,7 +52,7 @@ CREATE TABLE IF NOT EXISTS tblGarCompMst (GarmentID INTEGER, ComponentID INTEGER
 CREATE TABLE IF NOT EXISTS tblComponentMst (ComponentID INTEGER, Component TEXT, CType TEXT);
 
 -- merchandising and critical-path
--- Time and action (critical path): Service.asmx.vb Insert/UpdateCriticalPath, WovenService.13.asmx.vb
+-- Time and action (critical path): Service.asmx.vb Insert/UpdateCriticalPath, WovenService.CriticalPath.vb
 -- (InsertDetails, DeleteCriticalPath, InsertWIP, UpdateTask); ViewColorStylewise is a view in the real database.
 CREATE TABLE IF NOT EXISTS tblCPhdr (TANo INTEGER PRIMARY KEY AUTOINCREMENT, TADt TEXT, CompanyId INTEGER, BuyerId INTEGER, OrderNo TEXT, Style TEXT, Type TEXT, Ipono INTEGER, SampleId INTEGER, PlanDtBasedOn TEXT, PlanDtType TEXT, PlanBaseDate TEXT, EntryUserId INTEGER, EntryDt TEXT, LstModifyId INTEGER, LstUpdDt TEXT, Closed INTEGER, Template_Type TEXT);
 CREATE TABLE IF NOT EXISTS tblCPdtl (TANo INTEGER, TrackId INTEGER, First_PlannedDt TEXT, PlannedDt TEXT, LeadDays INTEGER, Depend_TrackId INTEGER, TASlno INTEGER, TaskGroup TEXT);
