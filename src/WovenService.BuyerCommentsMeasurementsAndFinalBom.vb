@@ -31,7 +31,7 @@ Partial Public Class WovenService
                 .Connection = SqlCon
                 .CommandText = "bDocReqRpt"
                 ' The value 4 is CommandType.StoredProcedure, as everywhere in this class.
-                .CommandType = 4
+                .CommandType = CommandType.StoredProcedure
                 FPrm = .Parameters.Add("@DocId", CObj(Val(lngDocId)))
             End With
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
@@ -81,7 +81,7 @@ Partial Public Class WovenService
                 With SqlCmd
                     .Connection = SqlCon
                     .CommandText = "zBuyerCmntsHdr"
-                    .CommandType = 4
+                    .CommandType = CommandType.StoredProcedure
                 End With
                 With ds.Tables("tblCommentHdr").Rows(0)
                     ' Val turns non-numeric text into 0 and reads leading digits only, so "12abc"
@@ -126,7 +126,7 @@ Partial Public Class WovenService
                         With SqlCmd
                             .Connection = SqlCon
                             .CommandText = "zBuyerCmntsDtl"
-                            .CommandType = 4
+                            .CommandType = CommandType.StoredProcedure
                         End With
                         FPrm = SqlCmd.Parameters.Add("@CommentNo", CObj(LngValueOf_CommnetNo))
                         FPrm = SqlCmd.Parameters.Add("@TrackId", CObj(Val(.Item("TrackId"))))
@@ -148,7 +148,7 @@ Partial Public Class WovenService
                         With SqlCmd
                             .Connection = SqlCon
                             .CommandText = "zBuyerCmntsDtl"
-                            .CommandType = 4
+                            .CommandType = CommandType.StoredProcedure
                         End With
                         FPrm = SqlCmd.Parameters.Add("@CommentNo", CObj(LngValueOf_CommnetNo))
                         FPrm = SqlCmd.Parameters.Add("@TrackId", CObj(Val(.Item("TrackId"))))
@@ -240,7 +240,7 @@ Partial Public Class WovenService
                         FPrm = New SqlParameter
                         SqlCmd.Connection = SqlCon
                         SqlCmd.CommandText = "kMeasurementSave"
-                        SqlCmd.CommandType = 4
+                        SqlCmd.CommandType = CommandType.StoredProcedure
                         FPrm = SqlCmd.Parameters.Add("@OrderID", CObj(Val(.Item("OrderID"))))
                         FPrm = SqlCmd.Parameters.Add("@GarmentID", CObj(Val(.Item("GarmentID"))))
                         FPrm = SqlCmd.Parameters.Add("@ComponentID", CObj(Val(.Item("ComponentID"))))
@@ -260,7 +260,7 @@ Partial Public Class WovenService
                         FPrm = New SqlParameter
                         SqlCmd.Connection = SqlCon
                         SqlCmd.CommandText = "kMeasurementSave"
-                        SqlCmd.CommandType = 4
+                        SqlCmd.CommandType = CommandType.StoredProcedure
                         FPrm = SqlCmd.Parameters.Add("@OrderID", CObj(Val(.Rows(Integer1).Item("OrderID"))))
                         FPrm = SqlCmd.Parameters.Add("@GarmentID", CObj(Val(.Rows(Integer1).Item("GarmentID"))))
                         FPrm = SqlCmd.Parameters.Add("@ComponentID", CObj(Val(.Rows(Integer1).Item("ComponentID"))))
@@ -353,7 +353,7 @@ Partial Public Class WovenService
         Try
             MakeConnect()
             With sqlcmd
-                .CommandType = 4
+                .CommandType = CommandType.StoredProcedure
                 .CommandText = "rGetColorSizeProcess"
                 .Connection = SqlCon
             End With
@@ -395,7 +395,7 @@ Partial Public Class WovenService
             With SqlCmd
                 .Connection = SqlCon
                 .CommandText = "bFBomRet"
-                .CommandType = 4
+                .CommandType = CommandType.StoredProcedure
                 FPrm = .Parameters.Add("@WoNo", CObj(Val(lngWono)))
                 FPrm = .Parameters.Add("@OpType", CObj("F"))
             End With
@@ -461,7 +461,7 @@ Partial Public Class WovenService
                             Prm = New SqlParameter
                             With Cmd
                                 .Connection = SqlCon
-                                .CommandType = 4
+                                .CommandType = CommandType.StoredProcedure
                                 .CommandText = "bFBOMFabUpd"
                                 ' A command on a connection with an open transaction must be
                                 ' enlisted in it, or ADO.NET refuses to execute it.
@@ -484,7 +484,7 @@ Partial Public Class WovenService
                             Prm = New SqlParameter
                             With Cmd
                                 .Connection = SqlCon
-                                .CommandType = 4
+                                .CommandType = CommandType.StoredProcedure
                                 .CommandText = "bFBOMTrimUpd"
                                 .Transaction = SqlTrans
                             End With
