@@ -53,7 +53,7 @@ Public Class Database
     ''' <summary>A procedure that the stand-in doesn't hold: journal it, answer its input as one row, number new documents.</summary>
     Private Function Record(name As String, params As List(Of RpcParam)) As Outcome
         callNo += 1
-        Dim journal = params.Select(Function(p, i) New RpcParam With {.Name = p.Name, .Value = p.Value}).ToList()
+        Dim journal = params.Select(Function(p) New RpcParam With {.Name = p.Name, .Value = p.Value}).ToList()
         If journal.Count = 0 Then journal.Add(New RpcParam With {.Value = DBNull.Value})
         For i = 0 To journal.Count - 1
             Run("INSERT INTO ProcCall (CallNo, ProcName, Ordinal, ParamName, ParamValue) VALUES (@c, @n, @o, @p, @v)", New List(Of RpcParam) From {
