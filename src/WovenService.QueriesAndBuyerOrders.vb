@@ -15,7 +15,7 @@ Partial Public Class WovenService
         Dim sqlda As SqlDataAdapter
         Dim cmdSales As New SqlCommand
         With cmdSales
-            .Connection = SqlCon
+            .Connection = If(SqlCon, New SqlConnection(ConfigurationSettings.AppSettings("ConnectionString")))
             .CommandText = "rMaxSales"
             .CommandType = CommandType.StoredProcedure
         End With
@@ -169,7 +169,7 @@ Partial Public Class WovenService
         Dim sqlda As SqlDataAdapter
         Dim cmdBuyer As New SqlCommand
         With cmdBuyer
-            .Connection = SqlCon
+            .Connection = If(SqlCon, New SqlConnection(ConfigurationSettings.AppSettings("ConnectionString")))
             .CommandText = "zMaxBuyer"
             .CommandType = CommandType.StoredProcedure
         End With

@@ -391,6 +391,7 @@ Public Class MerchandisingTests
     Public Sub Buyer_order_is_saved_from_the_server_files_retrieved_and_deleted()
         Sql("INSERT INTO tblOrderHdr (IpoNo, TAStatus) VALUES (7400, 'N')")
         Dim nextIpo = CLng(Scalar("SELECT MAX(IpoNo) FROM tblOrderHdr")) + 1
+        Assert.Equal(nextIpo.ToString(), CallW("GetBuyerMaxNo").Value)
         CreateXmlFile("tblOrderMst: IpoDate=2026-03-01 CompId BuyerId=2 TotQty=100 FabType=W OpType=New | tblOrderDtl: OrderId=0 CompId BuyerId=2 GarmentIds=3 CountryId=6" &
                       " OrderNo=PO-74 Style=ST-74 OrderDt=2026-03-01 Unit=Pcs SeasonId=4 ShipDt=2026-05-01 Qty=100 Rate=4 Curr=USD ShipMode=Sea CatId=1 Dest=Hamburg ArtNo=A74 OpType=New")
         Assert.Equal("true", CallW("BuyerOrderSave", Site.Arg("strOptype", "New"), Site.Arg("lngIPoNo", 0)).Value)
@@ -424,6 +425,7 @@ Public Class MerchandisingTests
     Public Sub SalesSave_numbers_a_new_purchase_and_saves_its_lines_from_the_transaction_file()
         Sql("INSERT INTO tblPurHdr (PoNo) VALUES (3100)")
         Dim nextPo = CLng(Scalar("SELECT MAX(PoNo) FROM tblPurHdr")) + 1
+        Assert.Equal(nextPo.ToString(), CallW("GetSalesMaxNo").Value)
         CreateXmlFile("tblPurHdr: PoDate=2026-03-01 DelDate=2026-03-20 SupId=15 OpType=New | tblPurDtl: ItemId=31 Rate=2 nQty=10 Amount=20 Unit=Pcs | tblPurDtl: ItemId=32 Rate=3 nQty=5 Amount=15 Unit=Pcs")
         Assert.Equal("true", CallW("SalesSave", Site.Arg("strOptype", "New"), Site.Arg("lngPoNo", 0)).Value)
         Assert.Equal(nextPo & "/15", Site.LastCall("rPurhdrIns")("@PoNo") & "/" & Site.LastCall("rPurhdrIns")("@SupId"))
