@@ -478,7 +478,7 @@ Partial Public Class WovenService
             If fi.Exists = True Then fi.Delete()
             fi = Nothing
         Catch ex As Exception
-            Return Nothing
+            Return ex.Message
         End Try
         Dim fs As New FileStream(FileName, FileMode.CreateNew)
         Try

@@ -130,6 +130,7 @@ Public Class ServerUtilitiesTests
     Public Sub WriteFile_then_ReadFile_gives_back_the_bytes()
         Site.Call("WovenService", "WriteFile", ("Arr", Convert.ToBase64String({10, 20, 30})), Site.Arg("FileName", "upload.bin"))
         Assert.Equal(Convert.ToBase64String({10, 20, 30}), Site.Call("WovenService", "ReadFile", Site.Arg("FileName", "upload.bin")).Value)
+        Assert.NotEqual("", Site.Call("WovenService", "WriteFile", ("Arr", Convert.ToBase64String({1})), Site.Arg("FileName", "")).Value)
     End Sub
 
     <Theory>
