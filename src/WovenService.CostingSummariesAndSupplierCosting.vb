@@ -98,7 +98,7 @@ Partial Public Class WovenService
 
             End If
 
-            If Trim(DS.Tables("tblSuppCostDtl").Rows(0).Item("OpType")) <> "Delete" Then
+            If Trim(DS.Tables("tblSuppCostHdr").Rows(0).Item("OpType")) <> "Delete" Then
                 intSlno = 1
                 Call UpSuppCost(DS.Tables("tblSuppCostHdr").Rows(0).Item("Orderid"), intSlno)
             End If

@@ -198,6 +198,8 @@ Public Class MerchandisingTests
                 {"BSupplierCostingSave", {"xmlDoc=@tblSuppCostHdr: SuppCostNo=0 CostDt=2026-03-01 DelDt=2026-04-01 Orderid=33 AvgCost=2 SuppCost=3 ConfimCost=3 Confimby=4 ConfirmDt=2026-03-02 Unit=Pcs SupplierId=15 Approved=N OpType=New" &
                     " | tblSuppCostDtl: ProcessDesc=Embroidery AvgCost=2 SuppCost=3 Currc=INR Slno OpType=New"},
                     "BSupplierCostHdrSave @Orderid=33 @SupplierId=15 | BSupplierCostDtlSave @ProcessDesc=Embroidery | UpdateSuppCost @OrderId=33 @Type=1", "BSupplierCostDtlSave @SuppCostNo"},
+                {"BSupplierCostingSave", {"xmlDoc=@tblSuppCostHdr: SuppCostNo=0 CostDt=2026-03-01 DelDt=2026-04-01 Orderid=34 AvgCost=2 SuppCost=3 ConfimCost=3 Confimby=4 ConfirmDt=2026-03-02 Unit=Pcs SupplierId=15 Approved=N OpType=New"},
+                    "BSupplierCostHdrSave @Orderid=34 | UpdateSuppCost @OrderId=34 @Type=1", "#"},
                 {"SupplierCostNoRetrieve", {"strSuppCostNo=6"}, "rSupplierCostNoRet @SuppCostNo=6", "echo"},
                 {"kTDSHEADSave", {"xmlDoc=@tblTDSHead: HeadName=Contract HType=C HSect=194C Period=M Slno TDSHeadsID=0 OpType=New"}, "kTdsHeadSAVE @HeadName=Contract @HSect=194C @OpType=New", ""},
                 {"ToGetAssortQty", {"StrCond=OrderId=33"}, "rGetColorWise @StrCond=OrderId=33", "echo"}
