@@ -124,7 +124,7 @@ Partial Public Class WovenService
                     End With
                 End If
 
-            Catch ex As Exception
+            Catch ex As NullReferenceException
 
             End Try
 

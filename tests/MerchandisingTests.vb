@@ -407,6 +407,9 @@ Public Class MerchandisingTests
         Dim ipoNo = CallW("tBuyerOrderSave").Value
         Assert.Equal(ipoNo & "/PO-75", Site.LastCall("tSaveBuyerOrderDetail")("@IPONO") & "/" & Site.LastCall("tSaveBuyerOrderDetail")("@OrderNo"))
         Assert.Equal(ipoNo & "/Fold flat", Site.LastCall("kBuyInstSave")("@IPONo") & "/" & Site.LastCall("kBuyInstSave")("@Inst"))
+        ' an instruction row that can't be saved fails the whole order
+        File.WriteAllText(HostPath("C:", "BuyerOrder.Xml"), File.ReadAllText(HostPath("C:", "BuyerOrder.Xml")).Replace("Inst>", "Note>"))
+        Assert.EndsWith("'Inst' does not belong to table tblInstDtl.~", CallW("tBuyerOrderSave").Value)
 
         Assert.Equal(ipoNo, CallW("tBuyerOrderRetrieve", Site.Arg("IPONO", ipoNo)).Descendants("IPONO").Single().Value)
         Assert.Equal("", CallW("tBuyerOrderDelete", Site.Arg("IPONO", ipoNo)).Value)
