@@ -154,8 +154,8 @@ Partial Public Class WovenService
     End Function
 
     ''' <summary>
-    ''' Errors raised here are caught and shown, not rethrown. The caller therefore goes on and does
-    ''' not roll back on them.
+    ''' Errors raised here are passed on, so a SqlException reaches the caller's catch and rolls back
+    ''' the whole save or delete.
     ''' </summary>
     Private Function GenIssUpdDtl(ByVal lngIssueNo As Long, ByVal IntType As Int16, ByVal lngRefNo As Long, ByVal strRefType As String) As String
         Dim StrSqlCommand As New SqlClient.SqlCommand
@@ -178,7 +178,7 @@ Partial Public Class WovenService
             StrSqlCommand = Nothing
             PrmSqlParameter = Nothing
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
     End Function
 
@@ -228,6 +228,7 @@ Partial Public Class WovenService
             StrSqlCommand.Parameters.Clear()
         Catch SqlEx As SqlException
             sqlTran.Rollback()
+            FabricGeneralIssueDelete = SqlEx.Message
         Finally
             DisposeConnect()
             PrmSqlParameter = Nothing
@@ -255,7 +256,7 @@ Partial Public Class WovenService
             FabricGeneralIssueRetrive = GetXMLDoc(ds)
             Return FabricGeneralIssueRetrive
         Catch SqlEx As SqlException
-            MsgBox(SqlEx.ToString, , "General Fabric Issue Retrive")
+            Throw
         Finally
             PrmSqlParameter = Nothing
             StrSqlCommand = Nothing
@@ -281,7 +282,7 @@ Partial Public Class WovenService
             TrimGreyIssNew = GetXMLDoc(ds)
             Return TrimGreyIssNew
         Catch SqlEx As SqlException
-            MsgBox(SqlEx.ToString, , "General Fabric Issue Retrive")
+            Throw
         Finally
             PrmSqlParameter = Nothing
             StrSqlCommand = Nothing

@@ -373,7 +373,8 @@ Public Function MachDCINSave(ByVal xmldoc As XmlDocument) As String
             XmlDocProcBPN = GetXMLDoc(DS)
             Return XmlDocProcBPN
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Garment Bill Pass  New Retrieve")> _
@@ -403,7 +404,8 @@ Public Function GarmentBillPassNew(ByVal lngDcinNo As Long) As XmlDocument
             XmlDocProcBPN = GetXMLDoc(DS)
             Return XmlDocProcBPN
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 

@@ -152,6 +152,7 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -183,7 +184,8 @@ Partial Public Class WovenService
 
             Return xmlDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -215,7 +217,8 @@ Partial Public Class WovenService
 
             Return xmlDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -271,7 +274,8 @@ Partial Public Class WovenService
 
             Return xmlDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -303,7 +307,8 @@ Partial Public Class WovenService
 
             Return xmlDoc
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
