@@ -152,7 +152,8 @@ Partial Public Class PayRollServ
             Return XMLStrFromDB
 
         Catch ex As SqlException
-
+            DisposeConnect()
+            Throw
         End Try
 
     End Function

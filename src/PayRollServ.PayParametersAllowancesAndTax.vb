@@ -309,6 +309,7 @@ Partial Public Class PayRollServ
             Return PayParRetrieve
         Catch ex As Exception
             DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Pay Employee Details to Get")> _

@@ -182,6 +182,7 @@ Partial Public Class WovenService
             XmlDoc = GetXMLDoc(DS)
             rBuyerDet = XmlDoc
         Catch
+            Throw
         Finally
             DisposeConnect()
         End Try

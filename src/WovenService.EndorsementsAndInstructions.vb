@@ -95,12 +95,13 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(sqlcomm)
             SqlDataAdap.Fill(DS)
             ' The connection is disposed in the Finally block on every path. On failure the exception is
-            ' swallowed and the caller receives Nothing.
+            ' passed on to the caller.
             Dim xmlDoc As XmlDocument
             xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try
@@ -123,12 +124,13 @@ Partial Public Class WovenService
 
             SqlDataAdap = New SqlDataAdapter(sqlcomm)
             SqlDataAdap.Fill(DS)
-            ' As in InstRet, a failure is swallowed and Nothing is returned to the caller.
+            ' As in InstRet, a failure is passed on to the caller.
             Dim xmlDoc As XmlDocument
             xmlDoc = New XmlDocument()
             xmlDoc = GetXMLDoc(DS)
             Return xmlDoc
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try

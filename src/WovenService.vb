@@ -147,6 +147,7 @@ Public Function rFabSpecDel(ByVal lngOrderid As Long) As String
             ds.Tables.Add(dtTableSz)
             WorkOrderDetNew = GetXMLDoc(ds)
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
         End Try

@@ -95,10 +95,10 @@ Partial Public Class WovenService
             ' block once the XML is built from DS.
             Dim xmlDoc As New XmlDocument 
             xmlDoc = GetXMLDoc(DS)
-            ' Any failure above ends in the empty Catch, so the caller gets Nothing instead of a
-            ' document.
+            ' Any failure above is passed on to the caller.
             SampleTranRet = xmlDoc
         Catch ex As Exception
+            Throw
         Finally
             DisposeConnect()
 
@@ -131,9 +131,10 @@ Partial Public Class WovenService
          ' named Table, Table1 and so on.
          SqlDataAdap.Fill(DS)
 
-         ' On failure the Catch leaves the result as Nothing.
+         ' On failure the Catch passes the error on to the caller.
          SamplingPhotoRetrive = DS
      Catch ex As Exception
+         Throw
      Finally
          DisposeConnect()
 
