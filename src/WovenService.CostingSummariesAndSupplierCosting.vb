@@ -187,7 +187,7 @@ Partial Public Class WovenService
             Return docData
 
         Catch exp As Exception
-
+            Throw
 
         End Try
 
