@@ -195,11 +195,9 @@ Public Class MerchandisingTests
                 {"SelectGblBudgetHdr", {"Year=2026"}, "SelectGblBudgetHdr @Year=2026", "echo"},
                 {"SelectGblBudgetDtl", {"BudgetId=4"}, "SelectGblBudgetDtl @BudgetId=4", "echo"},
                 {"SupplierCostPrintRet", {"lngCostno=6"}, "BSuppCostPrint @SuppCostNo=6", "echo"},
-                {"BSupplierCostingSave", {"xmlDoc=@tblSuppCostHdr: SuppCostNo=0 CostDt=2026-03-01 DelDt=2026-04-01 Orderid=33 AvgCost=2 SuppCost=3 ConfimCost=3 Confimby=4 ConfirmDt=2026-03-02 Unit=Pcs SupplierId=15 Approved=N OpType=New" &
-                    " | tblSuppCostDtl: ProcessDesc=Embroidery AvgCost=2 SuppCost=3 Currc=INR Slno OpType=New"},
+                {"BSupplierCostingSave", {"xmlDoc=@tblSuppCostHdr: " & SuppCostHdr & " | tblSuppCostDtl: ProcessDesc=Embroidery AvgCost=2 SuppCost=3 Currc=INR Slno OpType=New"},
                     "BSupplierCostHdrSave @Orderid=33 @SupplierId=15 | BSupplierCostDtlSave @ProcessDesc=Embroidery | UpdateSuppCost @OrderId=33 @Type=1", "BSupplierCostDtlSave @SuppCostNo"},
-                {"BSupplierCostingSave", {"xmlDoc=@tblSuppCostHdr: SuppCostNo=0 CostDt=2026-03-01 DelDt=2026-04-01 Orderid=34 AvgCost=2 SuppCost=3 ConfimCost=3 Confimby=4 ConfirmDt=2026-03-02 Unit=Pcs SupplierId=15 Approved=N OpType=New"},
-                    "BSupplierCostHdrSave @Orderid=34 | UpdateSuppCost @OrderId=34 @Type=1", "#"},
+                {"BSupplierCostingSave", {"xmlDoc=@tblSuppCostHdr: " & SuppCostHdr}, "BSupplierCostHdrSave @Orderid=33 | UpdateSuppCost @OrderId=33 @Type=1", "#"},
                 {"SupplierCostNoRetrieve", {"strSuppCostNo=6"}, "rSupplierCostNoRet @SuppCostNo=6", "echo"},
                 {"kTDSHEADSave", {"xmlDoc=@tblTDSHead: HeadName=Contract HType=C HSect=194C Period=M Slno TDSHeadsID=0 OpType=New"}, "kTdsHeadSAVE @HeadName=Contract @HSect=194C @OpType=New", ""},
                 {"ToGetAssortQty", {"StrCond=OrderId=33"}, "rGetColorWise @StrCond=OrderId=33", "echo"}
@@ -543,6 +541,7 @@ Public Class MerchandisingTests
         " SampleType=Proto GarmentType=W GSM=180 Wgt=0 ArtNo=A41 Reference=R ReqTime=10:00 ImporterID=0 AmendHis=- Label=L SeasonId=4 SuppId=15 OpType=New ModelNo=M41 UOMId" &
         " WITHGSP=N CostNo=0 Fabric=Twill PackingIns=- FabricOrigin=IN SampleSize=M CadRcdDate=2026-03-01 OriginalSampleReceiptDate=2026-03-01 FabricRcdTargetDate=2026-03-02" &
         " FabricRcdDate=2026-03-02 SampleSendingDate=2026-03-09 EmbroideryDesc=- PrintDesc=- DivId OrigSampleReq=N Approved=N"
+    Private Const SuppCostHdr = "SuppCostNo=0 CostDt=2026-03-01 DelDt=2026-04-01 Orderid=33 AvgCost=2 SuppCost=3 ConfimCost=3 Confimby=4 ConfirmDt=2026-03-02 Unit=Pcs SupplierId=15 Approved=N OpType=New"
     Private Const DispatchHdr = "DispatchNo=0 DispatchId=0 DispatchDate=2026-03-09 DispatchToId=2 SCutSlipId=7 BuyerId=2 Buyer=Zara STypeId=1 SampleType=Proto SeasonId=4 Season=Summer" &
         " StyleId=41 Style=S-41 GarmentId=3 GarmentDescription=Shirt Company_id Fiscal_Year=2026 OpType=New"
 End Class
