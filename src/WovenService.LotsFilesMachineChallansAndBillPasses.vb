@@ -32,7 +32,8 @@ Partial Public Class WovenService
             XmlDocGetPC = GetXMLDoc(DS)
             Return XmlDocGetPC
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -136,7 +137,8 @@ Partial Public Class WovenService
             XmlDocGetPC = GetXMLDoc(DS)
             Return XmlDocGetPC
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:="FileWrite")> _

@@ -228,6 +228,7 @@ Partial Public Class WovenService
         Dim sqlPara As New SqlParameter
         Dim RowNo As Integer
         MakeConnect()
+        sqlTran = SqlCon.BeginTransaction
         Try
             cmd = New SqlCommand
             sqlPara = New SqlParameter
@@ -235,14 +236,18 @@ Partial Public Class WovenService
                 .Connection = SqlCon
                 .CommandText = "kTrimQcDel"
                 .CommandType = CommandType.StoredProcedure
+                .Transaction = sqlTran
             End With
             sqlPara = cmd.Parameters.Add("@QcNo", Val(lngQCNo))
             SqlDataAdap = New SqlClient.SqlDataAdapter(cmd)
             TrimQcUpdDtl(lngQCNo, 0, lngRecNo, Type)
             cmd.ExecuteNonQuery()
+            sqlTran.Commit()
         Catch ex1 As System.Data.SqlClient.SqlException
+            sqlTran.Rollback()
             DeleteQc = ex1.Message
         Finally
+            sqlTran = Nothing
             DisposeConnect()
         End Try
     End Function
@@ -339,7 +344,8 @@ Partial Public Class WovenService
 
             Return xmlDoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -370,7 +376,8 @@ Public Function MultiTrimReturnEdit(ByVal lngRetNo As Integer, ByVal type As Str
 
             Return xmlDoc
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
