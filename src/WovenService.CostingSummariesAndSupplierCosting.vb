@@ -225,7 +225,7 @@ Partial Public Class WovenService
         Catch SqlExp As SqlException
             Debug.Write(SqlExp.Message)
         Finally
-
+            DisposeConnect()
         End Try
 
         Return docData
@@ -299,7 +299,7 @@ Partial Public Class WovenService
         Catch SqlExp As SqlException
             Debug.Write(SqlExp.Message)
         Finally
-
+            DisposeConnect()
         End Try
 
         Return docData

@@ -258,6 +258,7 @@ Partial Public Class WovenService
         Catch SqlEx As SqlException
             Throw
         Finally
+            DisposeConnect()
             PrmSqlParameter = Nothing
             StrSqlCommand = Nothing
         End Try
@@ -284,6 +285,7 @@ Partial Public Class WovenService
         Catch SqlEx As SqlException
             Throw
         Finally
+            DisposeConnect()
             PrmSqlParameter = Nothing
             StrSqlCommand = Nothing
         End Try
