@@ -213,6 +213,7 @@ Partial Public Class WovenService
         Catch ex As Exception
             Dim StrVal As String
             StrVal = ex.Message
+            Throw
         Finally
             DisposeConnect()
         End Try

@@ -216,6 +216,7 @@ Partial Public Class WovenService
             EnqRet = xmlReturnDoc
         Catch sqlEx As System.Data.SqlClient.SqlException
             Debug.Write(sqlEx.Message)
+            Throw
         Finally
             Call DisposeConnect()
         End Try
