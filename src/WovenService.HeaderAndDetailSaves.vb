@@ -280,6 +280,11 @@ Partial Public Class WovenService
 
         Catch SqlEx As SqlException
             sqlTran.Rollback()
+            If OpType <> "New" Then
+                ' The purchase stays as it was, so its trims are marked as ordered again.
+                DisposeConnect()
+                Common_Columns_Update("USP_Update_Ordered_TrimSpec", "@Trim_Po_Id", "@IntOptype", Val(GetDS.Tables("tblTrimPurchaseHdr").Rows(0).Item("Trim_Po_Id")), 1)
+            End If
             Return SqlEx.Message
         Finally
             sprmParam = Nothing
