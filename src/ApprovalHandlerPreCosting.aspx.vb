@@ -10,6 +10,8 @@ Public Class ApprovalHandlerPreCosting
 
     Private SqlCons As SqlConnection
     Private sqlTrans As SqlTransaction
+    ' One approval at a time copies its pre-costing: the copy numbers its header from Max(CostSno) and finds it again by Max(CostNo).
+    Private Shared ReadOnly FactoryCostCopyLock As New Object
 
     Protected Sub Page_Loads(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Label2.Text = "hello world"
@@ -225,11 +227,13 @@ Public Class ApprovalHandlerPreCosting
 
     Private Sub Getupdatestatuss(ByVal transId As Integer, ByVal UserId As Integer, ByVal UserDate As String)
         Dim resultss As Integer = UpdatePreCostings(transId, UserId, UserDate)
-        Dim result As Integer = UpdatePreCostinFactHdr(transId)
-        Dim fabric As Integer = UpdatePreCostinFactFabDtls(transId)
-        Dim trim As Integer = UpdatePreCostinFactTrimDtls(transId)
-        Dim Process As Integer = UpdatePreCostinFactProcessDtls(transId)
-        Dim BreakDown As Integer = UpdatePreCostinFactBreakDownDtls(transId)
+        SyncLock FactoryCostCopyLock
+            Dim result As Integer = UpdatePreCostinFactHdr(transId)
+            Dim fabric As Integer = UpdatePreCostinFactFabDtls(transId)
+            Dim trim As Integer = UpdatePreCostinFactTrimDtls(transId)
+            Dim Process As Integer = UpdatePreCostinFactProcessDtls(transId)
+            Dim BreakDown As Integer = UpdatePreCostinFactBreakDownDtls(transId)
+        End SyncLock
 
         If resultss > 0 Then
 
